@@ -1,18 +1,18 @@
 //---------------------------------------------------------
 // Boxed types
 
-[System.Runtime.CompilerServices.RequiredAttribute(typeof(__boxed_System_Double))]
+// (C# refuses this attribute, CS1608) [System.Runtime.CompilerServices.RequiredAttribute(typeof(__boxed_System_Double))]
 internal class __boxed_System_Double { public System.Double gh; }
 
 /// <summary>
 /// Each class wraps a single value type in a reference object, so the value can be shared and
 /// changed through a reference.
 /// </summary>
-[System.Runtime.CompilerServices.RequiredAttribute(typeof(__boxed_System_Single))]
+// (C# refuses this attribute, CS1608) [System.Runtime.CompilerServices.RequiredAttribute(typeof(__boxed_System_Single))]
 internal class __boxed_System_Single { public System.Single gi; }
 
-[System.Runtime.CompilerServices.RequiredAttribute(typeof(__boxed_System_DateTime))]
+// (C# refuses this attribute, CS1608) [System.Runtime.CompilerServices.RequiredAttribute(typeof(__boxed_System_DateTime))]
 internal class __boxed_System_DateTime { public System.DateTime fo; }
 
-[System.Runtime.CompilerServices.RequiredAttribute(typeof(__boxed_System_Int32))]
+// (C# refuses this attribute, CS1608) [System.Runtime.CompilerServices.RequiredAttribute(typeof(__boxed_System_Int32))]
 internal class __boxed_System_Int32 { public System.Int32 gg; }

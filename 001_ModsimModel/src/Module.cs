@@ -70,3 +70,18 @@ internal class Module
         strng[(int)l - 1] = 0;
     }
 }
+
+/// <summary>
+/// The C runtime's FILE record that the functions above pass by pointer.
+/// </summary>
+internal unsafe struct _iobuf
+{
+    public sbyte* _ptr;
+    public int _cnt;
+    public sbyte* _base;
+    public int _flag;
+    public int _file;
+    public int _charbuf;
+    public int _bufsiz;
+    public sbyte* _tmpfname;
+}

@@ -7,7 +7,7 @@ using ASquared.ModelOptimization;
 
 namespace iwpm.optimization
 {
-    public partial class GrandCouleeTDG
+    public partial class GrandCouleeTDG : IScenarioSolvable
     {
         /// <summary>
         /// ToString writes "\t" literally, so it must stay equal to this delimiter.
@@ -25,6 +25,7 @@ namespace iwpm.optimization
         LinearModeler _envModel;
         Bounds _thresholds;
         ConditionalGradientSolver _solver;
+        OptiModel _optiModel;
         StreamWriter _sw = null;
         bool _writeLog = true;
         double _envWeight;
@@ -123,7 +124,7 @@ namespace iwpm.optimization
 
             // Use objective combination mapper
             EnvVsHydroInputs inputs = new EnvVsHydroInputs( _envModel, _thresholds, _envWeight, _hydroWeight );
-            _optiModel = new OptiModel( _model, ObjectiveFormulation.EnvironmentVsHydropower, inputs ); 
+            _optiModel = new OptiModel( _model, ObjectiveFormulation.EnvVsHydro, inputs ); 
             // maxit and the solver limit share one value.
             _model.maxit = _maxIterations;
 

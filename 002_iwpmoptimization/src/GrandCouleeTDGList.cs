@@ -9,7 +9,7 @@ namespace iwpm.optimization
     /// List of scenarios that are solved one after another. ErrorOccurred stays true once any
     /// scenario reports an error.
     /// </summary>
-    public class GrandCouleeTDGList : List<GrandCouleeTDG>
+    public class GrandCouleeTDGList : List<GrandCouleeTDG>, IScenarioTestable
     {
         private bool _error = false;
 

@@ -8,7 +8,7 @@ using System.Text;
 
 namespace iwpm.optimization
 {
-    public partial class GrandCouleeTestBus
+    public partial class GrandCouleeTestBus : IScenarioSolvable
     {
         /// <summary>
         /// FromString and ToString share this tab delimiter, so a saved line parses back into the
@@ -30,6 +30,8 @@ namespace iwpm.optimization
         HydropowerTarget[] _left;
         HydropowerTarget[] _right;
         ConditionalGradientSolver _solver;
+        OptiModel _optiModel;
+        TwoBusSystem _grid;
         StreamWriter _sw = null;
         Stopwatch _sWatch = new Stopwatch();
 

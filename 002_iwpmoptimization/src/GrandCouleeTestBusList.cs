@@ -9,7 +9,7 @@ namespace iwpm.optimization
     /// List of test-bus scenarios that are solved in order. ErrorOccurred stays true once any
     /// scenario reports an error.
     /// </summary>
-    public class GrandCouleeTestBusList : List<GrandCouleeTestBus>
+    public class GrandCouleeTestBusList : List<GrandCouleeTestBus>, IScenarioTestable
     {
         private bool _error = false;
 

@@ -8,13 +8,15 @@ using System.Linq;
 
 namespace iwpm.optimization
 {
-    public partial class GrandCouleeTestBusWind
+    public partial class GrandCouleeTestBusWind : IScenarioSolvable
     {
         Model _model;
         HydropowerTarget[] _left;
         HydropowerTarget[] _right;
 
         ConditionalGradientSolver _solver;
+        OptiModel _optiModel;
+        TwoBusSystem _grid;
 
         public int Tolerance
         {

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 
 namespace iwpm.optimization {
-  public class GrandCouleeTestBusWindList : List<GrandCouleeTestBusWind> {
+  public class GrandCouleeTestBusWindList : List<GrandCouleeTestBusWind>, IScenarioTestable {
     public GrandCouleeTestBusWindList() : base() { }
     public GrandCouleeTestBusWindList(IEnumerable<GrandCouleeTestBusWind> collection) : base(collection) {}
 

@@ -1,8 +1,6 @@
 using ASquared.SymbolicMath;
 using ASquared.ModelOptimization;
 using Melvorix.Modsim.ModsimModel;
-using Melvorix.Modsim.ModsimModel.Demands;
-using Melvorix.Modsim.ModsimModel.Util;
 using ASquared;
 
 namespace iwpm.optimization

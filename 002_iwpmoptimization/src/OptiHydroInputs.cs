@@ -16,6 +16,17 @@ namespace iwpm.optimization
         public readonly string headers;
 
         /// <summary>
+        /// Message is one debug line: the period's date, the iteration, the named variables and the
+        /// function of those variables; headers names these columns.
+        /// </summary>
+        public HydroFunctionDebuggerEventArgs(Model model, Symbol function, string[] variables)
+        {
+            _fxn = function;
+            headers = "Date,Iteration,Variables,Function";
+            Message = model.mInfo.CurrentBegOfPeriodDate + "," + model.mInfo.Iteration + "," + string.Join(" ", variables) + "," + FxnOfVariables(variables).ToString();
+        }
+
+        /// <summary>
         /// Substitutes zero for every variable not named, so only the named ones stay free; for a*x
         /// + b*y with {"x"}, y becomes 0 and a*x remains.
         /// </summary>

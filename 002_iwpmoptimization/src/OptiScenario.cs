@@ -7,8 +7,6 @@ using ASquared.ModelOptimization;
 using ASquared;
 using ASquared.SymbolicMath;
 using Melvorix.Modsim.ModsimModel;
-using Melvorix.Modsim.ModsimModel.Demands;
-using Melvorix.Modsim.ModsimModel.Util;
 
 namespace iwpm.optimization
 {

@@ -66,7 +66,7 @@ namespace iwpm.optimization
         public Matrix costs { get { return _c; } set { _c = value;} }
         public Matrix decisions { get { return _decisions; } set { _decisions = value; } }
         public Matrix ConstraintMatrix { get { return _A; } set { _A = value; } }
-        public Matrix RhsVector { get { return _b; } set { _b = value; } }
+        public Matrix ConstraintRhs { get { return _b; } set { _b = value; } }
         public VariableType[] VariableTypes
         {
             get { return _vTypeList.ToArray(); }
@@ -142,7 +142,7 @@ namespace iwpm.optimization
             }
         }
 
-        public Symbol Objective
+        public Symbol ObjectiveFunction
         {
             get
             {

@@ -23,6 +23,7 @@ namespace iwpm.optimization {
     private object _mylock;
     private List<Process> _procList;
     private TestOption _opt;
+    private IScenarioTestable _scens, _currlist;
 
     public Tester(string file, int NumOfProcesses, TestOption opt) {
       _mylock = new object();

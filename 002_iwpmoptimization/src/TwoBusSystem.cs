@@ -2,14 +2,12 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using Melvorix.Modsim.ModsimModel;
-using Melvorix.TableInterface;
 using ASquared.SymbolicMath;
-using Melvorix.Tools;
 using System.Threading;
 using ASquared.ModelOptimization;
-using Melvorix.Collections;
 using System.IO;
 using Microsoft.SolverFoundation.Services;
+using Model = Melvorix.Modsim.ModsimModel.Model;
 
 namespace iwpm.optimization
 {
@@ -314,8 +312,8 @@ namespace iwpm.optimization
 
       // Each side gets its own multiplier row. Both right-hand sides are replaced below with
       // bounds shifted by the current flow.
-      _pfIndexRight = _powerFxn.AddConstraint(_leftindices, _weights, _maxPowerFlow, ConstraintType.MoreThanOrEqual);
-      _pfIndexLeft = _powerFxn.AddConstraint(_leftindices, _weights, -_maxPowerFlow, ConstraintType.LessThanOrEqual);
+      _pfIndexRight = _powerFxn.AddConstraint(_leftindices, _weights, _maxPowerFlow, ConstraintType.greaterOrEqual);
+      _pfIndexLeft = _powerFxn.AddConstraint(_leftindices, _weights, -_maxPowerFlow, ConstraintType.lessOrEqual);
       _powerFxn.ConstraintRhs[_pfIndexRight] = _maxPowerFlow - _calcPowerFlow;
       _powerFxn.ConstraintRhs[_pfIndexLeft] = -_maxPowerFlow - _calcPowerFlow;
     }

@@ -41,7 +41,7 @@ Public Class Controller
 
     Private Sub MODFLOW_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MODFLOWRUN.Click
 
-        Dim modflowgui As New MODFLOWGUI(m_Prefs, False)
+        Dim modflowgui As New MODFLOWGUI2(m_Prefs, False)
         modflowgui.ShowDialog()
 
 
@@ -744,8 +744,8 @@ Public Class Controller
 
             If dt2.Rows.Count > 0 Then
 
-                query += " , ScenariosINFO.DepletionConvgAvg = " & CStr(GetConvergValue(dt2(0)("Depletion_AvgDiff")))
-                query += " , ScenariosINFO.DepletionConvgMax = " & CStr(GetConvergValue(dt2(0)("Depletion_MaxDiff")))
+                query += " , ScenariosINFO.DepletionConvgAvg = " & CStr(GetConvergValue(dt2.Rows(0)("Depletion_AvgDiff")))
+                query += " , ScenariosINFO.DepletionConvgMax = " & CStr(GetConvergValue(dt2.Rows(0)("Depletion_MaxDiff")))
 
             Else
                 'No depletions found for the routine
@@ -754,14 +754,14 @@ Public Class Controller
 
             If dt3.Rows.Count > 0 Then
 
-                query += " , ScenariosINFO.TotDemShortage = " & CStr(GetConvergValue(dt3(0)("SumOfShortage")))
+                query += " , ScenariosINFO.TotDemShortage = " & CStr(GetConvergValue(dt3.Rows(0)("SumOfShortage")))
 
             End If
 
             If dt4 IsNot Nothing Then
                 If dt4.Rows.Count > 0 Then
-                    query += " , ScenariosINFO.MaxMSMF_FlowConvg = " & CStr(GetConvergValue(dt4(0)("MaxMSMFFLowDiff")))
-                    query += " , ScenariosINFO.AvgMSMF_FlowConvg = " & CStr(GetConvergValue(dt4(0)("AvgMSMFFLowDiff")))
+                    query += " , ScenariosINFO.MaxMSMF_FlowConvg = " & CStr(GetConvergValue(dt4.Rows(0)("MaxMSMFFLowDiff")))
+                    query += " , ScenariosINFO.AvgMSMF_FlowConvg = " & CStr(GetConvergValue(dt4.Rows(0)("AvgMSMFFLowDiff")))
 
                 End If
 
@@ -769,17 +769,17 @@ Public Class Controller
 
             If dtPrev IsNot Nothing Then
                 If dtPrev.Rows.Count > 0 Then
-                    query += " , ScenariosINFO.MaxMSMF_FlowConvg_Prev = " & CStr(GetConvergValue(dtPrev(0)("MaxMSMFFLowDiff")))
-                    query += " , ScenariosINFO.AvgMSMF_FlowConvg_Prev = " & CStr(GetConvergValue(dtPrev(0)("AvgMSMFFLowDiff")))
+                    query += " , ScenariosINFO.MaxMSMF_FlowConvg_Prev = " & CStr(GetConvergValue(dtPrev.Rows(0)("MaxMSMFFLowDiff")))
+                    query += " , ScenariosINFO.AvgMSMF_FlowConvg_Prev = " & CStr(GetConvergValue(dtPrev.Rows(0)("AvgMSMFFLowDiff")))
                 End If
             End If
 
 
             If dt6 IsNot Nothing Then
                 If dt6.Rows.Count > 0 Then
-                    query += " , ScenariosINFO.MS_NetGaugeGains = " & CStr(GetConvergValue(dt6(0)("NetGain")))
-                    query += " , ScenariosINFO.MS_NetGaugeLosses = " & CStr(GetConvergValue(dt6(0)("NetLoss")))
-                    query += " , ScenariosINFO.MS_NetGaugeFlow = " & CStr(GetConvergValue(dt6(0)("NetGaugeCalFlow")))
+                    query += " , ScenariosINFO.MS_NetGaugeGains = " & CStr(GetConvergValue(dt6.Rows(0)("NetGain")))
+                    query += " , ScenariosINFO.MS_NetGaugeLosses = " & CStr(GetConvergValue(dt6.Rows(0)("NetLoss")))
+                    query += " , ScenariosINFO.MS_NetGaugeFlow = " & CStr(GetConvergValue(dt6.Rows(0)("NetGaugeCalFlow")))
                 End If
 
             End If
@@ -831,7 +831,7 @@ Public Class Controller
     ''' The saved query is dropped and then recreated, so reruns replace its definition. The drop
     ''' error raised on the first run, when the query is absent, is ignored.
     ''' </summary>
-    Public Sub CreateUpdateQueryinDB(ByVal m_db As MyDBUtils, ByVal query As String, ByVal queryName As String)
+    Public Shared Sub CreateUpdateQueryinDB(ByVal m_db As MyDBUtils, ByVal query As String, ByVal queryName As String)
 
         Try
             m_db.ExecuteQuery("DROP PROC " & queryName, True)
@@ -1228,7 +1228,7 @@ Public Class Controller
     ''' <summary>
     ''' A COMException returns False. Any other exception propagates.
     ''' </summary>
-    Public Function CreateAccessDatabase(ByVal DatabaseFullPath As String) As Boolean
+    Public Shared Function CreateAccessDatabase(ByVal DatabaseFullPath As String) As Boolean
         Dim newCatalog As New Catalog()
         Try
             Dim cnString As [String] = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & DatabaseFullPath
@@ -1365,6 +1365,15 @@ Public Class Controller
         ' The splitter is reset to 98 on every resize.
         SplitContainer1.SplitterDistance = 98
 
+    End Sub
+
+    ''' <summary>
+    ''' The dialog's Generate button closes it with OK, and the debug database is then built.
+    ''' </summary>
+    Private Sub MODFLOWOutputToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+        m_MODFLOWOut = New MODFLOWOutput(m_Prefs)
+        AddHandler m_MODFLOWOut.MsgOut, AddressOf OnMessage
+        If m_MODFLOWOut.ShowDialog() = DialogResult.OK Then m_MODFLOWOut.GenerateMODFLOWDebug()
     End Sub
 
     Private Sub AboutToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AboutToolStripMenuItem.Click
