@@ -106,7 +106,7 @@ namespace iwpm.optimization {
 
       // The child gets one argument, the chunk file, so its Main takes the single-process path and
       // nproc stays 0.
-      Process currProc = Process.Start("\"" + this.GetType().Assembly.Location + "\"",
+      Process currProc = Process.Start(this.GetType().Assembly.Location,
         "\"" + filename + "\"");
       currProc.EnableRaisingEvents = true;
       currProc.Exited += new EventHandler(currProc_Exited);

@@ -1,7 +1,7 @@
 using System;
 using Melvorix.Modsim.ModsimModel;
 using Melvorix.Modsim.ModsimIO;
-using ObroLio.ModelOptimization;
+using ASquared.ModelOptimization;
 using System.IO;
 using System.Diagnostics;
 

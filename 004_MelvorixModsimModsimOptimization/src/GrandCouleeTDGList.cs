@@ -1,4 +1,3 @@
-using Melvorix.Modsim.ModsimOptimization.GrandCouleeExtended;
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;

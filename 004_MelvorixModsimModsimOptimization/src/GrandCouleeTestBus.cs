@@ -1,7 +1,7 @@
 using System.IO;
 using Melvorix.Modsim.ModsimModel;
 using Melvorix.Modsim.ModsimIO;
-using ObroLio.ModelOptimization;
+using ASquared.ModelOptimization;
 using System.Diagnostics;
 
 namespace Melvorix.Modsim.ModsimOptimization
@@ -90,7 +90,7 @@ namespace Melvorix.Modsim.ModsimOptimization
             _model.hydro.IterativeTechnique = IterativeSolutionTechnique.LinearizationPlusLP;
             _model.hydro.SetHydroLinkCosts(_hydroWeight);
             var inputs = new TwoBusSystemInputs(_model, _left, _right, _leftPowDevsFile, _rightPowDevsFile, _hydroWeight, _maxPowerFlow);
-            _optiModel = new OptiModel(_model, ObjectiveFormulation.TwoBusGrid, inputs);
+            _optiModel = new OptiModel(_model, ObjectiveFormulation.TwoBusSystem, inputs);
             // This cast relies on the TwoBusGrid formulation producing a TwoBusSystem. Any other
             // type throws, and Solve catches it.
             _grid = (TwoBusSystem)_optiModel.objective;

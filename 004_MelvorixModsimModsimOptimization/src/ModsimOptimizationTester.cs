@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.IO;
 using System.Diagnostics;
-using Melvorix.Modsim.ModsimOptimization.GrandCouleeExtended;
 
 namespace Melvorix.Modsim.ModsimOptimization
 {
@@ -123,7 +122,7 @@ namespace Melvorix.Modsim.ModsimOptimization
             string file = _basename + "_" + _listCnt + _ext;
             _currlist.WriteToFile(file);
             
-            Process currProc = Process.Start("\"" + typeof(ModsimOptimizationTester).Assembly.Location + "\"", "\"" + file + "\"");
+            Process currProc = Process.Start(typeof(ModsimOptimizationTester).Assembly.Location, "\"" + file + "\"");
 
             // Needed for Exited to be raised; the parent does not wait, so it may finish before
             // its children do.

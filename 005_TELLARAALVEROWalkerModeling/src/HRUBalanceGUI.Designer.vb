@@ -27,6 +27,8 @@ Partial Class HRUBalanceGUI
         Me.TextBoxModflowFile = New System.Windows.Forms.TextBox()
         Me.TextBoxModflow_2File = New System.Windows.Forms.TextBox()
         Me.RadioButtonIWRAvg = New System.Windows.Forms.RadioButton()
+        Me.RadioButtonIWRYear = New System.Windows.Forms.RadioButton()
+        Me.TextBoxLog = New System.Windows.Forms.TextBox()
         Me.OK_Button = New System.Windows.Forms.Button()
         Me.Cancel_Button = New System.Windows.Forms.Button()
         Me.SuspendLayout()
@@ -68,10 +70,28 @@ Partial Class HRUBalanceGUI
         Me.RadioButtonIWRAvg.TabIndex = 4
         Me.RadioButtonIWRAvg.Text = "Average IWR"
         '
+        'RadioButtonIWRYear
+        '
+        Me.RadioButtonIWRYear.AutoSize = True
+        Me.RadioButtonIWRYear.Location = New System.Drawing.Point(130, 124)
+        Me.RadioButtonIWRYear.Name = "RadioButtonIWRYear"
+        Me.RadioButtonIWRYear.TabIndex = 7
+        Me.RadioButtonIWRYear.Text = "IWR of each year"
+        '
+        'TextBoxLog
+        '
+        Me.TextBoxLog.Location = New System.Drawing.Point(12, 152)
+        Me.TextBoxLog.Multiline = True
+        Me.TextBoxLog.Name = "TextBoxLog"
+        Me.TextBoxLog.ReadOnly = True
+        Me.TextBoxLog.ScrollBars = System.Windows.Forms.ScrollBars.Vertical
+        Me.TextBoxLog.Size = New System.Drawing.Size(400, 100)
+        Me.TextBoxLog.TabIndex = 8
+        '
         'OK_Button
         '
         Me.OK_Button.DialogResult = System.Windows.Forms.DialogResult.OK
-        Me.OK_Button.Location = New System.Drawing.Point(264, 160)
+        Me.OK_Button.Location = New System.Drawing.Point(264, 260)
         Me.OK_Button.Name = "OK_Button"
         Me.OK_Button.Size = New System.Drawing.Size(71, 23)
         Me.OK_Button.TabIndex = 5
@@ -80,7 +100,7 @@ Partial Class HRUBalanceGUI
         'Cancel_Button
         '
         Me.Cancel_Button.DialogResult = System.Windows.Forms.DialogResult.Cancel
-        Me.Cancel_Button.Location = New System.Drawing.Point(341, 160)
+        Me.Cancel_Button.Location = New System.Drawing.Point(341, 260)
         Me.Cancel_Button.Name = "Cancel_Button"
         Me.Cancel_Button.Size = New System.Drawing.Size(71, 23)
         Me.Cancel_Button.TabIndex = 6
@@ -92,9 +112,11 @@ Partial Class HRUBalanceGUI
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.CancelButton = Me.Cancel_Button
-        Me.ClientSize = New System.Drawing.Size(424, 195)
+        Me.ClientSize = New System.Drawing.Size(424, 295)
         Me.Controls.Add(Me.Cancel_Button)
         Me.Controls.Add(Me.OK_Button)
+        Me.Controls.Add(Me.TextBoxLog)
+        Me.Controls.Add(Me.RadioButtonIWRYear)
         Me.Controls.Add(Me.RadioButtonIWRAvg)
         Me.Controls.Add(Me.TextBoxModflow_2File)
         Me.Controls.Add(Me.TextBoxModflowFile)
@@ -116,6 +138,8 @@ Partial Class HRUBalanceGUI
     Friend WithEvents TextBoxModflowFile As System.Windows.Forms.TextBox
     Friend WithEvents TextBoxModflow_2File As System.Windows.Forms.TextBox
     Friend WithEvents RadioButtonIWRAvg As System.Windows.Forms.RadioButton
+    Friend WithEvents RadioButtonIWRYear As System.Windows.Forms.RadioButton
+    Friend WithEvents TextBoxLog As System.Windows.Forms.TextBox
     Friend WithEvents OK_Button As System.Windows.Forms.Button
     Friend WithEvents Cancel_Button As System.Windows.Forms.Button
 End Class

@@ -23,6 +23,7 @@ Partial Class MODFLOWGUI2
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.TextBoxMODSIMFile = New System.Windows.Forms.TextBox()
+        Me.TextBoxLog = New System.Windows.Forms.TextBox()
         Me.OK_Button = New System.Windows.Forms.Button()
         Me.Cancel_Button = New System.Windows.Forms.Button()
         Me.SuspendLayout()
@@ -34,10 +35,20 @@ Partial Class MODFLOWGUI2
         Me.TextBoxMODSIMFile.Size = New System.Drawing.Size(400, 20)
         Me.TextBoxMODSIMFile.TabIndex = 0
         '
+        'TextBoxLog
+        '
+        Me.TextBoxLog.Location = New System.Drawing.Point(12, 40)
+        Me.TextBoxLog.Multiline = True
+        Me.TextBoxLog.Name = "TextBoxLog"
+        Me.TextBoxLog.ReadOnly = True
+        Me.TextBoxLog.ScrollBars = System.Windows.Forms.ScrollBars.Vertical
+        Me.TextBoxLog.Size = New System.Drawing.Size(400, 120)
+        Me.TextBoxLog.TabIndex = 3
+        '
         'OK_Button
         '
         Me.OK_Button.DialogResult = System.Windows.Forms.DialogResult.OK
-        Me.OK_Button.Location = New System.Drawing.Point(264, 48)
+        Me.OK_Button.Location = New System.Drawing.Point(264, 168)
         Me.OK_Button.Name = "OK_Button"
         Me.OK_Button.Size = New System.Drawing.Size(71, 23)
         Me.OK_Button.TabIndex = 1
@@ -46,7 +57,7 @@ Partial Class MODFLOWGUI2
         'Cancel_Button
         '
         Me.Cancel_Button.DialogResult = System.Windows.Forms.DialogResult.Cancel
-        Me.Cancel_Button.Location = New System.Drawing.Point(341, 48)
+        Me.Cancel_Button.Location = New System.Drawing.Point(341, 168)
         Me.Cancel_Button.Name = "Cancel_Button"
         Me.Cancel_Button.Size = New System.Drawing.Size(71, 23)
         Me.Cancel_Button.TabIndex = 2
@@ -58,9 +69,10 @@ Partial Class MODFLOWGUI2
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.CancelButton = Me.Cancel_Button
-        Me.ClientSize = New System.Drawing.Size(424, 83)
+        Me.ClientSize = New System.Drawing.Size(424, 203)
         Me.Controls.Add(Me.Cancel_Button)
         Me.Controls.Add(Me.OK_Button)
+        Me.Controls.Add(Me.TextBoxLog)
         Me.Controls.Add(Me.TextBoxMODSIMFile)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
@@ -74,6 +86,7 @@ Partial Class MODFLOWGUI2
 
     End Sub
     Friend WithEvents TextBoxMODSIMFile As System.Windows.Forms.TextBox
+    Friend WithEvents TextBoxLog As System.Windows.Forms.TextBox
     Friend WithEvents OK_Button As System.Windows.Forms.Button
     Friend WithEvents Cancel_Button As System.Windows.Forms.Button
 End Class

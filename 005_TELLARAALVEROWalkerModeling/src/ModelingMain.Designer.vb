@@ -23,6 +23,8 @@ Partial Class ModelingMain
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.RadioButtonSimulation = New System.Windows.Forms.RadioButton()
+        Me.RadioButtonCalibration = New System.Windows.Forms.RadioButton()
+        Me.LabelCALNetwork = New System.Windows.Forms.Label()
         Me.TextBoxCALNetwork = New System.Windows.Forms.TextBox()
         Me.OK_Button = New System.Windows.Forms.Button()
         Me.Cancel_Button = New System.Windows.Forms.Button()
@@ -31,14 +33,31 @@ Partial Class ModelingMain
         'RadioButtonSimulation
         '
         Me.RadioButtonSimulation.AutoSize = True
+        Me.RadioButtonSimulation.Checked = True
         Me.RadioButtonSimulation.Location = New System.Drawing.Point(12, 12)
         Me.RadioButtonSimulation.Name = "RadioButtonSimulation"
         Me.RadioButtonSimulation.TabIndex = 0
-        Me.RadioButtonSimulation.Text = "Simulation run"
+        Me.RadioButtonSimulation.TabStop = True
+        Me.RadioButtonSimulation.Text = "Simulation run (SIM)"
+        '
+        'RadioButtonCalibration
+        '
+        Me.RadioButtonCalibration.AutoSize = True
+        Me.RadioButtonCalibration.Location = New System.Drawing.Point(200, 12)
+        Me.RadioButtonCalibration.Name = "RadioButtonCalibration"
+        Me.RadioButtonCalibration.TabIndex = 4
+        Me.RadioButtonCalibration.Text = "Calibration run (CAL)"
+        '
+        'LabelCALNetwork
+        '
+        Me.LabelCALNetwork.AutoSize = True
+        Me.LabelCALNetwork.Location = New System.Drawing.Point(12, 40)
+        Me.LabelCALNetwork.Name = "LabelCALNetwork"
+        Me.LabelCALNetwork.Text = "Calibration network (compared in the scenario analysis):"
         '
         'TextBoxCALNetwork
         '
-        Me.TextBoxCALNetwork.Location = New System.Drawing.Point(12, 40)
+        Me.TextBoxCALNetwork.Location = New System.Drawing.Point(12, 58)
         Me.TextBoxCALNetwork.Name = "TextBoxCALNetwork"
         Me.TextBoxCALNetwork.Size = New System.Drawing.Size(400, 20)
         Me.TextBoxCALNetwork.TabIndex = 1
@@ -46,7 +65,7 @@ Partial Class ModelingMain
         'OK_Button
         '
         Me.OK_Button.DialogResult = System.Windows.Forms.DialogResult.OK
-        Me.OK_Button.Location = New System.Drawing.Point(264, 76)
+        Me.OK_Button.Location = New System.Drawing.Point(264, 94)
         Me.OK_Button.Name = "OK_Button"
         Me.OK_Button.Size = New System.Drawing.Size(71, 23)
         Me.OK_Button.TabIndex = 2
@@ -55,7 +74,7 @@ Partial Class ModelingMain
         'Cancel_Button
         '
         Me.Cancel_Button.DialogResult = System.Windows.Forms.DialogResult.Cancel
-        Me.Cancel_Button.Location = New System.Drawing.Point(341, 76)
+        Me.Cancel_Button.Location = New System.Drawing.Point(341, 94)
         Me.Cancel_Button.Name = "Cancel_Button"
         Me.Cancel_Button.Size = New System.Drawing.Size(71, 23)
         Me.Cancel_Button.TabIndex = 3
@@ -67,10 +86,12 @@ Partial Class ModelingMain
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.CancelButton = Me.Cancel_Button
-        Me.ClientSize = New System.Drawing.Size(424, 111)
+        Me.ClientSize = New System.Drawing.Size(424, 129)
         Me.Controls.Add(Me.Cancel_Button)
         Me.Controls.Add(Me.OK_Button)
         Me.Controls.Add(Me.TextBoxCALNetwork)
+        Me.Controls.Add(Me.LabelCALNetwork)
+        Me.Controls.Add(Me.RadioButtonCalibration)
         Me.Controls.Add(Me.RadioButtonSimulation)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
@@ -84,6 +105,8 @@ Partial Class ModelingMain
 
     End Sub
     Friend WithEvents RadioButtonSimulation As System.Windows.Forms.RadioButton
+    Friend WithEvents RadioButtonCalibration As System.Windows.Forms.RadioButton
+    Friend WithEvents LabelCALNetwork As System.Windows.Forms.Label
     Friend WithEvents TextBoxCALNetwork As System.Windows.Forms.TextBox
     Friend WithEvents OK_Button As System.Windows.Forms.Button
     Friend WithEvents Cancel_Button As System.Windows.Forms.Button

@@ -29,7 +29,7 @@ Partial Class SplashScreenAbout
         '
         'LabelTitle
         '
-        Me.LabelTitle.Font = New System.Drawing.Font("Microsoft Sans Serif", 14.25!, System.Drawing.FontStyle.Bold)
+        Me.LabelTitle.Font = New System.Drawing.Font("Microsoft Sans Serif", 9.75!, System.Drawing.FontStyle.Bold)
         Me.LabelTitle.Location = New System.Drawing.Point(12, 20)
         Me.LabelTitle.Name = "LabelTitle"
         Me.LabelTitle.Size = New System.Drawing.Size(396, 30)

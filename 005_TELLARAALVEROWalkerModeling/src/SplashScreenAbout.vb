@@ -21,4 +21,18 @@ Public Class SplashScreenAbout
 
     End Sub
 
+    ''' <summary>
+    ''' The callers block the UI thread right after Show and Update. The window's first events
+    ''' are handled here, once it is mapped, so that it is drawn before that.
+    ''' </summary>
+    Protected Overrides Sub SetVisibleCore(ByVal value As Boolean)
+        MyBase.SetVisibleCore(value)
+        If value Then
+            For i As Integer = 1 To 10
+                Application.DoEvents()
+                System.Threading.Thread.Sleep(20)
+            Next
+        End If
+    End Sub
+
 End Class

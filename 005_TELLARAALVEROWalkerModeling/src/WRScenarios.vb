@@ -1,15 +1,12 @@
 ''' <summary>
-''' The water-rights scenarios dialog. Controller shows it before a run and reads WRCostOption.
-''' Loading and editing the scenario's water rights belong to issue 7.
+''' The water-rights scenarios dialog. It shows the water rights transferred in the active scenario
+''' (the rows of &lt;Scenario&gt;_WR_Transferred in ScenarioInfo.mdb, one WRID a row), saves the
+''' edits on OK, and holds the option of giving the transferred rights zero cost in the network.
 ''' </summary>
 Public Class WRScenarios
     Private m_Prefs As ALVEROPreferences
     Private m_Iteration As Boolean
-
-    ''' <summary>
-    ''' True when transferred water rights are given zero cost.
-    ''' </summary>
-    Public WRCostOption As Boolean
+    Private m_WRTable As DataTable
 
     Public Event onMessageOUT(ByVal msg As String)
 
@@ -23,8 +20,43 @@ Public Class WRScenarios
         m_Iteration = iteration
     End Sub
 
+    ''' <summary>
+    ''' True when transferred water rights are given zero cost (the dialog's check box).
+    ''' </summary>
+    Public ReadOnly Property WRCostOption() As Boolean
+        Get
+            Return WRCostOptionCheckBox.Checked
+        End Get
+    End Property
+
     Public Sub loadScenarioWRInfo()
-        Throw New NotImplementedException("WRScenarios.loadScenarioWRInfo is issue 7")
+        Dim tableName As String = m_Prefs.m_ScnName & "_WR_Transferred"
+        Dim m_db As New MyDBUtils(m_Prefs.m_ScnDB, False)
+        m_WRTable = m_db.GetTableFromDB("SELECT * FROM [" & tableName & "];", tableName)
+        DataGridViewWR.DataSource = m_WRTable
+        RaiseEvent onMessageOUT("     Water rights transferred in " & m_Prefs.m_ScnName & ": " & m_WRTable.Rows.Count)
+    End Sub
+
+    ''' <summary>
+    ''' Controller shows the form, hides it and then shows it modally. Mono leaves a form shown
+    ''' that way disabled, so it is enabled again when it becomes visible as a dialog.
+    ''' </summary>
+    Private Sub WRScenarios_VisibleChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.VisibleChanged
+        If Me.Visible AndAlso Me.Modal Then Me.Enabled = True
+    End Sub
+
+    ''' <summary>
+    ''' The table is written back whole: its rows are deleted and the edited rows inserted.
+    ''' </summary>
+    Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
+        If m_WRTable Is Nothing Then Exit Sub
+        DataGridViewWR.EndEdit()
+        Me.BindingContext(m_WRTable).EndCurrentEdit()
+        m_WRTable.AcceptChanges()
+        Dim m_db As New MyDBUtils(m_Prefs.m_ScnDB, False)
+        m_db.ExecuteQuery("DELETE FROM [" & m_WRTable.TableName & "];", False)
+        m_db.InsertValuesInDBTable(m_WRTable)
+        RaiseEvent onMessageOUT("     Saved " & m_WRTable.Rows.Count & " transferred water rights of " & m_Prefs.m_ScnName)
     End Sub
 
 End Class

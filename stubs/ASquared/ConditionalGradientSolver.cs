@@ -34,7 +34,7 @@ namespace ASquared.ModelOptimization
 
         public ConditionalGradientSolver(IConditionalGradientSolvableFunction function) { _function = function; }
 
-        public IConditionalGradientSolvableFunction Function { get { return _model != null ? _model.objective : _function; } }
+        private IConditionalGradientSolvableFunction Function { get { return _model != null ? _model.objective : _function; } }
         public double Tolerance { get { return _tolerance; } set { _tolerance = value; } }
         public int MaxIterations { get { return _maxIterations; } set { _maxIterations = value; } }
         /// <summary>Width of the step-size bracket at which the line search stops.</summary>
@@ -152,7 +152,7 @@ namespace ASquared.ModelOptimization
             return fxn.Subs(vars, x).ToDouble();
         }
 
-        /// <summary>Golden-section search of the step size in [0, 1]; the ends are kept when they do better.</summary>
+        /// <summary>Golden-section search of the step size in [0, 1]; an end is taken when it does as well (no step on a tie with 0).</summary>
         private double LineSearch(Symbol fxn, string[] vars, Matrix x, Matrix y)
         {
             Matrix d = y - x;
@@ -164,10 +164,9 @@ namespace ASquared.ModelOptimization
                 if (fc <= fe) { b = e; e = c; fe = fc; c = b - g * (b - a); fc = phi(c); }
                 else { a = c; c = e; fc = fe; e = a + g * (b - a); fe = phi(e); }
             }
-            double best = (a + b) / 2, fbest = phi(best);
-            if (phi(1) < fbest) { best = 1; fbest = phi(1); }
-            if (phi(0) < fbest) best = 0;
-            return best;
+            double best = (a + b) / 2, fbest = phi(best), f1 = phi(1);
+            if (f1 <= fbest) { best = 1; fbest = f1; }
+            return phi(0) <= fbest ? 0 : best;
         }
 
         private void Log(string line)

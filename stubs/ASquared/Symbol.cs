@@ -25,7 +25,8 @@ namespace ASquared.SymbolicMath
         public static implicit operator Symbol(string name) { return new Symbol(name); }
         public static explicit operator double(Symbol s) { return s.ToDouble(); }
 
-        public static Symbol operator +(Symbol a, Symbol b) { return Make(Op.Add, a, b); }
+        // A missing (null) term of a sum counts as absent: GetModsimObjectiveFunction may return null.
+        public static Symbol operator +(Symbol a, Symbol b) { return a == null ? b : b == null ? a : Make(Op.Add, a, b); }
         public static Symbol operator -(Symbol a, Symbol b) { return Make(Op.Sub, a, b); }
         public static Symbol operator *(Symbol a, Symbol b) { return Make(Op.Mul, a, b); }
         public static Symbol operator /(Symbol a, Symbol b) { return Make(Op.Div, a, b); }
