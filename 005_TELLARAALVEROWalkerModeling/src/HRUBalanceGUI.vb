@@ -33,6 +33,8 @@ Public Class HRUBalanceGUI
         RadioButtonIWRYear.Checked = Not RadioButtonIWRAvg.Checked
         GetRCHFileMason()
         GetRCHFileSmith()
+        ' Opened from its button the dialog stays open after OK to show the run's messages.
+        If Not iteration Then OK_Button.DialogResult = DialogResult.None
     End Sub
 
     Public Shared Function CreateAccessDatabase(ByVal DatabaseFullPath As String) As Boolean
@@ -230,7 +232,6 @@ Public Class HRUBalanceGUI
     Private Sub OK_Button_Click(ByVal sender As Object, ByVal e As EventArgs) Handles OK_Button.Click
         WB_ITERATIONREADY = True
         If m_Iteration Then Return
-        Me.DialogResult = DialogResult.None
         Try
             LoadMODSIMFile(TextBoxMODSIMFile.Text)
             If CheckBoxMODSIMReady.Checked Then WATERBALANCEITERATION(TextBoxMODSIMFile.Text)

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The MODFLOW dialog (Controller's MODFLOW button and the run). Each basin's model sits in its own
-''' folder of the MODFLOW workspace: Mason\tr9606.* and Smith\smithtr9606.*. The MODFLOW program
+''' folder of the MODFLOW workspace: mason\tr9606.* and smith\smithtr9606.*. The MODFLOW program
 ''' (MODFLOW.exe) is the one next to this application.
 ''' </summary>
 Public Class MODFLOWGUI2
@@ -30,16 +30,18 @@ Public Class MODFLOWGUI2
         m_Prefs = prefs
         m_Iteration = iteration
         TextBoxMODSIMFile.Text = m_Prefs.GetActiveMODSIMFile()
+        ' Opened from its button the dialog stays open after OK to show the run's messages.
+        If Not iteration Then OK_Button.DialogResult = DialogResult.None
     End Sub
 
     ''' <summary>
-    ''' The model of a basin without extension, e.g. MODFLOWWorkSpace\Smith\smithtr9606; the budget
+    ''' The model of a basin without extension, e.g. MODFLOWWorkSpace\smith\smithtr9606; the folder and
     ''' file names are the ones MODFLOWOutput reads.
     ''' </summary>
     Public Shared Function ModelFile(ByVal prefs As ALVEROPreferences, ByVal basin As String) As String
         Dim name As String = "tr9606"
         If basin.ToLower() = "smith" Then name = "smithtr9606"
-        Return prefs.MODFLOWWorkSpace & "\" & basin & "\" & name
+        Return prefs.MODFLOWWorkSpace & "\" & basin.ToLower() & "\" & name
     End Function
 
     ''' <summary>
@@ -107,12 +109,12 @@ Public Class MODFLOWGUI2
     Private Sub ReturnFlowsToNetwork(ByVal network As String, ByVal toRiver As Dictionary(Of String, Double()))
         Dim model As New Melvorix.Modsim.ModsimModel.Model()
         Melvorix.Modsim.ModsimIO.XYFileReader.Read(model, network)
-        For Each link As Melvorix.Modsim.ModsimModel.Link In model.Links_All
-            For Each node As String In toRiver.Keys
-                Dim af(toRiver(node).Length - 1) As Double
-                For ts As Integer = 0 To af.Length - 1
-                    af(ts) = toRiver(node)(ts) * model.timeStep.ToTimeSpan(model.StepDate(ts)).Days / M3PerAF
-                Next
+        For Each node As String In toRiver.Keys
+            Dim af(toRiver(node).Length - 1) As Double
+            For ts As Integer = 0 To af.Length - 1
+                af(ts) = toRiver(node)(ts) * model.timeStep.ToTimeSpan(model.StepDate(ts)).Days / M3PerAF
+            Next
+            For Each link As Melvorix.Modsim.ModsimModel.Link In model.Links_All
                 If link.name.StartsWith("ANN_Accretion") AndAlso link.to.name = node Then
                     SetSeries(model, link.from.m.inflow, Array.ConvertAll(af, Function(v) Math.Max(v, 0)))
                 ElseIf link.name.StartsWith("ANN_Deplet_From_") AndAlso link.from.name = node Then
@@ -187,7 +189,6 @@ Public Class MODFLOWGUI2
             RaiseEvent onMessageOUT("  **** ERROR *****   " & ex.Message)
         End Try
         Me.Cursor = Cursors.Default
-        Me.DialogResult = DialogResult.None
     End Sub
 
     Private Sub ShowMessage(ByVal msg As String) Handles Me.onMessageOUT

@@ -52,6 +52,10 @@ Public Class WRScenarios
         If m_WRTable Is Nothing Then Exit Sub
         DataGridViewWR.EndEdit()
         Me.BindingContext(m_WRTable).EndCurrentEdit()
+        ' A blank row left by the grid's new-row line is not saved.
+        For Each row As DataRow In m_WRTable.Select("WRID IS NULL")
+            row.Delete()
+        Next
         m_WRTable.AcceptChanges()
         Dim m_db As New MyDBUtils(m_Prefs.m_ScnDB, False)
         m_db.ExecuteQuery("DELETE FROM [" & m_WRTable.TableName & "];", False)

@@ -1,16 +1,22 @@
 // Stand-in for the Jet engine's SQL dialect, used by MyDBUtils: it rewrites Jet SQL into SQLite
 // SQL with a few token rules and registers Jet's functions on the connections. The rules:
-//   Table IN 'file'            the file is attached and the name qualified (the same file once)
+//   Table IN 'file'           the file is attached (once per connection) and the name qualified
 //   [f#csv] IN '' 'text;database=dir\'   the text driver: dir\f.csv is read into a temporary table
-//   CREATE PROC n AS q / DROP PROC n   the Jet text is kept in the table JetSavedQueries; a later
-//                              query that names n gets it as WITH n AS (q), its IN parts resolved then
-//   SELECT ... INTO t          creates t with the selected columns' declared types, then INSERT ... SELECT
+//   CREATE PROC n AS q        the Jet text q is kept in the table JetSavedQueries; a later query
+//                             naming n gets WITH n AS (q), q's own IN parts resolved at that time
+//   DROP PROC n               removes it (an error when there is none)
+//   SELECT ... INTO t         creates t with the selected columns' declared types, then INSERT ... SELECT
 //   TRANSFORM f(x) SELECT ... PIVOT p   one f(CASE WHEN p = value THEN x END) column per value of p
-//   #date#  -> 'yyyy-MM-dd HH:mm:ss'     &  -> ||      [name] and names that start with a digit -> "name"
-//   LIKE 'a_*?' -> LIKE 'a\_%_' ESCAPE '\'  (% _ stay wildcards in a pattern without * ?)   UPDATE t SET t.c -> SET c      a select item using an earlier item's
-//   alias gets that item's expression      IsNull( and Left( -> JetIsNull( and JetLeft( (SQLite keywords)
-// Functions: Year, Month, Day, JetLeft, InStr (text compare), Format (dates), JetIsNull; IIf, Abs
-// and Round are SQLite's own.
+//   #date#                    'yyyy-MM-dd HH:mm:ss', the text Mono.Data.Sqlite stores a DateTime as
+//   a & b                     a || b
+//   [name], 0100_name         "name", "0100_name"
+//   LIKE 'a_*?'               LIKE 'a\_%_' ESCAPE '\' (Jet's wildcards; % and _ stay wildcards in a
+//                             pattern without * or ?)
+//   UPDATE t SET t.c = ...    UPDATE t SET c = ...
+//   x AS A, [A]*2 AS B        x AS A, (x)*2 AS B (SQLite's select items cannot use each other's alias)
+//   IsNull( Left(             JetIsNull( JetLeft( (ISNULL and LEFT are SQLite keywords)
+// Functions: Year, Month, Day, JetLeft, InStr (text compare), Format (VB date codes), JetIsNull; IIf,
+// Abs and Round are SQLite's own.
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -37,7 +43,8 @@ namespace Melvorix.GEODSS.ANNGeoInputs
                 SqliteFunction.RegisterFunction(f);
         }
 
-        /// <summary>Jet paths are Windows paths; backslashes become slashes where they are not separators.</summary>
+        /// <summary>Jet paths are Windows paths; on Unix their backslashes become slashes (SQLite opens
+        /// files itself, past MONO_IOMAP).</summary>
         internal static string NativePath(string path) => Path.DirectorySeparatorChar == '/' ? path.Replace('\\', '/') : path;
 
         internal static SqliteConnection Open(string file, bool readOnly)
@@ -347,10 +354,16 @@ namespace Melvorix.GEODSS.ANNGeoInputs
 
         internal static DateTime ToDate(object v) => v is DateTime d ? d : DateTime.Parse(Convert.ToString(v, Inv), Inv);
 
-        /// <summary>A Jet function: Null in, Null out.</summary>
+        /// <summary>A Jet function: Null in, Null out. A failure is returned (as an Exception) for
+        /// SQLite to raise as the query's error; thrown, it would cross the native frames.</summary>
         private abstract class JetFunction : SqliteFunction
         {
-            public override object Invoke(object[] args) => args.Any(a => a == null || a is DBNull) ? DBNull.Value : Calc(args);
+            public override object Invoke(object[] args)
+            {
+                try { return args.Any(a => a == null || a is DBNull) ? DBNull.Value : Calc(args); }
+                catch (Exception ex) { return ex; }
+            }
+
             protected abstract object Calc(object[] a);
         }
 

@@ -27,7 +27,7 @@ CREATE TABLE ScenariosINFO (
     Scenario TEXT,
     RunDate DATETIME,
     RunType TEXT,
-    RunIndex INTEGER,
+    RunIndex INTEGER DEFAULT 0,
     currentFile TEXT,
     previousFile TEXT,
     User TEXT,
@@ -51,6 +51,8 @@ CREATE TABLE ScenariosINFO (
 CREATE TABLE Baseline_WR_Transferred (WRID TEXT PRIMARY KEY);
 CREATE TABLE Baseline_SubPolys2Disable (SubPolyID TEXT PRIMARY KEY);
 
--- The file settings stay empty until they are set in Preferences.
-INSERT INTO GeneralINFO (ActiveScenario, UseRunID) VALUES ('Baseline', 1);
+-- The databases beside this one (their layouts: GeoMODSIM.sql, ObservedData.sql, ScenarioAnalysis.sql);
+-- the other file settings stay empty until they are set in Preferences.
+INSERT INTO GeneralINFO (ActiveScenario, UseRunID, [GeoMODSIM DB FIle], [ObservedData DB File], [Scenario Analysis DB])
+    VALUES ('Baseline', 1, '.\ALVERO\GeoMODSIM.mdb', '.\ALVERO\ObservedData.mdb', '.\ALVERO\ScenarioAnalysis.mdb');
 INSERT INTO Scenarios (ScenarioName) VALUES ('Baseline');
