@@ -72,16 +72,6 @@ internal class Module
 }
 
 /// <summary>
-/// The C runtime's FILE record that the functions above pass by pointer.
+/// The C runtime's FILE record, only ever passed by pointer to the functions above.
 /// </summary>
-internal unsafe struct _iobuf
-{
-    public sbyte* _ptr;
-    public int _cnt;
-    public sbyte* _base;
-    public int _flag;
-    public int _file;
-    public int _charbuf;
-    public int _bufsiz;
-    public sbyte* _tmpfname;
-}
+internal struct _iobuf { }
