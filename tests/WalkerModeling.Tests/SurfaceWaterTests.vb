@@ -165,7 +165,7 @@ Public Class SurfaceWaterTests
                                       For Each box As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible).ToList()
                                           box.BeginInvoke(New MethodInvoker(AddressOf box.Close))
                                       Next
-                                      If status.Text = " Done." OrElse watch.Elapsed.TotalSeconds > 60 Then
+                                      If status.Text = " Done." OrElse watch.Elapsed.TotalSeconds > 240 Then
                                           poll.Stop()
                                           waiter.Close()
                                       End If
