@@ -52,8 +52,7 @@ Public Class HRUBalanceGUI
     Public Sub LoadFastReturns(ByVal MODSIMFile As String)
         Dim geoDB As New MyDBUtils(m_Prefs.GetGeneralInfoRow("GeoMODSIM DB FIle"), False)
         Dim returns As DataTable = geoDB.GetTableFromDB("SELECT * FROM MF_MS_FastReturnsTS_" & m_ScnName, "FastReturns")
-        Dim model As New Melvorix.Modsim.ModsimModel.Model()
-        Melvorix.Modsim.ModsimIO.XYFileReader.Read(model, MODSIMFile)
+        Dim model As Model = ModelingMain.ReadNetwork(MODSIMFile)
         Dim stepOf As New Dictionary(Of Date, Integer)
         For ts As Integer = 0 To model.NumberOfTimeSteps - 1
             stepOf(model.StepDate(ts)) = ts
@@ -68,7 +67,7 @@ Public Class HRUBalanceGUI
             Next
             MODFLOWGUI2.SetSeries(model, node.m.inflow, runoff)
         Next
-        Melvorix.Modsim.ModsimIO.XYFileWriter.Write(model, MODSIMFile, Melvorix.Modsim.ModsimIO.XYFileWriter.CompressionLevelTypes.Save_Everything, Melvorix.Modsim.ModsimIO.OutputVersionType.Latest)
+        ModelingMain.WriteNetwork(model, MODSIMFile)
     End Sub
 
     Public Sub LoadMODSIMFile(ByVal MODSIMFile As String)

@@ -107,8 +107,7 @@ Public Class MODFLOWGUI2
     ''' depletion link's end node.
     ''' </summary>
     Private Sub ReturnFlowsToNetwork(ByVal network As String, ByVal toRiver As Dictionary(Of String, Double()))
-        Dim model As New Melvorix.Modsim.ModsimModel.Model()
-        Melvorix.Modsim.ModsimIO.XYFileReader.Read(model, network)
+        Dim model As Model = ModelingMain.ReadNetwork(network)
         For Each node As String In toRiver.Keys
             Dim af(toRiver(node).Length - 1) As Double
             For ts As Integer = 0 To af.Length - 1
@@ -122,7 +121,7 @@ Public Class MODFLOWGUI2
                 End If
             Next
         Next
-        Melvorix.Modsim.ModsimIO.XYFileWriter.Write(model, network, Melvorix.Modsim.ModsimIO.XYFileWriter.CompressionLevelTypes.Save_Everything, Melvorix.Modsim.ModsimIO.OutputVersionType.Latest)
+        ModelingMain.WriteNetwork(model, network)
     End Sub
 
     ''' <summary>

@@ -141,13 +141,13 @@ Public Class ModelingMain
         Return New MyDBUtils(m_Prefs.GetGeneralInfoRow("GeoMODSIM DB FIle"), False)
     End Function
 
-    Private Shared Function ReadNetwork(ByVal MODSIMFile As String) As Model
+    Friend Shared Function ReadNetwork(ByVal MODSIMFile As String) As Model
         Dim model As New Model()
         XYFileReader.Read(model, MODSIMFile)
         Return model
     End Function
 
-    Private Shared Sub WriteNetwork(ByVal model As Model, ByVal MODSIMFile As String)
+    Friend Shared Sub WriteNetwork(ByVal model As Model, ByVal MODSIMFile As String)
         XYFileWriter.Write(model, MODSIMFile, XYFileWriter.CompressionLevelTypes.Save_Everything, OutputVersionType.Latest)
     End Sub
 
