@@ -444,6 +444,7 @@ namespace iwpm.optimization
             try
             {
                 _sw = new System.IO.StreamWriter(outputfile);
+                _sw.AutoFlush = true;
                 _failed = false;
             }
             catch

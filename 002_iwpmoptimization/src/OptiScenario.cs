@@ -82,7 +82,7 @@ namespace iwpm.optimization
             return HydroScenario.Headers + "\n" + String.Join("\n", Array.ConvertAll<HydroScenario, string>(this.ToArray(), delegate(HydroScenario scen) { return scen.ToString(); }));
         }
 
-        public void SolveAll() { SolveAll(true); }
+        public void SolveAll() { SolveAll(false); }
         public void SolveAll(bool writeLogs)
         {
             foreach (HydroScenario scenario in this)

@@ -89,12 +89,9 @@ namespace iwpm.optimization.Tests
             double plain = Data.TargetMiss(Data.PlainRun(Data.Xy, dir + "plain.xy"));
             Assert.True(Data.TargetMiss(dir + "gcl_BaseOUTPUT.mdb") < plain / 2);
             Assert.Equal(33000.0, Data.Query(dir + "gcl_DryOUTPUT.mdb", "SELECT EnergyTarget FROM HydroTargetOutput WHERE HTNumber = 2")[0]);
-            string[] log = File.ReadAllLines(dir + "gcl_Base_log.csv");
-            Assert.StartsWith("Date,Optimum,TotalOptimum,Time_Sec,CHJ_Target_Simulated,GCL_GenTarget_Simulated,", log[0]);
-            Assert.Equal(3, log.Length);
-            Assert.Equal(4 + 4 + 4, log[1].Split(',').Length);
-            Assert.Contains(",0,", File.ReadLines(dir + "gcl_Base_debug.csv").First());
-            Assert.StartsWith("Step,Iteration", File.ReadLines(dir + "gcl_Base_debuglog_CGM.txt").First());
+            // The copies and their output databases; SolveAll() writes no logs.
+            Assert.Equal(new[] { "gcl_Base.xy", "gcl_BaseOUTPUT.mdb", "gcl_Dry.xy", "gcl_DryOUTPUT.mdb", "plainOUTPUT.mdb", "runs.hscen" },
+                Directory.GetFiles(dir).Select(Path.GetFileName).OrderBy(n => n, StringComparer.Ordinal));
         }
 
         [Fact]
@@ -113,6 +110,7 @@ namespace iwpm.optimization.Tests
             string[] log = File.ReadAllLines(dir + "narrow_log.csv");
             Assert.Equal(3, log.Length);
             Assert.Contains("GCL_Spill=q_", log[1]);
+            Assert.EndsWith("^2\n", File.ReadAllText(dir + "narrow_debug.csv").Replace("\r", ""));
             double wide = Data.Flow(dir + "wideOUTPUT.mdb", "GCL_Spill", 1), narrow = Data.Flow(dir + "narrowOUTPUT.mdb", "GCL_Spill", 1);
             Assert.True(narrow < wide / 2, narrow + " vs " + wide);
             string scenarioLog = Path.GetDirectoryName(typeof(Tester).Assembly.Location) + "/Scenario_Log_" + System.Diagnostics.Process.GetCurrentProcess().Id + ".csv";
