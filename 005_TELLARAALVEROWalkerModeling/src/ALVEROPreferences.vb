@@ -340,7 +340,7 @@ Public Class ALVEROPreferences
         scenariosList = New Collection
 
         For Each row As DataRow In Table.Rows
-            scenariosList.Add(row("ScenarioName"))
+            scenariosList.Add(row("ScenarioName"), row("ScenarioName"))
         Next
 
         Table = DBUtils.GetTableFromDB("SELECT * FROM Scenarios WHERE ([ScenarioName] = " & "'" & QuoteSql(m_ScnName) & "'" & ");", "ScenarioInfo", False)

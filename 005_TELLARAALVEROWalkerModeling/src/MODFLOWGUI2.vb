@@ -126,7 +126,9 @@ Public Class MODFLOWGUI2
 
     ''' <summary>
     ''' Flow_MF of the return-flow links is the groundwater side's flow of that link and NetFlux_MF the
-    ''' node's net flow to the river (accretion less depletion); LinksOutput is written back whole.
+    ''' node's net flow to the river (accretion less depletion). A river link named 34… (the reaches
+    ''' the scenario analysis compares) gets as NetFlux_MF the net flow of its downstream node's river
+    ''' cells. LinksOutput is written back whole.
     ''' </summary>
     Private Sub ReturnFlowsToOutput(ByVal outputDB As String, ByVal toRiver As Dictionary(Of String, Double()))
         Dim db As New MyDBUtils(outputDB, False)
@@ -140,7 +142,8 @@ Public Class MODFLOWGUI2
             Dim nodeNo As Object = Nothing
             If name.StartsWith("ANN_Accretion") Then sign = 1 : nodeNo = link("ToNode")
             If name.StartsWith("ANN_Deplet_From_") Then sign = -1 : nodeNo = link("FromNode")
-            If sign = 0 Then Continue For
+            If name.StartsWith("34") Then nodeNo = link("ToNode")
+            If nodeNo Is Nothing Then Continue For
             Dim found() As DataRow = nodes.Select("NNumber = " & CStr(nodeNo))
             If found.Length = 0 OrElse Not toRiver.ContainsKey(CStr(found(0)("NName"))) Then Continue For
             Dim rates() As Double = toRiver(CStr(found(0)("NName")))
@@ -148,7 +151,7 @@ Public Class MODFLOWGUI2
                 Dim ts As Integer = CInt(flow("TSIndex"))
                 If ts >= rates.Length Then Continue For
                 Dim af As Double = rates(ts) * CDate(steps.Select("TSIndex = " & ts)(0)("EndDate")).Day / M3PerAF
-                flow("Flow_MF") = Math.Max(sign * af, 0)
+                If sign <> 0 Then flow("Flow_MF") = Math.Max(sign * af, 0)
                 flow("NetFlux_MF") = af
             Next
         Next

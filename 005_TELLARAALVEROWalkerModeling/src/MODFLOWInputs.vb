@@ -515,7 +515,7 @@ Public Class MODFLOWInputs
                 'write out stream segment info
                 objStreamWriter.WriteLine(SegNum(j).ToString() + " " + ICalc(j).ToString() + " " + OutSeg(j).ToString() + " " + UpSeg(j).ToString() + " " + QDs_1(dkey, j).ToString() + " " + Runoff.ToString() + " " + ETSW.ToString() + " " + PPTSW.ToString() + " " + RoughCh.ToString())
                 objStreamWriter.WriteLine(HCond1(j).ToString() + " " + Thick1(j).ToString() + " " + ElevUp(j).ToString() + " " + Width1(j).ToString())
-                objStreamWriter.WriteLine(HCond2(j).ToString() + " " + Thick1(j).ToString() + " " + ElevDn(j).ToString() + " " + Width2(j).ToString())
+                objStreamWriter.WriteLine(HCond2(j).ToString() + " " + Thick2(j).ToString() + " " + ElevDn(j).ToString() + " " + Width2(j).ToString())
             Next
         Next
 
@@ -529,7 +529,7 @@ Public Class MODFLOWInputs
                 objStreamWriter.WriteLine(SegNum(j).ToString() + " " + ICalc(j).ToString() + " " + OutSeg(j).ToString() + " " + UpSeg(j).ToString() + " " + DiBasin(j).ToString() + " " + QDs_1(dkey, j).ToString() + " " + Runoff.ToString() + " " + ETSW.ToString() + " " + PPTSW.ToString() + " " + RoughCh.ToString())
                 BasinIndex = DiBasin(j)
                 objStreamWriter.WriteLine(HCond1(j).ToString() + " " + Thick1(j).ToString() + " " + ElevUp(j).ToString())
-                objStreamWriter.WriteLine(HCond2(j).ToString() + " " + Thick1(j).ToString() + " " + ElevDn(j).ToString())
+                objStreamWriter.WriteLine(HCond2(j).ToString() + " " + Thick2(j).ToString() + " " + ElevDn(j).ToString())
                 For i = 1 To BasinIndex
                     objStreamWriter.Write(ReadArrQArr(j, i).ToString() + " ")
                 Next i

@@ -26,6 +26,8 @@ Partial Class ModelingMain
         Me.RadioButtonCalibration = New System.Windows.Forms.RadioButton()
         Me.LabelCALNetwork = New System.Windows.Forms.Label()
         Me.TextBoxCALNetwork = New System.Windows.Forms.TextBox()
+        Me.TextBoxMODSIMFile = New System.Windows.Forms.TextBox()
+        Me.TextBoxLog = New System.Windows.Forms.TextBox()
         Me.OK_Button = New System.Windows.Forms.Button()
         Me.Cancel_Button = New System.Windows.Forms.Button()
         Me.SuspendLayout()
@@ -62,10 +64,27 @@ Partial Class ModelingMain
         Me.TextBoxCALNetwork.Size = New System.Drawing.Size(400, 20)
         Me.TextBoxCALNetwork.TabIndex = 1
         '
+        'TextBoxMODSIMFile
+        '
+        Me.TextBoxMODSIMFile.Location = New System.Drawing.Point(12, 86)
+        Me.TextBoxMODSIMFile.Name = "TextBoxMODSIMFile"
+        Me.TextBoxMODSIMFile.Size = New System.Drawing.Size(400, 20)
+        Me.TextBoxMODSIMFile.TabIndex = 5
+        '
+        'TextBoxLog
+        '
+        Me.TextBoxLog.Location = New System.Drawing.Point(12, 114)
+        Me.TextBoxLog.Multiline = True
+        Me.TextBoxLog.Name = "TextBoxLog"
+        Me.TextBoxLog.ReadOnly = True
+        Me.TextBoxLog.ScrollBars = System.Windows.Forms.ScrollBars.Vertical
+        Me.TextBoxLog.Size = New System.Drawing.Size(400, 120)
+        Me.TextBoxLog.TabIndex = 6
+        '
         'OK_Button
         '
         Me.OK_Button.DialogResult = System.Windows.Forms.DialogResult.OK
-        Me.OK_Button.Location = New System.Drawing.Point(264, 94)
+        Me.OK_Button.Location = New System.Drawing.Point(264, 242)
         Me.OK_Button.Name = "OK_Button"
         Me.OK_Button.Size = New System.Drawing.Size(71, 23)
         Me.OK_Button.TabIndex = 2
@@ -74,7 +93,7 @@ Partial Class ModelingMain
         'Cancel_Button
         '
         Me.Cancel_Button.DialogResult = System.Windows.Forms.DialogResult.Cancel
-        Me.Cancel_Button.Location = New System.Drawing.Point(341, 94)
+        Me.Cancel_Button.Location = New System.Drawing.Point(341, 242)
         Me.Cancel_Button.Name = "Cancel_Button"
         Me.Cancel_Button.Size = New System.Drawing.Size(71, 23)
         Me.Cancel_Button.TabIndex = 3
@@ -86,9 +105,11 @@ Partial Class ModelingMain
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.CancelButton = Me.Cancel_Button
-        Me.ClientSize = New System.Drawing.Size(424, 129)
+        Me.ClientSize = New System.Drawing.Size(424, 277)
         Me.Controls.Add(Me.Cancel_Button)
         Me.Controls.Add(Me.OK_Button)
+        Me.Controls.Add(Me.TextBoxLog)
+        Me.Controls.Add(Me.TextBoxMODSIMFile)
         Me.Controls.Add(Me.TextBoxCALNetwork)
         Me.Controls.Add(Me.LabelCALNetwork)
         Me.Controls.Add(Me.RadioButtonCalibration)
@@ -108,6 +129,8 @@ Partial Class ModelingMain
     Friend WithEvents RadioButtonCalibration As System.Windows.Forms.RadioButton
     Friend WithEvents LabelCALNetwork As System.Windows.Forms.Label
     Friend WithEvents TextBoxCALNetwork As System.Windows.Forms.TextBox
+    Friend WithEvents TextBoxMODSIMFile As System.Windows.Forms.TextBox
+    Friend WithEvents TextBoxLog As System.Windows.Forms.TextBox
     Friend WithEvents OK_Button As System.Windows.Forms.Button
     Friend WithEvents Cancel_Button As System.Windows.Forms.Button
 End Class

@@ -1,7 +1,8 @@
 ''' <summary>
 ''' The MODSIM dialog: the run type (SIM or CAL) and the calibration network that the scenario
 ''' analysis compares with. For a run, Controller calls its network preparation steps and the
-''' MODSIM run on the active network file. Each step reads that file, changes it and writes it
+''' MODSIM run on the active network file; opened from the MODSIM button, OK runs them on the
+''' network in its box. Each step reads that file, changes it and writes it
 ''' back. The data comes from ScenarioInfo.mdb and the GeoMODSIM database named in GeneralINFO
 ''' (its layout: Schema/GeoMODSIM.sql).
 ''' </summary>
@@ -20,6 +21,9 @@ Public Class ModelingMain
         m_Prefs = prefs
         m_Iteration = iteration
         TextBoxCALNetwork.Text = m_Prefs.GetLastCALNetwork()
+        TextBoxMODSIMFile.Text = m_Prefs.GetActiveMODSIMFile()
+        ' Opened from its button the dialog stays open after OK to show the run's messages.
+        If Not iteration Then OK_Button.DialogResult = DialogResult.None
     End Sub
 
     ''' <summary>
@@ -135,6 +139,35 @@ Public Class ModelingMain
 
     Private Sub ModelMessage(ByVal msg As String)
         RaiseEvent onMessageOUT(msg)
+    End Sub
+
+    ''' <summary>
+    ''' In a run OK only closes the dialog. Opened from the MODSIM button it prepares the network in
+    ''' the box and runs MODSIM on it.
+    ''' </summary>
+    Private Sub OK_Button_Click(ByVal sender As Object, ByVal e As EventArgs) Handles OK_Button.Click
+        If m_Iteration Then Return
+        Dim network As String = TextBoxMODSIMFile.Text
+        If Not IO.File.Exists(network) Then
+            RaiseEvent onMessageOUT("  **** ERROR *****   No MODSIM network " & network)
+            Return
+        End If
+        Me.Cursor = Cursors.WaitCursor
+        Try
+            CreateSubHRUs(network)
+            LoadMODSIMTimeSeries(network)
+            MODSIMProcessFlood(network)
+            MODSIMProcessWRights(network, False)
+            MODSIMITERATION(network)
+        Catch ex As Exception
+            RaiseEvent onMessageOUT("  **** ERROR *****   " & ex.Message)
+        End Try
+        Me.Cursor = Cursors.Default
+    End Sub
+
+    Private Sub ShowMessage(ByVal msg As String) Handles Me.onMessageOUT
+        If Not TextBoxLog.IsHandleCreated OrElse TextBoxLog.InvokeRequired Then Return
+        TextBoxLog.AppendText(msg & vbCrLf)
     End Sub
 
     Private Function GeoMODSIMDB() As MyDBUtils

@@ -29,11 +29,21 @@ Public Class WRScenarios
         End Get
     End Property
 
+    ''' <summary>
+    ''' The grid is filled from the table, not bound to it: Mono's DataGridView throws when a row is
+    ''' added on the new-row line of a bound grid. OK reads the grid back into the table.
+    ''' </summary>
     Public Sub loadScenarioWRInfo()
         Dim tableName As String = m_Prefs.m_ScnName & "_WR_Transferred"
         Dim m_db As New MyDBUtils(m_Prefs.m_ScnDB, False)
         m_WRTable = m_db.GetTableFromDB("SELECT * FROM [" & tableName & "];", tableName)
-        DataGridViewWR.DataSource = m_WRTable
+        DataGridViewWR.Columns.Clear()
+        For Each column As DataColumn In m_WRTable.Columns
+            DataGridViewWR.Columns.Add(column.ColumnName, column.ColumnName)
+        Next
+        For Each row As DataRow In m_WRTable.Rows
+            DataGridViewWR.Rows.Add(row.ItemArray)
+        Next
         RaiseEvent onMessageOUT("     Water rights transferred in " & m_Prefs.m_ScnName & ": " & m_WRTable.Rows.Count)
     End Sub
 
@@ -51,7 +61,14 @@ Public Class WRScenarios
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
         If m_WRTable Is Nothing Then Exit Sub
         DataGridViewWR.EndEdit()
-        Me.BindingContext(m_WRTable).EndCurrentEdit()
+        m_WRTable.Rows.Clear()
+        For Each gridRow As DataGridViewRow In DataGridViewWR.Rows
+            Dim values(m_WRTable.Columns.Count - 1) As Object
+            For Each cell As DataGridViewCell In gridRow.Cells
+                values(cell.ColumnIndex) = cell.Value
+            Next
+            m_WRTable.Rows.Add(values)
+        Next
         ' A blank row left by the grid's new-row line is not saved.
         For Each row As DataRow In m_WRTable.Select("WRID IS NULL")
             row.Delete()

@@ -251,7 +251,10 @@ namespace Melvorix.GEODSS.ANNGeoInputs
                 else if (char.IsLetterOrDigit(c) || c == '_')
                 {
                     while (j < sql.Length && (char.IsLetterOrDigit(sql[j]) || sql[j] == '_' ||
-                           (sql[j] == '.' && char.IsDigit(c) && j + 1 < sql.Length && char.IsDigit(sql[j + 1])))) j++;
+                           (sql[j] == '.' && char.IsDigit(c) && j + 1 < sql.Length && char.IsDigit(sql[j + 1])) ||
+                           // the sign of a number's exponent: 1E+08, 1.5e-05
+                           ((sql[j] == '+' || sql[j] == '-') && j + 1 < sql.Length && char.IsDigit(sql[j + 1]) &&
+                            Regex.IsMatch(sql.Substring(i, j - i), @"^\d+(\.\d+)?[Ee]$")))) j++;
                     tok.Kind = 'w';
                     tok.Text = sql.Substring(i, j - i);
                 }
@@ -272,7 +275,8 @@ namespace Melvorix.GEODSS.ANNGeoInputs
             {
                 case 's': return "'" + x.Text.Replace("'", "''") + "'";
                 case 'q': return Quote(x.Text);
-                case 'w': return char.IsDigit(x.Text[0]) && x.Text.Any(ch => char.IsLetter(ch) || ch == '_') ? Quote(x.Text) : x.Text;
+                case 'w': return char.IsDigit(x.Text[0]) && x.Text.Any(ch => char.IsLetter(ch) || ch == '_') &&
+                                 !double.TryParse(x.Text, NumberStyles.Float, Inv, out _) ? Quote(x.Text) : x.Text;
                 default: return x.Text;
             }
         }

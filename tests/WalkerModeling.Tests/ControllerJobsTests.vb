@@ -109,6 +109,22 @@ Public Class ControllerJobsTests
         Assert.Equal("Dry", Scalar("SELECT ActiveScenario FROM GeneralINFO"))
         Assert.Equal("Dry", Find(Of ComboBox)(ctl, "ComboBoxScenarioName").Text)
         Assert.Equal("rch", File.ReadAllText(ws & "/MODFLOW/Dry/base.rch"))
+
+        ' The same name again gets the code's "already exist" message, not a second insert; then the
+        ' MODFLOW folder copy asks before overwriting.
+        Dim told As Boolean = False
+        WhenShown(Of NewScenarioDlg)(Sub(d)
+                                         d.TextBoxNewScenario.Text = "Dry"
+                                         d.AcceptButton.PerformClick()
+                                         WhenShown(Of Form)(Sub(box)
+                                                                told = True
+                                                                box.Close()
+                                                                WhenShown(Of Form)(Sub(overwrite) overwrite.Close())
+                                                            End Sub)
+                                     End Sub)
+        Find(Of Button)(ctl, "ButtonNewScn").PerformClick()
+        Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM Scenarios WHERE ScenarioName = @p0", "Dry"))
+        Assert.True(told)
     End Sub
 
     <Fact>

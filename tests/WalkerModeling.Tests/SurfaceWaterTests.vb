@@ -71,12 +71,18 @@ Public Class SurfaceWaterTests
 
     <Fact>
     Public Sub WaterRightsDialogShowsAndSavesTheScenariosTransfers()
+        Sql("ScenarioInfo", "INSERT INTO Baseline_WR_Transferred VALUES ('WR_S');")
         Dim prefs As New ALVEROPreferences(False)
         Dim dlg As New WRScenarios(prefs, True)
-        Dim shown As DataTable = Nothing
+        Dim shown As String() = Nothing
         WhenShown(Of WRScenarios)(Sub(d)
-                                      shown = DirectCast(Find(Of DataGridView)(d, "DataGridViewWR").DataSource, DataTable).Copy()
-                                      DirectCast(Find(Of DataGridView)(d, "DataGridViewWR").DataSource, DataTable).Rows.Add("WR_B")
+                                      Dim grid = Find(Of DataGridView)(d, "DataGridViewWR")
+                                      shown = grid.Rows.Cast(Of DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells("WRID").Value)).ToArray()
+                                      ' WR_B typed on the grid's new-row line, as a user does.
+                                      grid.CurrentCell = grid.Rows(grid.NewRowIndex).Cells("WRID")
+                                      grid.BeginEdit(True)
+                                      grid.EditingControl.Text = "WR_B"
+                                      grid.EndEdit()
                                       Find(Of CheckBox)(d, "WRCostOptionCheckBox").Checked = True
                                       Find(Of Button)(d, "OK_Button").PerformClick()
                                   End Sub)
@@ -86,44 +92,43 @@ Public Class SurfaceWaterTests
         dlg.Visible = False
         Assert.Equal(DialogResult.OK, dlg.ShowDialog())
 
-        Assert.Equal({"WR_A"}, shown.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("WRID"))))
-        Assert.Equal({"WR_A", "WR_B"}, Texts("ScenarioInfo", "SELECT WRID FROM Baseline_WR_Transferred ORDER BY WRID"))
+        Assert.Equal({"WR_A", "WR_S"}, shown)
+        Assert.Equal({"WR_A", "WR_B", "WR_S"}, Texts("ScenarioInfo", "SELECT WRID FROM Baseline_WR_Transferred ORDER BY WRID"))
         Assert.True(dlg.WRCostOption)
     End Sub
 
     ''' <summary>
-    ''' Each step on the run's network, then the run: the sub-HRU gets nothing, October's inflow is
-    ''' 100 (+ 10 accretion + 3 gains, 17 left after 4 + 2 + 40 + 50), F:A carries up to its capacity
-    ''' of 5, and the transferred right WR_A at zero cost is served after B in November's shortage
-    ''' (67 left: B 40, A 27; without the transfer A would take 45 + 5 first).
+    ''' The MODSIM button's dialog: OK on a missing network reports it; on the network in its box it
+    ''' runs each step, then MODSIM: the sub-HRU gets nothing, October's inflow is 100 (+ 10 accretion
+    ''' + 3 gains, 17 left after 4 + 2 + 40 + 50), F:A carries up to its capacity of 5, and in
+    ''' November's shortage (67 left) the senior right WR_A, at its priority cost, takes 45 before B's
+    ''' 22 and the flood link none.
     ''' </summary>
     <Fact>
-    Public Sub ModsimDialogPreparesTheRunNetworkAndRunsIt()
+    Public Sub ModsimDialogPreparesTheNetworkInItsBoxAndRunsIt()
         Sql("ScenarioInfo", "INSERT INTO ScenariosINFO (Scenario, RunType, currentFile) VALUES ('Baseline', 'CAL', '.\MODSIM\Baseline\Net_Baseline1_CALOUTPUT.mdb');")
         Dim prefs As New ALVEROPreferences(False)
-        prefs.PrepareScenarioRun()
-        prefs.SetScenarioRunInfoRow("RunType", "SIM")
         Dim net As String = prefs.GetActiveMODSIMFile()
-        Assert.Equal(ws & "\MODSIM\Baseline\Net_Baseline" & prefs.runID & "_SIM.xy", net)
-        File.Copy(prefs.GetScenarioInfoRow("MODSIMBaseNet"), net)
-
-        Dim msgui As New ModelingMain(prefs, True)
-        Dim messages As New List(Of String)
-        AddHandler msgui.onMessageOUT, AddressOf messages.Add
+        Dim log As String = ""
+        WhenShown(Of ModelingMain)(Sub(m)
+                                       Find(Of Button)(m, "OK_Button").PerformClick()
+                                       File.Copy(prefs.GetScenarioInfoRow("MODSIMBaseNet"), net)
+                                       Find(Of Button)(m, "OK_Button").PerformClick()
+                                       log = Find(Of TextBox)(m, "TextBoxLog").Text
+                                       m.Close()
+                                   End Sub)
+        Dim msgui As New ModelingMain(prefs, False)
         Assert.Equal(ws & "\MODSIM\Baseline\Net_Baseline1_CAL.xy", Find(Of TextBox)(msgui, "TextBoxCALNetwork").Text)
-        msgui.CreateSubHRUs(net)
-        msgui.LoadMODSIMTimeSeries(net)
-        msgui.MODSIMProcessFlood(net)
-        msgui.MODSIMProcessWRights(net, True)
-        msgui.MODSIMITERATION(net)
+        msgui.ShowDialog()
 
+        Assert.StartsWith("  **** ERROR *****   No MODSIM network " & net, log)
+        Assert.Contains("Output written to", log)
         Dim output As String = net.Replace(".xy", "OUTPUT.mdb")
         Assert.Equal({0.0, 0.0}, Flows(output, "D:Sub"))
-        Assert.Equal({40.0, 40.0}, Flows(output, "D:B"))
-        Assert.Equal({45.0, 27.0}, Flows(output, "D:A"))
+        Assert.Equal({40.0, 22.0}, Flows(output, "D:B"))
+        Assert.Equal({45.0, 45.0}, Flows(output, "D:A"))
         Assert.Equal({5.0, 0.0}, Flows(output, "F:A"))
         Assert.Equal({17.0, 0.0}, Flows(output, "River_Out"))
-        Assert.Contains(messages, Function(m) m.StartsWith("Output written to"))
     End Sub
 
     ''' <summary>
@@ -207,15 +212,15 @@ Public Class SurfaceWaterTests
 
     ''' <summary>
     ''' The convergence check on two runs whose accretion differs by 3 in October only: the net
-    ''' return flow (accretion 10 or 13 less depletion 4) changes by 3 and 0, and the depletion links
-    ''' run 2 below their capacity.
+    ''' return flow (accretion 10 or 13 less depletion 4) changes by 3 and 0, and the depletion link,
+    ''' here without a bound, runs 99999995 below its default capacity, written 9.999999E+07.
     ''' </summary>
     <Fact>
     Public Sub ConvergenceCheckComparesNetReturnFlowsOfTwoRuns()
         Dim files As New List(Of String)
         For Each acc As String In {"10", "13,10"}
             Dim net As String = ws & "\MODSIM\Net" & files.Count & ".xy"
-            File.WriteAllText(net, Network.Replace("node Acc NonStorage inflow=10", "node Acc NonStorage inflow=" & acc))
+            File.WriteAllText(net, Network.Replace("node Acc NonStorage inflow=10", "node Acc NonStorage inflow=" & acc).Replace(" hi=6", ""))
             Dim m As New Melvorix.Modsim.ModsimModel.Model()
             Melvorix.Modsim.ModsimIO.XYFileReader.Read(m, net)
             Melvorix.Modsim.ModsimModel.Modsim.RunSolver(m)
@@ -224,7 +229,7 @@ Public Class SurfaceWaterTests
         ctl = New Controller()
         GetType(Controller).GetMethod("ConvrgCheck", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(ctl, {files(1), files(0)})
 
-        Assert.Equal({"3.0 0.0 1.5 2.0 2.0"}, Texts("ScenarioInfo", "SELECT MaxOfdiff || ' ' || MinOfdiff || ' ' || AvgOfdiff || ' ' || DepletionConvgMax || ' ' || DepletionConvgAvg FROM ScenariosINFO"))
+        Assert.Equal({"3.0 0.0 1.5 99999990.0 99999990.0"}, Texts("ScenarioInfo", "SELECT MaxOfdiff || ' ' || MinOfdiff || ' ' || AvgOfdiff || ' ' || DepletionConvgMax || ' ' || DepletionConvgAvg FROM ScenariosINFO"))
     End Sub
 
 End Class

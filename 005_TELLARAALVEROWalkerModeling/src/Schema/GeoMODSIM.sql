@@ -12,6 +12,8 @@
 --   MF_RiverCells           the river cells of each basin's groundwater model (Basin 'Mason' or
 --                           'Smith', Row, Col) and the river node (Mod_Name) their leakage returns to
 --                           through its 'ANN_Accretion…' and 'ANN_Deplet_From_…' links (MODFLOWGUI2).
+--                           A river link named '34…' has the cells of its downstream (To) node: the
+--                           reach ends there, and their net leakage is the link's NetFlux_MF.
 --   MF_SFR_RoutingInfo, MF_SFR_FastRetColInfo   the stream-routing inputs of MODFLOWInputs.ExecuteSFR:
 --                           the demand node or link (Mod_Name) feeding SFR column ColPosFile1 of a basin
 --                           (DivOrInflow: its sign), and the fast-return column of each ditch.
