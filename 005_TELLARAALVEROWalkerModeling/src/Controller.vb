@@ -33,6 +33,7 @@ Public Class Controller
     Private Delegate Sub HandleLabelTxt(ByVal msg As String)
     Private Delegate Sub HandleClearMsg()
     Private Delegate Sub HandleUpdateConvgTbl()
+    Private Delegate Sub HandleStepFont(ByVal node As TreeNode, ByVal style As FontStyle)
 
     Private RTOUPUTSTEP As Boolean = False
 
@@ -177,6 +178,18 @@ Public Class Controller
         Me.LabelIterCount.Text = Message
 
     End Sub
+
+    ''' <summary>
+    ''' Marks a step of the tree bold while it runs and regular again after, on the UI thread.
+    ''' </summary>
+    Private Sub ChangeStepFont(ByVal node As TreeNode, ByVal style As FontStyle)
+        If Me.TreeViewIterSteps.InvokeRequired Then
+            Dim d As New HandleStepFont(AddressOf ChangeStepFont)
+            Me.Invoke(d, New Object() {node, style})
+        Else
+            node.NodeFont = New System.Drawing.Font(Me.TreeViewIterSteps.Font.Name, TreeViewIterSteps.Font.Size, style, Me.TreeViewIterSteps.Font.Unit, Me.TreeViewIterSteps.Font.GdiCharSet)
+        End If
+    End Sub
     ''' <summary>
     ''' The 9999 default stays in place when the run row has no MaxOfDiff. A run that was never
     ''' checked is therefore treated as not converged unless the threshold is 9999 or more.
@@ -263,12 +276,12 @@ Public Class Controller
             stpWtchTot.Start()
 
             For Each NODE1 As TreeNode In Me.TreeViewIterSteps.Nodes
-                NODE1.NodeFont = New System.Drawing.Font(Me.TreeViewIterSteps.Font.Name, TreeViewIterSteps.Font.Size, FontStyle.Bold, Me.TreeViewIterSteps.Font.Unit, Me.TreeViewIterSteps.Font.GdiCharSet)
+                ChangeStepFont(NODE1, FontStyle.Bold)
                 If NODE1.Checked Then
                     Select Case NODE1.Name
                         Case "MODSIMNet"
                             For Each node2 As TreeNode In NODE1.Nodes
-                                node2.NodeFont = New System.Drawing.Font(Me.TreeViewIterSteps.Font.Name, TreeViewIterSteps.Font.Size, FontStyle.Bold, Me.TreeViewIterSteps.Font.Unit, Me.TreeViewIterSteps.Font.GdiCharSet)
+                                ChangeStepFont(node2, FontStyle.Bold)
                                 If node2.Checked Then
                                     Select Case node2.Name
                                         Case "NodeSubHRU"
@@ -292,7 +305,7 @@ Public Class Controller
 
                                     End Select
                                 End If
-                                node2.NodeFont = New System.Drawing.Font(Me.TreeViewIterSteps.Font.Name, TreeViewIterSteps.Font.Size, FontStyle.Regular, Me.TreeViewIterSteps.Font.Unit, Me.TreeViewIterSteps.Font.GdiCharSet)
+                                ChangeStepFont(node2, FontStyle.Regular)
 
                             Next
                         Case "MODSIMMain"
@@ -331,7 +344,7 @@ Public Class Controller
                             End If
 
                             For Each SUBNODE As TreeNode In NODE1.Nodes
-                                SUBNODE.NodeFont = New System.Drawing.Font(Me.TreeViewIterSteps.Font.Name, TreeViewIterSteps.Font.Size, FontStyle.Bold, Me.TreeViewIterSteps.Font.Unit, Me.TreeViewIterSteps.Font.GdiCharSet)
+                                ChangeStepFont(SUBNODE, FontStyle.Bold)
 
                                 If SUBNODE.Checked Then
 
@@ -389,7 +402,7 @@ Public Class Controller
 
                                     End Select
                                 End If
-                                SUBNODE.NodeFont = New System.Drawing.Font(Me.TreeViewIterSteps.Font.Name, TreeViewIterSteps.Font.Size, FontStyle.Regular, Me.TreeViewIterSteps.Font.Unit, Me.TreeViewIterSteps.Font.GdiCharSet)
+                                ChangeStepFont(SUBNODE, FontStyle.Regular)
 
                             Next
 
@@ -404,7 +417,7 @@ Public Class Controller
                             Me.OnMessage("     Loading RCH File: " + m_WBgui.TextBoxModflow_2File.Text)
                             m_WBgui.GetRCHFileSmith()
                             For Each SUBNODE As TreeNode In NODE1.Nodes
-                                SUBNODE.NodeFont = New System.Drawing.Font(Me.TreeViewIterSteps.Font.Name, TreeViewIterSteps.Font.Size, FontStyle.Bold, Me.TreeViewIterSteps.Font.Unit, Me.TreeViewIterSteps.Font.GdiCharSet)
+                                ChangeStepFont(SUBNODE, FontStyle.Bold)
                                 If SUBNODE.Checked Then
                                     Select Case SUBNODE.Name
                                         Case "WB_Exe"
@@ -413,7 +426,7 @@ Public Class Controller
                                             m_WBgui.WATERBALANCEITERATIONSFR()
                                     End Select
                                 End If
-                                SUBNODE.NodeFont = New System.Drawing.Font(Me.TreeViewIterSteps.Font.Name, TreeViewIterSteps.Font.Size, FontStyle.Regular, Me.TreeViewIterSteps.Font.Unit, Me.TreeViewIterSteps.Font.GdiCharSet)
+                                ChangeStepFont(SUBNODE, FontStyle.Regular)
 
                             Next
 
@@ -514,7 +527,7 @@ Public Class Controller
 
                     End Select
                 End If
-                NODE1.NodeFont = New System.Drawing.Font(Me.TreeViewIterSteps.Font.Name, TreeViewIterSteps.Font.Size, FontStyle.Regular, Me.TreeViewIterSteps.Font.Unit, Me.TreeViewIterSteps.Font.GdiCharSet)
+                ChangeStepFont(NODE1, FontStyle.Regular)
 
             Next
 

@@ -69,11 +69,13 @@ Public Class WRScenarios
             Next
             m_WRTable.Rows.Add(values)
         Next
-        ' A blank row left by the grid's new-row line is not saved.
-        For Each row As DataRow In m_WRTable.Select("WRID IS NULL")
+        ' A blank row left by the grid's new-row line is not saved, nor one whose WRID was erased.
+        For Each row As DataRow In m_WRTable.Select("WRID IS NULL OR WRID = ''")
             row.Delete()
         Next
         m_WRTable.AcceptChanges()
+        ' A WRID listed twice is saved once.
+        m_WRTable = m_WRTable.DefaultView.ToTable(True)
         Dim m_db As New MyDBUtils(m_Prefs.m_ScnDB, False)
         m_db.ExecuteQuery("DELETE FROM [" & m_WRTable.TableName & "];", False)
         m_db.InsertValuesInDBTable(m_WRTable)

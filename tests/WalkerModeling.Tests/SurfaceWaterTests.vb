@@ -78,11 +78,16 @@ Public Class SurfaceWaterTests
         WhenShown(Of WRScenarios)(Sub(d)
                                       Dim grid = Find(Of DataGridView)(d, "DataGridViewWR")
                                       shown = grid.Rows.Cast(Of DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells("WRID").Value)).ToArray()
-                                      ' WR_B typed on the grid's new-row line, as a user does.
-                                      grid.CurrentCell = grid.Rows(grid.NewRowIndex).Cells("WRID")
-                                      grid.BeginEdit(True)
-                                      grid.EditingControl.Text = "WR_B"
-                                      grid.EndEdit()
+                                      ' On the grid's new-row line, as a user does: WR_B with Enter, a WRID
+                                      ' typed and erased, then WR_A, already listed, left without Enter.
+                                      For Each typed As String() In {({"WR_B"}), ({"WR_X", ""}), ({"WR_A"})}
+                                          grid.CurrentCell = grid.Rows(grid.NewRowIndex).Cells("WRID")
+                                          grid.BeginEdit(True)
+                                          For Each text As String In typed
+                                              grid.EditingControl.Text = text
+                                          Next
+                                          If typed(0) <> "WR_A" Then grid.EndEdit()
+                                      Next
                                       Find(Of CheckBox)(d, "WRCostOptionCheckBox").Checked = True
                                       Find(Of Button)(d, "OK_Button").PerformClick()
                                   End Sub)
@@ -93,6 +98,7 @@ Public Class SurfaceWaterTests
         Assert.Equal(DialogResult.OK, dlg.ShowDialog())
 
         Assert.Equal({"WR_A", "WR_S"}, shown)
+        ' Neither the erased row nor the second WR_A is saved, and no right is lost.
         Assert.Equal({"WR_A", "WR_B", "WR_S"}, Texts("ScenarioInfo", "SELECT WRID FROM Baseline_WR_Transferred ORDER BY WRID"))
         Assert.True(dlg.WRCostOption)
     End Sub
