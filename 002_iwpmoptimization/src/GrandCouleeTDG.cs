@@ -193,6 +193,13 @@ namespace iwpm.optimization
             {
                 _model.FireOnError( e.ToString() );
             }
+            finally
+            {
+                // On failure too the watch stops and the log closes, so the next Solve opens it again.
+                _sWatch.Stop();
+                if (_sw != null) _sw.Close();
+                _sw = null;
+            }
         }
 
         public override string ToString()

@@ -34,47 +34,52 @@ namespace iwpm.optimization
             // never write to the same CSV.
             string path = Path.GetDirectoryName(Path.GetFullPath(GetType().Assembly.Location)) + "\\" + "Scenario_Log_" + pId + ".csv";
 
-            StreamWriter sw = new StreamWriter(path);
-            sw.WriteLine("Name,Time (min)");
-            foreach (GrandCouleeTDG sc in this)
+            using (StreamWriter sw = new StreamWriter(path))
             {
-                // The elements must implement IScenarioSolvable, or else s is null and Solve
-                // throws.
-                IScenarioSolvable s = sc as IScenarioSolvable;
-                s.Solve();
+                sw.WriteLine("Name,Time (min)");
+                foreach (GrandCouleeTDG sc in this)
+                {
+                    // The elements must implement IScenarioSolvable, or else s is null and Solve
+                    // throws.
+                    IScenarioSolvable s = sc as IScenarioSolvable;
+                    s.Solve();
 
-                // Errors latch, so a later successful solve never clears an earlier failure.
-                if (!_error)
-                    _error = s.ErrorOccurred;
+                    // Errors latch, so a later successful solve never clears an earlier failure.
+                    if (!_error)
+                        _error = s.ErrorOccurred;
 
-                sw.WriteLine(s.Name + "," + s.SolutionTime.TotalMinutes.ToString());
-                // Each row is flushed so that the log holds every finished scenario even if a
-                // later solve throws.
-                sw.Flush();
+                    sw.WriteLine(s.Name + "," + s.SolutionTime.TotalMinutes.ToString());
+                    // Each row is flushed so that the log holds every finished scenario even if a
+                    // later solve throws.
+                    sw.Flush();
+                }
+                sw.Close();
             }
-            sw.Close();
         }
 
         /// <summary>
-        /// Writes one line per scenario with ToString. Failures are printed to the console and not
+        /// Writes one line per scenario with ToString. Failures are printed to the console and
         /// rethrown.
         /// </summary>
         public void WriteToFile(string file)
         {
             try
             {
-                StreamWriter sw = new StreamWriter(file);
-                foreach (GrandCouleeTDG sc in this)
+                using (StreamWriter sw = new StreamWriter(file))
                 {
-                    IScenarioSolvable s = sc as IScenarioSolvable;
-                    sw.WriteLine(s.ToString());
-                }
+                    foreach (GrandCouleeTDG sc in this)
+                    {
+                        IScenarioSolvable s = sc as IScenarioSolvable;
+                        sw.WriteLine(s.ToString());
+                    }
 
-                sw.Close();
+                    sw.Close();
+                }
             }
             catch (Exception e)
             {
                 Console.WriteLine("Failed to write to file: " + e.ToString());
+                throw;
             }
         }
 
@@ -84,7 +89,7 @@ namespace iwpm.optimization
             for (int i = 0; i < s.Length; i++)
                 sc[i] = GrandCouleeTDG.FromString(s[i]);
 
-            return new GrandCouleeTDGList(sc);
+            return new GrandCouleeTDGList(Array.FindAll(sc, scenario => scenario != null));
         }
 
         public static GrandCouleeTDGList FromFile(string file)

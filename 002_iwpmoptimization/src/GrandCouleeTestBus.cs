@@ -126,6 +126,13 @@ namespace iwpm.optimization
                 // model reports.
                 _model.FireOnError(e.ToString());
             }
+            finally
+            {
+                // On failure too the watch stops and the log closes, so the next Solve opens it again.
+                _sWatch.Stop();
+                if (_sw != null) _sw.Close();
+                _sw = null;
+            }
         }
 
         void _solver_Converged(object sender, EventArgs e)

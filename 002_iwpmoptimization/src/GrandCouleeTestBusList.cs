@@ -34,47 +34,52 @@ namespace iwpm.optimization
             // this name, so two SolveAll calls in one process overwrite the same file.
             string path = Path.GetDirectoryName(Path.GetFullPath(GetType().Assembly.Location)) + "\\" + "Scenario_Log_" + pId + ".csv";
 
-            StreamWriter sw = new StreamWriter(path);
-            sw.WriteLine("Name,Time (min)");
-            foreach (GrandCouleeTestBus sc in this)
+            using (StreamWriter sw = new StreamWriter(path))
             {
-                // The elements must implement IScenarioSolvable, or else s is null and Solve
-                // throws.
-                IScenarioSolvable s = sc as IScenarioSolvable;
-                s.Solve();
+                sw.WriteLine("Name,Time (min)");
+                foreach (GrandCouleeTestBus sc in this)
+                {
+                    // The elements must implement IScenarioSolvable, or else s is null and Solve
+                    // throws.
+                    IScenarioSolvable s = sc as IScenarioSolvable;
+                    s.Solve();
 
-                // The flag latches, so a later successful solve cannot reset it.
-                if (!_error)
-                    _error = s.ErrorOccurred;
+                    // The flag latches, so a later successful solve cannot reset it.
+                    if (!_error)
+                        _error = s.ErrorOccurred;
 
-                sw.WriteLine(s.Name + "," + s.SolutionTime.TotalMinutes.ToString());
-                // Each row is flushed so that finished scenarios stay in the log if a later solve
-                // throws.
-                sw.Flush();
+                    sw.WriteLine(s.Name + "," + s.SolutionTime.TotalMinutes.ToString());
+                    // Each row is flushed so that finished scenarios stay in the log if a later solve
+                    // throws.
+                    sw.Flush();
+                }
+                sw.Close();
             }
-            sw.Close();
         }
 
         /// <summary>
-        /// Writes one scenario per line with ToString. Any exception is caught and printed to the
-        /// console.
+        /// Writes one scenario per line with ToString. Any exception is printed to the console and
+        /// rethrown.
         /// </summary>
         public void WriteToFile(string file)
         {
             try
             {
-                StreamWriter sw = new StreamWriter(file);
-                foreach (GrandCouleeTestBus sc in this)
+                using (StreamWriter sw = new StreamWriter(file))
                 {
-                    IScenarioSolvable s = sc as IScenarioSolvable;
-                    sw.WriteLine(s.ToString());
-                }
+                    foreach (GrandCouleeTestBus sc in this)
+                    {
+                        IScenarioSolvable s = sc as IScenarioSolvable;
+                        sw.WriteLine(s.ToString());
+                    }
 
-                sw.Close();
+                    sw.Close();
+                }
             }
             catch (Exception e)
             {
                 Console.WriteLine("Failed to write to file: " + e.ToString());
+                throw;
             }
         }
 
@@ -84,7 +89,7 @@ namespace iwpm.optimization
             for (int i = 0; i < s.Length; i++)
                 sc[i] = GrandCouleeTestBus.FromString(s[i]);
 
-            return new GrandCouleeTestBusList(sc);
+            return new GrandCouleeTestBusList(Array.FindAll(sc, scenario => scenario != null));
         }
 
         public static GrandCouleeTestBusList FromFile(string file)

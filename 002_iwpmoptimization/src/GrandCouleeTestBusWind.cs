@@ -154,13 +154,12 @@ namespace iwpm.optimization
                 _sWatch.Start();
                 _solver.Solve();
                 _sWatch.Stop();
-                if (_sw != null) _sw.Close();
             }
             catch (Exception e)
             {
                 _model.FireOnError(e.ToString());
             }
-            finally { _sw = null; }
+            finally { _sWatch.Stop(); if (_sw != null) _sw.Close(); _sw = null; }
             
         }
 

@@ -15,28 +15,31 @@ namespace iwpm.optimization {
       string outfileName = Path.GetDirectoryName(
             Path.GetFullPath(this.GetType().Assembly.Location)) + "\\Scenario_Log_" + pid
             + ".csv";
-      StreamWriter outfile = new StreamWriter(outfileName);
-      outfile.WriteLine("Name,Time (min)");
-      foreach (IScenarioSolvable scenario in this) {
-        scenario.Solve();
-        // Sticky: once any scenario reports an error the flag stays set.
-        if (!_error) _error = scenario.ErrorOccurred;
-        outfile.WriteLine(scenario.Name + "," + scenario.SolutionTime.TotalMinutes);
-        // Flushed per scenario so finished times are on disk if a later solve crashes.
-        outfile.Flush();
+      using (StreamWriter outfile = new StreamWriter(outfileName)) {
+        outfile.WriteLine("Name,Time (min)");
+        foreach (IScenarioSolvable scenario in this) {
+          scenario.Solve();
+          // Sticky: once any scenario reports an error the flag stays set.
+          if (!_error) _error = scenario.ErrorOccurred;
+          outfile.WriteLine(scenario.Name + "," + scenario.SolutionTime.TotalMinutes);
+          // Flushed per scenario so finished times are on disk if a later solve crashes.
+          outfile.Flush();
+        }
+        outfile.Close();
       }
-      outfile.Close();
     }
 
     public void WriteToFile(string file) {
       try {
-        StreamWriter stream = new StreamWriter(file);
-        foreach (IScenarioSolvable scenario in this)
-          stream.WriteLine(scenario);
-        stream.Close();
+        using (StreamWriter stream = new StreamWriter(file)) {
+          foreach (IScenarioSolvable scenario in this)
+            stream.WriteLine(scenario);
+          stream.Close();
+        }
       }
       catch (Exception ex) {
         Console.WriteLine("Failed to write to file: " + ex.ToString());
+        throw;
       }
     }
 
@@ -45,7 +48,7 @@ namespace iwpm.optimization {
       for (int i = 0; i < s.Length; i++)
         scenarios[i] = GrandCouleeTestBusWind.FromString(s[i]);
 
-      return new GrandCouleeTestBusWindList(scenarios);
+      return new GrandCouleeTestBusWindList(Array.FindAll(scenarios, scenario => scenario != null));
     }
     public static GrandCouleeTestBusWindList FromFile(string file) {
       return FromFile(file, "\\");

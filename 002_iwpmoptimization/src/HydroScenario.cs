@@ -163,7 +163,7 @@ namespace iwpm.optimization
 
                 // Save optimized xy file
                 string newDir = System.IO.Path.GetDirectoryName(newxyfile);
-                if (!System.IO.Directory.Exists(newDir))
+                if (newDir != "" && !System.IO.Directory.Exists(newDir))
                     System.IO.Directory.CreateDirectory(newDir);
                 XYFileWriter.Write(_model, newxyfile, XYFileWriter.CompressionLevelTypes.ShortList, OutputVersionType.OPTIMIZED);
 

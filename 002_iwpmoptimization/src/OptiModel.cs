@@ -103,6 +103,7 @@ namespace iwpm.optimization
             // This can only be null under UserDefined with no objective assigned.
             if (objective == null) throw new NullReferenceException("The objective function in the IConditionalGradientSolvableModel must not be null.");
             Modsim.RunSolver(_model);
+            if (_debugger != null) _debugger.Close();
         }
 
         /// <summary>
@@ -115,11 +116,14 @@ namespace iwpm.optimization
 
         /// <summary>
         /// Only does something when the objective implements IHydroDebuggable. If the file fails to
-        /// open, the failure is only printed and messages are dropped.
+        /// open, the failure is only printed and messages are dropped. The file of an earlier call is
+        /// closed, and the file is closed when Run ends, so Debug must be called again before
+        /// another Run is debugged.
         /// </summary>
         public void Debug(string outputfile) {
             if (_obj is IHydroDebuggable )
             {
+                if (_debugger != null) _debugger.Close();
                 _debugger = new HydroDebugger(outputfile, (IHydroDebuggable)_obj);
                 if (_debugger.FailedToOpen) Console.WriteLine("Failed to open hydropower debug file... Is it in use?");
             }
@@ -260,8 +264,8 @@ namespace iwpm.optimization
             Symbol nonDispHydro = null;
             if (UseOptimalityConditionDecomp)
             {
-                // Needs one deficit per multiplier, and EnergyDeficit must be set.
-                if (_lambda.Length != 0 && _energyDeficit.Length == _lambda.Length)
+                // Needs a non-dispatchable unit, one deficit per multiplier, and EnergyDeficit must be set.
+                if (_nondispHydroFxn.Units.Length != 0 && _lambda.Length != 0 && _energyDeficit.Length == _lambda.Length)
                 {
                     nonDispHydro = _nondispHydroFxn.Energy(0);
                     for (int h = 1; h < _nondispHydroFxn.Units.Length; h++)
@@ -390,6 +394,7 @@ namespace iwpm.optimization
             {
                 _innerIteration = 0;
                 this.table = new Matrix(this.NumOfRows, 1, 1).table;
+                _prevLagr = new Matrix();
             }
             else
             {

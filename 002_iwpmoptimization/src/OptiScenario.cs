@@ -64,14 +64,17 @@ namespace iwpm.optimization
         {
             try
             {
-                System.IO.StreamWriter sw = new System.IO.StreamWriter(file);
-                sw.Write(ToString());
-                sw.Flush();
-                sw.Close();
+                using (System.IO.StreamWriter sw = new System.IO.StreamWriter(file))
+                {
+                    sw.Write(ToString());
+                    sw.Flush();
+                    sw.Close();
+                }
             }
             catch( Exception e)
             {
                 Console.WriteLine("Failed to write hydropower scenarios list to file.\n" + e.ToString());
+                throw;
             }
         }
         #endregion

@@ -150,8 +150,8 @@ namespace iwpm.optimization {
         while (!File.Exists(filename)) {
           Console.WriteLine("Please specify an existing scenarios file path (q-quit): ");
           filename = Console.ReadLine();
-          // ReadLine returns null at end of input, which would throw here.
-          if (filename.ToLower().Equals("q"))
+          // ReadLine returns null at end of input, which quits as q does.
+          if (filename == null || filename.ToLower().Equals("q"))
             return;
         }
       }

@@ -312,8 +312,8 @@ namespace iwpm.optimization
 
       // Each side gets its own multiplier row. Both right-hand sides are replaced below with
       // bounds shifted by the current flow.
-      _pfIndexRight = _powerFxn.AddConstraint(_leftindices, _weights, _maxPowerFlow, ConstraintType.greaterOrEqual);
-      _pfIndexLeft = _powerFxn.AddConstraint(_leftindices, _weights, -_maxPowerFlow, ConstraintType.lessOrEqual);
+      _pfIndexRight = _powerFxn.AddConstraint(_leftindices, _weights, _maxPowerFlow, ConstraintType.lessOrEqual);
+      _pfIndexLeft = _powerFxn.AddConstraint(_leftindices, _weights, -_maxPowerFlow, ConstraintType.greaterOrEqual);
       _powerFxn.ConstraintRhs[_pfIndexRight] = _maxPowerFlow - _calcPowerFlow;
       _powerFxn.ConstraintRhs[_pfIndexLeft] = -_maxPowerFlow - _calcPowerFlow;
     }

@@ -11,12 +11,17 @@ namespace Melvorix.Modsim.ModsimOptimization
 		/// <summary>
 		/// Takes the output file from the HydroScenario program and analyzes it to get the coefficients out of it.
 		/// </summary>
-		/// <param name="args">The location of the tabbed summary of the ModSim analysis. Its directory is analyzed.</param>
+		/// <param name="args">The folder of the ModSim analysis outputs, or the location of a file in it, whose directory is then analyzed.</param>
 		public static void Main(string[] args)
 		{
-			// The argument is replaced by the directory of the given file. A missing directory
-			// does nothing, and no argument at all throws.
-			if (Directory.Exists((args[0] = Path.GetDirectoryName(Path.GetFullPath(args[0])))))
+			if (args.Length == 0)
+			{
+				System.Console.WriteLine("Usage: AnalyzeHydroOutput <output folder, or a file in it>");
+				return;
+			}
+			// A folder is taken as it is; any other argument is replaced by the directory of the
+			// given file. A missing directory does nothing.
+			if (Directory.Exists((args[0] = Directory.Exists(args[0]) ? args[0] : Path.GetDirectoryName(Path.GetFullPath(args[0])))))
 			{
 				HydroAnalyzer anal = new HydroAnalyzer(args[0]);
 				anal.Read();

@@ -177,6 +177,13 @@ namespace Melvorix.Modsim.ModsimOptimization
             {
                 _model.FireOnError(ex.ToString());
             }
+            finally
+            {
+                // On failure too the watch stops and the log closes, so the next Solve opens it again.
+                _sWatch.Stop();
+                if (_sw != null) _sw.Close();
+                _sw = null;
+            }
         }
 
         public override string ToString()

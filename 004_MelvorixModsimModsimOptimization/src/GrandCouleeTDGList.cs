@@ -38,40 +38,45 @@ namespace Melvorix.Modsim.ModsimOptimization
             string logfile = Path.GetDirectoryName(Path.GetFullPath(this.GetType().Assembly.Location)) +
                 "\\Scenario_Log_" + proc + ".csv";
 
-            StreamWriter tw = new StreamWriter(logfile);
-            tw.WriteLine("Name,Time (min)");
-
-            foreach (IScenarioSolvable scen in this)
+            using (StreamWriter tw = new StreamWriter(logfile))
             {
-                scen.Solve();
-                // Only the first error is kept; later scenarios cannot clear the flag.
-                if (!_error)
-                    _error = scen.ErrorOccurred;
-                tw.WriteLine(scen.Name + "," + scen.SolutionTime.TotalMinutes.ToString());
-                // Flushed after each row so the log already shows finished scenarios if a later
-                // Solve throws.
-                tw.Flush();
-            }
+                tw.WriteLine("Name,Time (min)");
 
-            tw.Close();
+                foreach (IScenarioSolvable scen in this)
+                {
+                    scen.Solve();
+                    // Only the first error is kept; later scenarios cannot clear the flag.
+                    if (!_error)
+                        _error = scen.ErrorOccurred;
+                    tw.WriteLine(scen.Name + "," + scen.SolutionTime.TotalMinutes.ToString());
+                    // Flushed after each row so the log already shows finished scenarios if a later
+                    // Solve throws.
+                    tw.Flush();
+                }
+
+                tw.Close();
+            }
         }
 
         /// <summary>
-        /// Writes one line per scenario through ToString; a write failure is printed and swallowed,
-        /// so the caller cannot tell it happened.
+        /// Writes one line per scenario through ToString; a write failure is printed and rethrown,
+        /// so the caller learns of it.
         /// </summary>
         public void WriteToFile(string file)
         {
             try
             {
-                StreamWriter tw = new StreamWriter(file);
-                foreach (IScenarioSolvable scen in this)
-                    tw.WriteLine(scen.ToString());
-                tw.Close();
+                using (StreamWriter tw = new StreamWriter(file))
+                {
+                    foreach (IScenarioSolvable scen in this)
+                        tw.WriteLine(scen.ToString());
+                    tw.Close();
+                }
             }
             catch (Exception e)
             {
                 Console.WriteLine("Failed to write to file: " + e.ToString());
+                throw;
             }
         }
 
@@ -80,7 +85,7 @@ namespace Melvorix.Modsim.ModsimOptimization
             GrandCouleeTDG[] stl = new GrandCouleeTDG[s.Length];
             for (int i = 0; i < s.Length; i++)
                 stl[i] = GrandCouleeTDG.FromString(s[i]);
-            return new GrandCouleeTDGList(stl);
+            return new GrandCouleeTDGList(Array.FindAll(stl, scenario => scenario != null));
         }
 
         public static GrandCouleeTDGList FromFile(string file)

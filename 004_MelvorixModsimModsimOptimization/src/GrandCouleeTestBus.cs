@@ -125,6 +125,13 @@ namespace Melvorix.Modsim.ModsimOptimization
                 // returns to the caller.
                 _model.FireOnError(ex.ToString());
             }
+            finally
+            {
+                // On failure too the watch stops and the log closes, so the next Solve opens it again.
+                _sWatch.Stop();
+                if (_sw != null) _sw.Close();
+                _sw = null;
+            }
         }
 
         /// <summary>
@@ -191,8 +198,7 @@ namespace Melvorix.Modsim.ModsimOptimization
             sb.Append("," + _grid.MaxPowerFlow);
             sb.Append("," + _grid.CalculatedPowerFlow);
             _sw.WriteLine(sb.ToString());
-            // The writer is never closed in this class, so each row is flushed to keep the file
-            // complete.
+            // Each row is flushed to keep the file complete if the run stops early.
             _sw.Flush();
         }
 

@@ -35,39 +35,44 @@ namespace Melvorix.Modsim.ModsimOptimization
             string logfile = Path.GetDirectoryName(Path.GetFullPath(this.GetType().Assembly.Location)) +
                 "\\Scenario_Log_" + proc + ".csv";
 
-            StreamWriter tw = new StreamWriter(logfile);
-            tw.WriteLine("Name,Time (min)");
-
-            foreach (IScenarioSolvable scen in this)
+            using (StreamWriter tw = new StreamWriter(logfile))
             {
-                scen.Solve();
-                // Keeps the first error seen, so a later scenario that succeeds cannot reset it.
-                if (!_error)
-                    _error = scen.ErrorOccurred;
-                tw.WriteLine(scen.Name + "," + scen.SolutionTime.TotalMinutes.ToString());
-                // Flushed after each row, so completed rows remain in the log if a later Solve
-                // throws.
-                tw.Flush();
-            }
+                tw.WriteLine("Name,Time (min)");
 
-            tw.Close();
+                foreach (IScenarioSolvable scen in this)
+                {
+                    scen.Solve();
+                    // Keeps the first error seen, so a later scenario that succeeds cannot reset it.
+                    if (!_error)
+                        _error = scen.ErrorOccurred;
+                    tw.WriteLine(scen.Name + "," + scen.SolutionTime.TotalMinutes.ToString());
+                    // Flushed after each row, so completed rows remain in the log if a later Solve
+                    // throws.
+                    tw.Flush();
+                }
+
+                tw.Close();
+            }
         }
 
         /// <summary>
-        /// Any write exception is printed to the console and not rethrown.
+        /// Any write exception is printed to the console and rethrown.
         /// </summary>
         public void WriteToFile(string file)
         {
             try
             {
-                StreamWriter tw = new StreamWriter(file);
-                foreach (IScenarioSolvable scen in this)
-                    tw.WriteLine(scen.ToString());
-                tw.Close();
+                using (StreamWriter tw = new StreamWriter(file))
+                {
+                    foreach (IScenarioSolvable scen in this)
+                        tw.WriteLine(scen.ToString());
+                    tw.Close();
+                }
             }
             catch (Exception e)
             {
                 Console.WriteLine("Failed to write to file: " + e.ToString());
+                throw;
             }
         }
 
@@ -76,7 +81,7 @@ namespace Melvorix.Modsim.ModsimOptimization
             GrandCouleeTestBus[] stl = new GrandCouleeTestBus[s.Length];
             for (int i = 0; i < s.Length; i++)
                 stl[i] = GrandCouleeTestBus.FromString(s[i]);
-            return new GrandCouleeTestBusList(stl);
+            return new GrandCouleeTestBusList(Array.FindAll(stl, scenario => scenario != null));
         }
 
         public static GrandCouleeTestBusList FromFile(string file)

@@ -141,14 +141,15 @@ namespace Melvorix.Modsim.ModsimOptimization
                 _sWatch.Start();
                 _solver.Solve();
                 _sWatch.Stop();
-                if (_sw != null) _sw.Close();
             }
             catch (Exception e) {
                 _model.FireOnError(e.ToString());
             }
             finally {
-                // Clearing the writer makes the next Solve open the power file again, overwriting
-                // it.
+                // Closed on failure too. Clearing the writer makes the next Solve open the power
+                // file again, overwriting it.
+                _sWatch.Stop();
+                if (_sw != null) _sw.Close();
                 _sw = null;
             }        
         }

@@ -57,28 +57,30 @@ namespace Melvorix.Modsim.ModsimOptimization
 			// Scenario_Log_4321.csv beside the assembly.
 			string logfile = Path.GetDirectoryName(Path.GetFullPath(this.GetType().Assembly.Location)) + "\\Scenario_Log_" + processID + ".csv";
 
-			StreamWriter logFile = new StreamWriter(logfile);
-			logFile.WriteLine("Name,Time (min)");
-
-			// Each element is cast to IScenarioSolvable as the loop walks it.
-			foreach (IScenarioSolvable scenario in this)
+			using (StreamWriter logFile = new StreamWriter(logfile))
 			{
-				// Scenarios run in list order. _error latches, so a later success never clears an
-				// earlier error.
-				scenario.Solve();
+				logFile.WriteLine("Name,Time (min)");
 
-				// Check whether an error has occurred before anywhere.
-				if (!_error)
-					_error = scenario.ErrorOccurred;
+				// Each element is cast to IScenarioSolvable as the loop walks it.
+				foreach (IScenarioSolvable scenario in this)
+				{
+					// Scenarios run in list order. _error latches, so a later success never clears an
+					// earlier error.
+					scenario.Solve();
 
-				// Write the solution time in the file
-				logFile.WriteLine(scenario.Name + "," + scenario.SolutionTime.TotalMinutes.ToString());
-				// Flushing per scenario keeps finished times on disk if a later solve never
-				// returns.
-				logFile.Flush();
+					// Check whether an error has occurred before anywhere.
+					if (!_error)
+						_error = scenario.ErrorOccurred;
+
+					// Write the solution time in the file
+					logFile.WriteLine(scenario.Name + "," + scenario.SolutionTime.TotalMinutes.ToString());
+					// Flushing per scenario keeps finished times on disk if a later solve never
+					// returns.
+					logFile.Flush();
+				}
+
+				logFile.Close();
 			}
-
-			logFile.Close();
 		}
 
 		/// <summary>
@@ -86,19 +88,21 @@ namespace Melvorix.Modsim.ModsimOptimization
 		/// </summary>
 		public void WriteToFile(string file)
 		{
-			// Write failures only reach the console; the caller gets no exception.
+			// Write failures are printed and passed on to the caller.
 			try
 			{
-				StreamWriter writer = new StreamWriter(file);
+				using (StreamWriter writer = new StreamWriter(file))
+				{
+					foreach (GrandCouleeTestBusWind gct in this)
+						writer.WriteLine(gct.ToString());
 
-				foreach (GrandCouleeTestBusWind gct in this)
-					writer.WriteLine(gct.ToString());
-
-				writer.Close();
+					writer.Close();
+				}
 			}
 			catch (Exception ex)
 			{
 				Console.WriteLine("Failed to write to file: " + ex.ToString());
+				throw;
 			}
 		}
 
@@ -107,7 +111,7 @@ namespace Melvorix.Modsim.ModsimOptimization
 		#region Static Methods
 
 		/// <summary>
-		/// Creates a new list that contains all of the elements of the given array of strings.
+		/// Creates a new list of the elements of the given array of strings; lines that do not parse are dropped.
 		/// </summary>
 		public static GrandCouleeTestBusWindList FromStrings(string[] s)
 		{
@@ -116,7 +120,7 @@ namespace Melvorix.Modsim.ModsimOptimization
 			for (int i = 0; i < s.Length; i++)
 				gct[i] = GrandCouleeTestBusWind.FromString(s[i]);
 
-			return new GrandCouleeTestBusWindList(gct);
+			return new GrandCouleeTestBusWindList(Array.FindAll(gct, scenario => scenario != null));
 		}
 
 		/// <summary>

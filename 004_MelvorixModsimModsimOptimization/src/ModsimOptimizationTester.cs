@@ -175,12 +175,13 @@ namespace Melvorix.Modsim.ModsimOptimization
                     int.TryParse(args[1], out numprocesses);
                 }
 
-                // Keeps asking until an existing path is given; entering "q" in any case quits.
+                // Keeps asking until an existing path is given; entering "q" in any case, or the end
+                // of input, quits.
                 while (!File.Exists(file))
                 {
                     Console.WriteLine("Please specify an existing scenarios file path (q-quit): ");
                     file = Console.ReadLine();
-                    if (file.ToLower().Equals("q"))
+                    if (file == null || file.ToLower().Equals("q"))
                         return;
                 }
             }

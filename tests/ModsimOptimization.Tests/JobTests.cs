@@ -90,10 +90,13 @@ namespace Melvorix.Modsim.ModsimOptimization.Tests
             string common = "\t" + Data + "tdg_weights.csv\t" + Data + "tdg_data.csv\t";
             GrandCouleeTDGList list = GrandCouleeTDGList.FromFile(Write(dir + "runs.gctdg", "\\ comment",
                 Xy + "\t" + dir + "wide.xy" + common + "[100,130]\t1\t1\t1\t0.001\t20",
+                Xy + "\t" + dir + "short.xy" + common + "[100,130]\t1",
                 Xy + "\t" + dir + "narrow.xy" + common + "[100,108]\t1000000\t1\t1\t0.001\t20\t"));
 
             list.SolveAll();
 
+            // The short line is dropped.
+            Assert.Equal(2, list.Count);
             Assert.False(list.ErrorOccurred);
             Assert.Equal(2, Rows(dir + "narrow_log.csv").Length);
             double wide = Spill(dir + "wideOUTPUT.mdb"), narrow = Spill(dir + "narrowOUTPUT.mdb");
@@ -185,6 +188,10 @@ namespace Melvorix.Modsim.ModsimOptimization.Tests
             string[] rows = File.ReadAllLines(dir + "analysis.csv");
             Assert.Equal("Name,N,Bias,MAE,RMSE,R,NSE", rows[0]);
             Assert.Equal(new[] { "aOUTPUT.mdb", "bOUTPUT.mdb" }, rows.Skip(1).Select(r => r.Split(',')[0]).OrderBy(n => n));
+            // The folder itself, given without a trailing separator, is analyzed as it is.
+            File.Delete(dir + "analysis.csv");
+            AnalyzeHydroOutput.Main(new[] { dir.TrimEnd('/') });
+            Assert.Equal(rows.OrderBy(r => r), File.ReadAllLines(dir + "analysis.csv").OrderBy(r => r));
         }
     }
 }

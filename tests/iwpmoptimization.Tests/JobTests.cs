@@ -102,10 +102,12 @@ namespace iwpm.optimization.Tests
             GrandCouleeTDGList list = GrandCouleeTDGList.FromFile(Data.Write(dir + "runs.gctdg",
                 "\\ a comment line",
                 Data.Xy + "\t" + dir + "wide.xy" + common + "[100,130]\t1\t1\t1\t0.001\t20",
+                Data.Xy + "\t" + dir + "short.xy" + common + "[100,130]\t1",
                 Data.Xy + "\t" + dir + "narrow.xy" + common + "[100,108]\t1000000\t1\t1\t0.001\t20"));
 
             list.SolveAll();
 
+            Assert.Equal(2, list.Count);
             Assert.False(list.ErrorOccurred);
             string[] log = File.ReadAllLines(dir + "narrow_log.csv");
             Assert.Equal(3, log.Length);
@@ -203,7 +205,8 @@ namespace iwpm.optimization.Tests
             Data.PlainRun(Data.Xy, dir + "b.xy");
 
             AnalyzeHydroOutput.Main(new[] { dir + "any" });
-            AnalyzeHydroOutput.Main(new[] { empty + "any" });
+            // The empty folder itself, given without a trailing separator.
+            AnalyzeHydroOutput.Main(new[] { empty.TrimEnd('/') });
 
             string[] rows = File.ReadAllLines(dir + "analysis.csv");
             Assert.Equal("Name,N,Bias,MAE,RMSE,R,NSE", rows[0]);
@@ -227,6 +230,14 @@ namespace iwpm.optimization.Tests
             release.ObjectiveFunction = ((Symbol)"q_2" - 50000.0) ^ 2.0;
             user.objective = release;
             new ConditionalGradientSolver(user).Solve();
+
+            // The decomposition form drops the non-dispatchable term when there are no such units.
+            LagrangianHydro decomposed = new LagrangianHydro(user.MODSIMModel, "GCL_Gen|CHJ_Gen", "", 1, new[] { 0.5 }, new double[0]);
+            decomposed.UseOptimalityConditionDecomp = true;
+            decomposed.EnergyDeficit = new[] { 0.0 };
+            decomposed.EnergyTargets = new[] { 30000.0, 15000.0 };
+            decomposed.Initialize();
+            Assert.Contains("q_2", decomposed.ObjectiveFunction.Variables());
 
             string plain = Data.PlainRun(Data.Xy, dir + "plain.xy");
             Assert.Equal(60000.0, Data.Flow(plain, "GCL_PwrRel", 0));

@@ -24,6 +24,15 @@ namespace iwpm.optimization.Tests
             Assert.Equal(plain.ToString(), HydroScenario.FromString(plain.ToString()).ToString());
             Assert.Null(HydroScenario.FromString("A\t1\t0.001\t20\t" + Data.Xy));
             Assert.Null(HydroScenario.FromString(Data.HscenLine("C", 1, dir, "x") + "\textra"));
+            // An empty output directory writes the copy in the current folder.
+            string current = Environment.CurrentDirectory;
+            try
+            {
+                Environment.CurrentDirectory = dir;
+                Assert.Equal("gcl_D.xy", HydroScenario.FromString(Data.HscenLine("D", 1, "", null)).ModelFilePath);
+                Assert.True(File.Exists(dir + "gcl_D.xy"));
+            }
+            finally { Environment.CurrentDirectory = current; }
 
             string tdg = "in.xy\tout.xy\tw.csv\td.csv\t[100,110]\t5\t1\t1\t0.01\t30\tscen.txt";
             Assert.Equal(tdg, GrandCouleeTDG.FromString(tdg).ToString());
