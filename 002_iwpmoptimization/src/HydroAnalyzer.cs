@@ -64,26 +64,29 @@ namespace iwpm.optimization
 
         public void WriteAnalysis(string file)
         {
-            StreamWriter sw = new StreamWriter(file);
-            sw.WriteLine("Name," + ModelPerformance.SingleLineStringHeader(","));
-            for (int i = 0; i < _scenarios.Count; i++)
+            using (StreamWriter sw = new StreamWriter(file))
             {
-                Matrix s = _scenarios[i];
-                // Columns 2 and 3 of HydroTargetOutput are passed to ModelPerformance as the two
-                // compared series. Scenario order follows thread completion, not file order.
-                ModelPerformance performance = new ModelPerformance(s.GetCol(2).To1DArray(), s.GetCol(3).To1DArray());
-                sw.WriteLine(_names[i] + "," + performance.ToSingleLineString(","));
+                sw.WriteLine("Name," + ModelPerformance.SingleLineStringHeader(","));
+                for (int i = 0; i < _scenarios.Count; i++)
+                {
+                    Matrix s = _scenarios[i];
+                    // Columns 2 and 3 of HydroTargetOutput are passed to ModelPerformance as the two
+                    // compared series. Scenario order follows thread completion, not file order.
+                    ModelPerformance performance = new ModelPerformance(s.GetCol(2).To1DArray(), s.GetCol(3).To1DArray());
+                    sw.WriteLine(_names[i] + "," + performance.ToSingleLineString(","));
+                }
+                sw.Close();
             }
-            sw.Close();
         }
 
         private void ReadSingle(string mdbfile)
         {
             string name = Path.GetFileName(mdbfile);
+            DBUtil db = null;
             try
             {
                 Console.WriteLine("Reading output from " + name);
-                DBUtil db = new DBUtil(mdbfile, true, ",", false,
+                db = new DBUtil(mdbfile, true, ",", false,
                                        MSType.DEFAULT);
                 db.Open();
                 System.Data.DataTable data = db.GetTable("SELECT * FROM HydroTargetOutput", "HydroTargets");
@@ -107,6 +110,8 @@ namespace iwpm.optimization
             }
             finally
             {
+                // The database is closed on failure too.
+                if (db != null) db.Close();
                 // The counter is decremented in finally, so failed reads still release the waiting
                 // Read call.
                 if (Interlocked.Decrement(ref _numOfThreadsRunning) == 0)
