@@ -33,47 +33,49 @@ Public Class MODFLOWOutput
 
         If IO.File.Exists(debugDBname) Then IO.File.Delete(debugDBname)
         If Not File.Exists(debugDBname) Then
-            ' On failure only a message is raised, and the steps below still run against this
-            ' path.
+            ' On failure a message is raised and nothing more is done.
             If Not HRUBalanceGUI.CreateAccessDatabase(debugDBname) Then
                 RaiseEvent MsgOut("  ** Failed to create MODFLOW debug Database ** " & vbNewLine & _
                                   debugDBname)
+                Exit Sub
             End If
         End If
         Dim dbUtils As New MyDBUtils(debugDBname, False)
 
-        ' The table name goes into SQL unbracketed, so the file name must be a valid bare
-        ' identifier.
-        Dim tableName As String = Path.GetFileNameWithoutExtension(m_prefs.GetActiveMODSIMFile)
+        ' The table name goes into SQL in brackets, so a file name with spaces or hyphens, or one
+        ' that starts with a digit, is a valid name.
+        Dim tableName As String = "[" & Path.GetFileNameWithoutExtension(m_prefs.GetActiveMODSIMFile) & "]"
         Dim tempMODFLOWSummary As String = m_prefs.WBWorkSpace & "\tempMODFLOW.csv"
 
         Dim writer As New StreamWriter(tempMODFLOWSummary, False)
 
-        ToolStripStatusLabel1.Text = "Reading smith MODFLOW output file ..."
+        Try
+            ToolStripStatusLabel1.Text = "Reading smith MODFLOW output file ..."
 
-        ' Repaint so the status text shows while this work blocks the UI thread.
-        Me.Refresh()
+            ' Repaint so the status text shows while this work blocks the UI thread.
+            Me.Refresh()
 
-        ' With HDR=Yes these names become the column names the summary queries use.
-        writer.WriteLine("TS, row, col, Recharge, Pumps, Wells, ET, LakeSeep, RiverLeak, GHeads,Storage, Basin")
-        ' Placeholder row with basin None keeps the imported table non-empty when neither basin is
-        ' checked. The basin HAVING filters drop it, but CCFSummaryByStressPeriod counts it as TS
-        ' 0.
-        writer.WriteLine("0,0,0,0.000,0.000,0.000,0.000,0.000,0.000,0.000,0.000,None")
+            ' With HDR=Yes these names become the column names the summary queries use.
+            writer.WriteLine("TS, row, col, Recharge, Pumps, Wells, ET, LakeSeep, RiverLeak, GHeads,Storage, Basin")
+            ' Placeholder row with basin None keeps the imported table non-empty when neither basin
+            ' is checked. The basin HAVING filters drop it, but CCFSummaryByStressPeriod counts it as
+            ' TS 0.
+            writer.WriteLine("0,0,0,0.000,0.000,0.000,0.000,0.000,0.000,0.000,0.000,None")
 
-        If CheckBoxSmith.Checked Then
-            WriteBasinMODFLOWoutput(writer, "smith")
-        End If
+            If CheckBoxSmith.Checked Then
+                WriteBasinMODFLOWoutput(writer, "smith")
+            End If
 
-        Me.ToolStripProgressBar1.Value = 0
+            Me.ToolStripProgressBar1.Value = 0
 
-        ToolStripStatusLabel1.Text = "Reading Mason MODFLOW output file ..."
-        Me.Refresh()
-        If CheckBoxMason.Checked Then
-            WriteBasinMODFLOWoutput(writer, "mason")
-        End If
-
-        writer.Close()
+            ToolStripStatusLabel1.Text = "Reading Mason MODFLOW output file ..."
+            Me.Refresh()
+            If CheckBoxMason.Checked Then
+                WriteBasinMODFLOWoutput(writer, "mason")
+            End If
+        Finally
+            writer.Close()
+        End Try
 
         ToolStripStatusLabel1.Text = "Importing MODFLOW output to DB ..."
         Me.Refresh()
@@ -84,7 +86,7 @@ Public Class MODFLOWOutput
                     "'  'text;database=" & m_prefs.WBWorkSpace & "\;FMT=Delimited;HDR=Yes'"
 
         ' SELECT INTO fails if the table already exists.
-        dbUtils.DeleteExistingTables(tableName)
+        dbUtils.DeleteExistingTables(Path.GetFileNameWithoutExtension(m_prefs.GetActiveMODSIMFile))
         dbUtils.ExecuteQuery(Query, False)
 
         IO.File.Delete(m_prefs.WBWorkSpace & "\tempMODFLOW.csv")
@@ -177,9 +179,8 @@ Public Class MODFLOWOutput
 
                     Dim thisStorage As Single = modflow.CellStorage(timestep, cellNum, 0, False)
 
-                    ' Wells flux is left out of this sum, so a cell whose only nonzero flux is
-                    ' wells is never written.
-                    Dim MODFLOWsum As Single = rechFlux + pumpFlux + ETFlux + lakeFlux + riverFlux + ghFlux + thisStorage
+                    ' Sizes are summed, so only a cell whose every flux is zero is left out.
+                    Dim MODFLOWsum As Single = Math.Abs(rechFlux) + Math.Abs(pumpFlux) + Math.Abs(wellsFluxAdj) + Math.Abs(ETFlux) + Math.Abs(lakeFlux) + Math.Abs(riverFlux) + Math.Abs(ghFlux) + Math.Abs(thisStorage)
 
                     If MODFLOWsum <> 0.0 Then
                         writer.WriteLine(timestep & "," & row & "," & col & "," & _

@@ -203,7 +203,8 @@ Public Class MODFLOWUtil
     Private Function CalcMass(ByRef m_Values As Object, ByVal TimeStep As Integer, ByVal CellNum As Integer, ByVal layer As Integer, Optional ByVal DrainVOL As Boolean = False) As Object
         ' Mass is flux times concentration, and only outflows (negative flux) with a valid
         ' concentration count. Layer 0 sums over all layers, each using its own concentration.
-        ' Layer -1 returns at the first layer that qualifies.
+        ' Layer -1 returns at the first layer that qualifies. Each layer's flux is read through
+        ' CalcFlux, which knows the version 2000 flat layout.
         CalcMass = 0
         Dim i As Integer, flux As Single, conc As Single
 
@@ -212,7 +213,7 @@ Public Class MODFLOWUtil
             For i = 1 To Nlay
                 flux = 0
                 conc = ConcentrationValue(TimeStep, CellNum, i)
-                flux = m_Values(TimeStep)(i)(CellNum)
+                flux = CalcFlux(m_Values, TimeStep, CellNum, i, False)
                 If validConc And flux < 0 Then
                     CalcMass += flux * conc
                     If layer = -1 Then Return CalcMass
@@ -227,15 +228,15 @@ Public Class MODFLOWUtil
                 ' -4 the mass is (-1 - 4) * 3 = -15.
                 If DrainVOL Then
                     For i = 1 To Nlay
-                        Dim flux2 As Single = m_Values(TimeStep)(i)(CellNum)
+                        Dim flux2 As Single = CalcFlux(m_Values, TimeStep, CellNum, i, False)
                         If validConc And flux2 < 0 Then
-                            CalcMass += m_Values(TimeStep)(i)(CellNum) * conc
+                            CalcMass += flux2 * conc
                         End If
                     Next
                 Else
                     ' A single layer outside drain mode is multiplied whatever the sign of its
                     ' flux.
-                    CalcMass = m_Values(TimeStep)(layer)(CellNum) * conc
+                    CalcMass = CalcFlux(m_Values, TimeStep, CellNum, layer, False) * conc
                 End If
             End If
         End If
@@ -393,30 +394,33 @@ Public Class MODFLOWUtil
             RaiseEvent MessageOut(" MODFLOW Output inizialization FAILED")
         Else
             CF = New FileStream(FileNameCF, FileMode.Open)
-            sR = New IO.BinaryReader(CF)
-            Kstp = 1
+            Try
+                sR = New IO.BinaryReader(CF)
+                Kstp = 1
 
-            ' In order, the header gives an unused integer, the stress period, another integer, a
-            ' 16-character label, then the columns, rows and layers.
-            dummy_int = sR.ReadInt32()
-            stressPeriod = sR.ReadInt32()
-            dummy_int = sR.ReadInt32()
-            FlowDataType = New String(sR.ReadChars(16))
-            Ncol = sR.ReadInt32()
-            Nrow = sR.ReadInt32()
-            Nlay = sR.ReadInt32()
-            dummy_int = sR.ReadInt32()
-            'Here we are going to calculate the number of timeSteps
-            'fist calculate length of file
-            FileLen = CF.Length
-            'Calculate expected length of one time Step
-            FileLenExp = (10 * Nlay * Nrow * Ncol * 4) + 520
-            'second calculate number of time steps
-            Kstps = FileLen / FileLenExp
-            ' The step count above assumes each step takes ten full grids of 4-byte values plus
-            ' 520 bytes. For example, 2 layers of 100 by 50 cells give 400000 + 520 = 400520
-            ' bytes. A length that is not a multiple of this leaves Kstps fractional.
-            CF.Close()
+                ' In order, the header gives an unused integer, the stress period, another integer, a
+                ' 16-character label, then the columns, rows and layers.
+                dummy_int = sR.ReadInt32()
+                stressPeriod = sR.ReadInt32()
+                dummy_int = sR.ReadInt32()
+                FlowDataType = New String(sR.ReadChars(16))
+                Ncol = sR.ReadInt32()
+                Nrow = sR.ReadInt32()
+                Nlay = sR.ReadInt32()
+                dummy_int = sR.ReadInt32()
+                'Here we are going to calculate the number of timeSteps
+                'fist calculate length of file
+                FileLen = CF.Length
+                'Calculate expected length of one time Step
+                FileLenExp = (10 * Nlay * Nrow * Ncol * 4) + 520
+                'second calculate number of time steps
+                Kstps = FileLen / FileLenExp
+                ' The step count above assumes each step takes ten full grids of 4-byte values plus
+                ' 520 bytes. For example, 2 layers of 100 by 50 cells give 400000 + 520 = 400520
+                ' bytes. A length that is not a multiple of this leaves Kstps fractional.
+            Finally
+                CF.Close()
+            End Try
         End If
     End Sub
 
@@ -449,36 +453,39 @@ Public Class MODFLOWUtil
         If Ncol = 0 Then MsgBox("The number of Columns is 0, read first the flows to obtain the Number of columns", MsgBoxStyle.Critical)
         FN = FreeFile()
         FileOpen(FN, OpenFile, OpenMode.Input)
-        ' The first token is the record count, and the next two tokens are skipped as column
-        ' headings.
-        NumVarRead = ReadFromFile(FN)
+        Try
+            ' The first token is the record count, and the next two tokens are skipped as column
+            ' headings.
+            NumVarRead = ReadFromFile(FN)
 
-        B = ReadFromFile(FN) 'First Columns are  rch,row,column and concentration
-        B = ReadFromFile(FN)
-        For I = 1 To NumVarRead
-            ' Each record has six tokens: layer, row and column, then three that are skipped.
-            CellsRead(0) = ReadFromFile(FN)
-            CellsRead(1) = ReadFromFile(FN)
-            CellsRead(2) = ReadFromFile(FN)
+            B = ReadFromFile(FN) 'First Columns are  rch,row,column and concentration
             B = ReadFromFile(FN)
-            B = ReadFromFile(FN)
-            B = ReadFromFile(FN)
-            CellLayer = CellsRead(0) : CellRow = CellsRead(1) : CellCol = CellsRead(2)
-            RivCellNum = (CellRow - 1) * Ncol + CellCol
-            isnew = False
-            ' isnew is True when the cell number is already listed. A repeated cell keeps the
-            ' layer of its first record, which also avoids a duplicate key in RivCellsLayer.
-            For L = 1 To RivCells.Count
-                If RiverCells(L) = RivCellNum Then isnew = True : Exit For
+            For I = 1 To NumVarRead
+                ' Each record has six tokens: layer, row and column, then three that are skipped.
+                CellsRead(0) = ReadFromFile(FN)
+                CellsRead(1) = ReadFromFile(FN)
+                CellsRead(2) = ReadFromFile(FN)
+                B = ReadFromFile(FN)
+                B = ReadFromFile(FN)
+                B = ReadFromFile(FN)
+                CellLayer = CellsRead(0) : CellRow = CellsRead(1) : CellCol = CellsRead(2)
+                RivCellNum = (CellRow - 1) * Ncol + CellCol
+                isnew = False
+                ' isnew is True when the cell number is already listed. A repeated cell keeps the
+                ' layer of its first record, which also avoids a duplicate key in RivCellsLayer.
+                For L = 1 To RivCells.Count
+                    If RiverCells(L) = RivCellNum Then isnew = True : Exit For
+                Next
+
+                If Not isnew Then
+                    RivCells.Add(RivCellNum)
+                    ' Keyed by the cell number as text, which is how RiverCellsLayer looks it up.
+                    RivCellsLayer.Add(CellLayer, RivCellNum.ToString)
+                End If
             Next
-
-            If Not isnew Then
-                RivCells.Add(RivCellNum)
-                ' Keyed by the cell number as text, which is how RiverCellsLayer looks it up.
-                RivCellsLayer.Add(CellLayer, RivCellNum.ToString)
-            End If
-        Next
-        FileClose(FN)
+        Finally
+            FileClose(FN)
+        End Try
         RiverCellsAvailable = True
     End Sub
 
@@ -502,6 +509,8 @@ Public Class MODFLOWUtil
                 stringtemp = InputString(Handle, 1)
             End While
         End If
+        ' The last character of a file that ends without a delimiter still belongs to the token.
+        If Not Is_Delimiter(stringtemp) Then ReadFromFile = ReadFromFile & stringtemp
     End Function
 
     ''' <summary>
@@ -592,14 +601,16 @@ Public Class MODFLOWUtil
         Do
             LineRead = sReader.ReadLine
         Loop Until LineRead.StartsWith("INTERNAL") = True ' is there as the line is what we want
-        LineRead = sReader.ReadLine 'this is the line that we really want
-        StringCutTSnum = LineRead.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries) 'Suceding lines are not important
-        Ncol = StringCutTSnum.Length
+        LineRead = sReader.ReadLine 'the first line of the first array
+        ' A grid row may run over several lines (ten values to a line), so the grid size is taken
+        ' from the model's discretization file, whose first data line is NLAY NROW NCOL ...
+        StringCutTSnum = Array.Find(File.ReadAllLines(FileNameBase & ".DIS"), Function(l) Not l.StartsWith("#")).Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+        Ncol = StringCutTSnum(2)
         Do
             i += 1
             LineRead = sReader.ReadLine
         Loop Until LineRead.Contains("timestep") = True 'Find between following lines existence of a tishmestep
-        Nrow = i
+        Nrow = StringCutTSnum(1)
         Do
             LineRead = sReader.ReadLine
             If LineRead.Contains("timestep") = True Then
@@ -626,10 +637,11 @@ Public Class MODFLOWUtil
 
         RechargeFile = New Collection
         RechargeValues = New Collection
-        ' When the flows have not been read, the grid size falls back to the .RCH file itself.
+        ' When the flows have not been read, the grid size falls back to the model's .DIS file and
+        ' the step count to the .RCH file itself.
         If Ncol = 0 Or Kstps = 0 Then
             GetRowColFromRchFile() 'Provisional patch
-            If Ncol <= 0 And Kstps <= 0 Then
+            If Ncol <= 0 Or Kstps <= 0 Then
                 MsgBox("The number of Columns (Time Steps) is 0, read first the flows to obtain the Number of columns", MsgBoxStyle.Critical)
                 Exit Sub
             End If
@@ -690,8 +702,8 @@ Public Class MODFLOWUtil
                     MsgBox("There has been an error reading the recharge file, Unexpected string ", MsgBoxStyle.Critical)
                 End If
             End If
-            ' The values of this second array are read only to move past them; just its header
-            ' line is kept.
+            ' The second array (the recharge layers) is kept as read: its header line, then one
+            ' line of values per row, which MODFLOWRechargeWrite copies back.
             If RechT0 = 2 And SpH > 0 Then
                 MsgBox("Option of the code NOT TESTED, it could generate errors" & Chr(13) & "Check that after finishing this cycle continues right")
                 RedString = LineInput(FN)
@@ -699,9 +711,12 @@ Public Class MODFLOWUtil
                 'This block of code needs to be tested
                 If Mid(RedString, 1, 1) = "I" Then
                     For CellRow = 1 To Nrow
+                        RedString = ""
                         For CellCol = 1 To Ncol
                             Input(FN, RedValue)
+                            RedString = RedString & RedValue & " "
                         Next
+                        RechargeFile.Add(RedString)
                     Next
                 ElseIf Mid(RedString, 1, 1) = "C" Then
                 Else
@@ -735,57 +750,60 @@ Public Class MODFLOWUtil
             RaiseEvent MessageOut(" MODFLOW Output inizialization FAILED")
         Else
             MTF = New FileStream(conFileName, FileMode.Open)
-            sR = New BinaryReader(MTF)
-            ' Concentration(step)(layer)(cell) is 1-based at every level.
-            ReDim Concentration(Kstps)
+            Try
+                sR = New BinaryReader(MTF)
+                ' Concentration(step)(layer)(cell) is 1-based at every level.
+                ReDim Concentration(Kstps)
 
-            ReDim TmpConcentration(Nlay)
-            Dim ConcData((Nrow * Ncol)) As Single
-            RaiseEvent ShowProgressBar("Reading Concentration File.... ", Int(Kstps))
-            ' The data starts at byte 152 with an integer that every step's marks must match.
-            sR.BaseStream.Position = 152
-            dummy_int = sR.ReadInt32()
-            For Kstp = 1 To Int(Kstps)
-                RaiseEvent StepProgressBar()
-                ' Skips that many bytes, then expects the same integer again. A mismatch stops the
-                ' read, keeping the steps loaded so far.
-                sR.BaseStream.Position = sR.BaseStream.Position + dummy_int
-                dummy_int2 = sR.ReadInt32()
-                If dummy_int <> dummy_int2 Then
-                    MsgBox("The number read from file at time step " & Kstp & Chr(13) & _
-                           "is not the expected. There might be and error reading XXXX.ccf file", MsgBoxStyle.Critical)
-                    Exit Sub
-                End If
-                RaiseEvent StepProgressBar()
-                blockLen = sR.ReadInt32()
-                ReDim ConcData((Nrow * Ncol))
-                For L = 1 To Nlay
-                    For R = 1 To Nrow
-                        For C = 1 To Ncol
-                            ConcentrationInCell = sR.ReadSingle()
-                            ConcData((R - 1) * Ncol + C) = ConcentrationInCell
-                        Next C
-                    Next R
-                    ' ConcData is reused for every layer of a step and TmpConcentration for every
-                    ' step, so each must be stored as a copy.
-                    TmpConcentration(L) = ConcData.Clone
-                Next L
-                Concentration(Kstp) = TmpConcentration.Clone
+                ReDim TmpConcentration(Nlay)
+                Dim ConcData((Nrow * Ncol)) As Single
+                RaiseEvent ShowProgressBar("Reading Concentration File.... ", Int(Kstps))
+                ' The data starts at byte 152 with an integer that every step's marks must match.
+                sR.BaseStream.Position = 152
+                dummy_int = sR.ReadInt32()
+                For Kstp = 1 To Int(Kstps)
+                    RaiseEvent StepProgressBar()
+                    ' Skips that many bytes, then expects the same integer again. A mismatch stops the
+                    ' read, keeping the steps loaded so far.
+                    sR.BaseStream.Position = sR.BaseStream.Position + dummy_int
+                    dummy_int2 = sR.ReadInt32()
+                    If dummy_int <> dummy_int2 Then
+                        MsgBox("The number read from file at time step " & Kstp & Chr(13) & _
+                               "is not the expected. There might be and error reading XXXX.ccf file", MsgBoxStyle.Critical)
+                        Exit Sub
+                    End If
+                    RaiseEvent StepProgressBar()
+                    blockLen = sR.ReadInt32()
+                    ReDim ConcData((Nrow * Ncol))
+                    For L = 1 To Nlay
+                        For R = 1 To Nrow
+                            For C = 1 To Ncol
+                                ConcentrationInCell = sR.ReadSingle()
+                                ConcData((R - 1) * Ncol + C) = ConcentrationInCell
+                            Next C
+                        Next R
+                        ' ConcData is reused for every layer of a step and TmpConcentration for every
+                        ' step, so each must be stored as a copy.
+                        TmpConcentration(L) = ConcData.Clone
+                    Next L
+                    Concentration(Kstp) = TmpConcentration.Clone
 
-                dummy_int2 = sR.ReadInt32()
-                If dummy_int <> dummy_int2 Then
-                    MsgBox("The number read from file at time step " & Kstp & Chr(13) & _
-                           "is not the expected. There might be and error reading XXXX.ccf file", MsgBoxStyle.Critical)
-                    Exit Sub
-                End If
-                ' Between steps, integers are skipped until the marker value comes round again.
-                If (Kstp < Kstps) Then
-                    Do
-                        dummy_int2 = sR.ReadInt32()
-                    Loop Until dummy_int = dummy_int2
-                End If
-            Next Kstp
-            MTF.Close()
+                    dummy_int2 = sR.ReadInt32()
+                    If dummy_int <> dummy_int2 Then
+                        MsgBox("The number read from file at time step " & Kstp & Chr(13) & _
+                               "is not the expected. There might be and error reading XXXX.ccf file", MsgBoxStyle.Critical)
+                        Exit Sub
+                    End If
+                    ' Between steps, integers are skipped until the marker value comes round again.
+                    If (Kstp < Kstps) Then
+                        Do
+                            dummy_int2 = sR.ReadInt32()
+                        Loop Until dummy_int = dummy_int2
+                    End If
+                Next Kstp
+            Finally
+                MTF.Close()
+            End Try
         End If
     End Sub
 
@@ -893,347 +911,350 @@ Public Class MODFLOWUtil
         nexp = FreeFile()
         Debug.WriteLine("{0} already exists!", FileNameCF)
         Dim FN As New FileStream(FileNameCF, FileMode.Open)
-        Dim sReader As New BinaryReader(FN)
-        FileLen = sReader.BaseStream.Length
-        StorageVals = New Array(1) {}
-        WellsFluxVals = New Array(1) {}
-        PumpFluxVals = New Array(1) {}
-        DrainFluxVals = New Array(1) {}
-        RiverFluxVals = New Array(1) {}
-        LakeSeepFluxVals = New Array(1) {}
-        ETFluxVals = New Array(1) {}
-        GHeadsFluxVals = New Array(1) {}
-        RechFluxVals = New Array(1) {}
-        Dim activeCells(1) As Integer
-        Dim flowArray(1) As Single
-        Do
-            'Here the File Pointer is at the end of previous read time step
-            dummy_int = sReader.ReadInt32() 'These variables are used to check if there is a problem reading the time step
-            tsRead = record
-            record = sReader.ReadInt32()
-            ReDim Preserve StorageVals(record)
-            ReDim Preserve WellsFluxVals(record)
-            ReDim Preserve PumpFluxVals(record)
-            ReDim Preserve DrainFluxVals(record)
-            ReDim Preserve RiverFluxVals(record)
-            ReDim Preserve LakeSeepFluxVals(record)
-            ReDim Preserve ETFluxVals(record)
-            ReDim Preserve GHeadsFluxVals(record)
-            ReDim Preserve RechFluxVals(record)
+        Try
+            Dim sReader As New BinaryReader(FN)
+            FileLen = sReader.BaseStream.Length
+            StorageVals = New Array(1) {}
+            WellsFluxVals = New Array(1) {}
+            PumpFluxVals = New Array(1) {}
+            DrainFluxVals = New Array(1) {}
+            RiverFluxVals = New Array(1) {}
+            LakeSeepFluxVals = New Array(1) {}
+            ETFluxVals = New Array(1) {}
+            GHeadsFluxVals = New Array(1) {}
+            RechFluxVals = New Array(1) {}
+            Dim activeCells(1) As Integer
+            Dim flowArray(1) As Single
+            Do
+                'Here the File Pointer is at the end of previous read time step
+                dummy_int = sReader.ReadInt32() 'These variables are used to check if there is a problem reading the time step
+                tsRead = record
+                record = sReader.ReadInt32()
+                ReDim Preserve StorageVals(record)
+                ReDim Preserve WellsFluxVals(record)
+                ReDim Preserve PumpFluxVals(record)
+                ReDim Preserve DrainFluxVals(record)
+                ReDim Preserve RiverFluxVals(record)
+                ReDim Preserve LakeSeepFluxVals(record)
+                ReDim Preserve ETFluxVals(record)
+                ReDim Preserve GHeadsFluxVals(record)
+                ReDim Preserve RechFluxVals(record)
 
-            If record <> tsRead Then
-                RaiseEvent StepProgressBar()
-            End If
-            FlowDataType = New String(sReader.ReadChars(16))
-            Ncol = sReader.ReadInt32()
-            Nrow = sReader.ReadInt32()
-            Nlay = sReader.ReadInt32()
-            ' This header stores the layer count as a negative number, so the sign is flipped.
-            Nlay = Nlay * -1
-            ' A length of 2 means the arrays still have their first size, so they are sized once
-            ' from the first header. Later records clear the working grid so that each term holds
-            ' only its own values.
-            If flowArray.Length = 2 Then
-                ReDim activeCells(Nrow * Ncol)
-                ReDim flowArray(Nlay * Nrow * Ncol)
-            Else
-                Array.Clear(flowArray, 1, flowArray.Length - 1)
-            End If
-            Laytyp = sReader.ReadInt32()
-            Layavg = sReader.ReadSingle()
-            ntimes = sReader.ReadInt32()
-            Ipps = sReader.ReadInt32()
-
-            ' With header type 5 a count follows, and one 16-character name is skipped for each
-            ' entry after the first. NoBytes keeps this count for the lake seepage values.
-            If Laytyp = 5 Then
-                NoBytes = sReader.ReadInt32()
-                If NoBytes > 1 Then
-                    For nexp = 2 To NoBytes
-                        dum = New String(sReader.ReadChars(16))
-                        Application.DoEvents()
-                    Next
+                If record <> tsRead Then
+                    RaiseEvent StepProgressBar()
                 End If
-            End If
-            'As the information in the ccf is so different, read every possibility
+                FlowDataType = New String(sReader.ReadChars(16))
+                Ncol = sReader.ReadInt32()
+                Nrow = sReader.ReadInt32()
+                Nlay = sReader.ReadInt32()
+                ' This header stores the layer count as a negative number, so the sign is flipped.
+                Nlay = Nlay * -1
+                ' A length of 2 means the arrays still have their first size, so they are sized once
+                ' from the first header. Later records clear the working grid so that each term holds
+                ' only its own values.
+                If flowArray.Length = 2 Then
+                    ReDim activeCells(Nrow * Ncol)
+                    ReDim flowArray(Nlay * Nrow * Ncol)
+                Else
+                    Array.Clear(flowArray, 1, flowArray.Length - 1)
+                End If
+                Laytyp = sReader.ReadInt32()
+                Layavg = sReader.ReadSingle()
+                ntimes = sReader.ReadInt32()
+                Ipps = sReader.ReadInt32()
 
-            'Reading Storage Calculates dh/dt for unsteady state simulations
+                ' With header type 5 a count follows, and one 16-character name is skipped for each
+                ' entry after the first. NoBytes keeps this count for the lake seepage values.
+                If Laytyp = 5 Then
+                    NoBytes = sReader.ReadInt32()
+                    If NoBytes > 1 Then
+                        For nexp = 2 To NoBytes
+                            dum = New String(sReader.ReadChars(16))
+                            Application.DoEvents()
+                        Next
+                    End If
+                End If
+                'As the information in the ccf is so different, read every possibility
 
-            Select Case FlowDataType
-                ' Labels must match the padded 16-character text exactly, spaces included.
-                Case "         STORAGE"
-                    For lyr = 1 To Nlay
+                'Reading Storage Calculates dh/dt for unsteady state simulations
+
+                Select Case FlowDataType
+                    ' Labels must match the padded 16-character text exactly, spaces included.
+                    Case "         STORAGE"
+                        For lyr = 1 To Nlay
+                            For rw = 1 To Nrow
+                                For k = 1 To Ncol
+                                    Q = sReader.ReadSingle()
+                                    flowArray((lyr - 1) * (Nrow * Ncol) + (rw - 1) * Ncol + k) = Q
+                                Next
+                            Next
+                        Next
+                        StorageVals(record) = flowArray.Clone
+                        'Reading "   CONSTANT HEAD"
+                        'WC and WS are not recorded .CCF file so we just read it to advance the file pointer
+                    Case "   CONSTANT HEAD"
+                        ' These entries are read only to move the file position past them.
+                        ncellsRead = sReader.ReadInt32()
+                        For i = 1 To ncellsRead
+                            ICell = sReader.ReadInt32()
+                            ExpectToRead = sReader.ReadSingle()
+                        Next
+
+                        'Reading "FLOW RIGHT FACE "  Conductanse for 2k this is the Sum, on the cell, of the flow through its faces
+                        'where none of the faceflows have directions assigned. That is, the flows into the cell from a neighbor are
+                        'given as positive, while the flows out of the cell to a neigbor are given as negative.
+                    Case "FLOW RIGHT FACE "
+                        ' Grid values are read and dropped only to move past them.
+                        For lyr = 1 To Nlay
+                            For rw = 1 To Nrow
+                                For k = 1 To Ncol
+                                    Q = sReader.ReadSingle()
+                                Next
+                            Next
+                        Next
+
+                        'Reading "FLOW FRONT FACE "
+                    Case "FLOW FRONT FACE "
+                        For lyr = 1 To Nlay
+                            For rw = 1 To Nrow
+                                For k = 1 To Ncol
+                                    Q = sReader.ReadSingle()
+                                Next
+                            Next
+                        Next
+
+                        'Reading "FLOW LOWER FACE "
+                    Case "FLOW LOWER FACE "
+                        For lyr = 1 To Nlay
+                            For rw = 1 To Nrow
+                                For k = 1 To Ncol
+                                    Q = sReader.ReadSingle()
+                                Next
+                            Next
+                        Next
+
+                        'Reading Wells
+                    Case "           WELLS"
+                        ncellsRead = sReader.ReadInt32()
+                        ReDim pumpArray((Nlay * Nrow * Ncol))
+
+                        For i = 1 To ncellsRead
+                            ' Each list entry gives a cell number and a rate. Cells of the second and
+                            ' deeper layers are counted on from the first layer's last cell.
+                            ICell = sReader.ReadInt32()
+                            'Obtaining cell Column:
+                            If ICell <= Nrow * Ncol Then
+                                L = 1
+                                ' Splitting into row and column and then recombining gives back the
+                                ' in-layer cell number, even when it is a multiple of Ncol. With 10
+                                ' columns, cell 20 gives column 0 and row 3, so (3 - 1) * 10 + 0 = 20.
+                                Column = (ICell Mod Ncol)
+                                Row = (ICell - Column) / Ncol + 1
+                            ElseIf (ICell > Nrow * Ncol) And (ICell <= (Nrow * Ncol) * Nlay) Then
+                                L = (ICell - 1) \ (Nrow * Ncol) + 1
+                                ICell = ICell - (L - 1) * (Nrow * Ncol)
+                                Column = (ICell Mod Ncol)
+                                Row = (ICell - Column) / Ncol + 1
+                            Else
+                                MessageBox.Show("unknown cell number")
+
+                            End If
+                            Q = sReader.ReadSingle()
+                            ' Repeated entries for the same cell are added together.
+                            If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
+                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
+                            Else
+                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
+                            End If
+                            If Q < 0 Then
+                                ' Only withdrawals go here. They are stored at the in-layer cell
+                                ' number, so all layers share a slot.
+                                pumpArray(ICell) += Q
+                            End If
+                        Next 'i
+
+                        WellsFluxVals(record) = flowArray.Clone
+                        PumpFluxVals(record) = pumpArray.Clone
+
+                        'Reading "          DRAINS"
+                    Case "          DRAINS"
+                        ' The first integer is overwritten; the second is the entry count.
+                        ncellsRead = sReader.ReadInt32()
+                        ncellsRead = sReader.ReadInt32()
+                        For i = 1 To ncellsRead
+                            ICell = sReader.ReadInt32()
+                            If ICell <= Nrow * Ncol Then
+                                L = 1
+                                Column = (ICell Mod Ncol)
+                                Row = (ICell - Column) / Ncol + 1
+                            ElseIf ICell > Nrow * Ncol Then
+                                L = 2
+                                ICell = ICell - (Nrow * Ncol)
+                                Column = (ICell Mod Ncol)
+                                Row = (ICell - Column) / Ncol + 1
+                            End If
+                            Q = sReader.ReadSingle()
+                            If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
+                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
+                            Else
+                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
+                            End If
+                        Next i
+                        DrainFluxVals(record) = flowArray.Clone
+
+                        'Reading "  STREAM LEAKAGE"
+                    Case "  STREAM LEAKAGE"
+                        ncellsRead = sReader.ReadInt32()
+
+
+                        For i = 1 To ncellsRead
+                            ICell = sReader.ReadInt32()
+
+                            If ICell <= Nrow * Ncol Then
+                                L = 1
+                                Column = (ICell Mod Ncol)
+                                Row = (ICell - Column) / Ncol + 1
+                            ElseIf ICell > Nrow * Ncol Then
+                                L = 2
+                                ICell = ICell - (Nrow * Ncol)
+                                Column = (ICell Mod Ncol)
+                                Row = (ICell - Column) / Ncol + 1
+                            End If
+                            Q = sReader.ReadSingle()
+                            If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
+                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
+                            Else
+                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
+                            End If
+                        Next 'i
+
+                        RiverFluxVals(record) = flowArray.Clone
+                        'Reading "   LAKE  SEEPAGE"
+                    Case "   LAKE  SEEPAGE"
+                        ncellsRead = sReader.ReadInt32()
+                        ReDim pumpArray((Nlay * Nrow * Ncol))
+                        For i = 1 To ncellsRead
+                            ICell = sReader.ReadInt32()
+                            If ICell <= Nrow * Ncol Then
+                                L = 1
+                                Column = (ICell Mod Ncol)
+                                Row = (ICell - Column) / Ncol + 1
+                            ElseIf (ICell > Nrow * Ncol) Then
+                                L = 2
+                                ICell = ICell - (Nrow * Ncol)
+                                Column = (ICell Mod Ncol)
+                                Row = (ICell - Column) / Ncol + 1
+                            End If
+                            ' Each entry holds NoBytes values. Only the first is added to the grid;
+                            ' the rest go to pumpArray, which is not stored.
+                            For nexp = 1 To NoBytes
+                                Q = sReader.ReadSingle()
+                                If nexp = 1 Then
+                                    flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q 'a big file stores the values in a thing of complicated logic that does NOT make sense
+
+                                Else
+
+                                    pumpArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
+                                End If
+                            Next 'nexp
+                        Next 'i
+                        seepTotal = SumofArray(flowArray)
+                        LakeSeepFluxVals(record) = flowArray.Clone
+                        'Reading "   RIVER LEAKAGE"
+                    Case "   RIVER LEAKAGE"
+                        ncellsRead = sReader.ReadInt32()
+                        ncellsRead = sReader.ReadInt32()
+                        For i = 1 To ncellsRead
+                            ICell = sReader.ReadInt32()
+                            If ICell <= Nrow * Ncol Then
+                                L = 1
+                                Column = (ICell Mod Ncol)
+                                Row = (ICell - Column) / Ncol + 1
+                            ElseIf ICell > Nrow * Ncol Then
+                                L = 2
+                                ICell = ICell - (Nrow * Ncol)
+                                Column = (ICell Mod Ncol)
+                                Row = (ICell - Column) / Ncol + 1
+                            End If
+                            Q = sReader.ReadSingle()
+                            If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
+                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
+                            Else
+                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
+                            End If
+                        Next i
+                        ' Stream leakage and river leakage both fill RiverFluxVals. If both appear in
+                        ' one record, the later one is kept.
+                        RiverFluxVals(record) = flowArray.Clone
+                        'Reading "              ET"
+                    Case "              ET"
+                        ' ET is a single layer of values and fills only layer 1.
+                        lyr = 1
                         For rw = 1 To Nrow
                             For k = 1 To Ncol
                                 Q = sReader.ReadSingle()
                                 flowArray((lyr - 1) * (Nrow * Ncol) + (rw - 1) * Ncol + k) = Q
                             Next
                         Next
-                    Next
-                    StorageVals(record) = flowArray.Clone
-                    'Reading "   CONSTANT HEAD"
-                    'WC and WS are not recorded .CCF file so we just read it to advance the file pointer
-                Case "   CONSTANT HEAD"
-                    ' These entries are read only to move the file position past them.
-                    ncellsRead = sReader.ReadInt32()
-                    For i = 1 To ncellsRead
-                        ICell = sReader.ReadInt32()
-                        ExpectToRead = sReader.ReadSingle()
-                    Next
+                        ETFluxVals(record) = flowArray.Clone
+                        'Reading " HEAD DEP BOUNDS" 'Mo specify the general time head variable
+                    Case " HEAD DEP BOUNDS"
+                        ncellsRead = sReader.ReadInt32() 'Number Of Cells WHERE The Head Dependent Boundary condition will be applied
+                        For i = 1 To ncellsRead
+                            ICell = sReader.ReadInt32()
 
-                    'Reading "FLOW RIGHT FACE "  Conductanse for 2k this is the Sum, on the cell, of the flow through its faces
-                    'where none of the faceflows have directions assigned. That is, the flows into the cell from a neighbor are
-                    'given as positive, while the flows out of the cell to a neigbor are given as negative.
-                Case "FLOW RIGHT FACE "
-                    ' Grid values are read and dropped only to move past them.
-                    For lyr = 1 To Nlay
-                        For rw = 1 To Nrow
-                            For k = 1 To Ncol
-                                Q = sReader.ReadSingle()
-                            Next
-                        Next
-                    Next
-
-                    'Reading "FLOW FRONT FACE "
-                Case "FLOW FRONT FACE "
-                    For lyr = 1 To Nlay
-                        For rw = 1 To Nrow
-                            For k = 1 To Ncol
-                                Q = sReader.ReadSingle()
-                            Next
-                        Next
-                    Next
-
-                    'Reading "FLOW LOWER FACE "
-                Case "FLOW LOWER FACE "
-                    For lyr = 1 To Nlay
-                        For rw = 1 To Nrow
-                            For k = 1 To Ncol
-                                Q = sReader.ReadSingle()
-                            Next
-                        Next
-                    Next
-
-                    'Reading Wells
-                Case "           WELLS"
-                    ncellsRead = sReader.ReadInt32()
-                    ReDim pumpArray((Nlay * Nrow * Ncol))
-
-                    For i = 1 To ncellsRead
-                        ' Each list entry gives a cell number and a rate. Only layers 1 and 2 are
-                        ' decoded.
-                        ICell = sReader.ReadInt32()
-                        'Obtaining cell Column:
-                        If ICell <= Nrow * Ncol Then
-                            L = 1
-                            ' Splitting into row and column and then recombining gives back the
-                            ' in-layer cell number, even when it is a multiple of Ncol. With 10
-                            ' columns, cell 20 gives column 0 and row 3, so (3 - 1) * 10 + 0 = 20.
-                            Column = (ICell Mod Ncol)
-                            Row = (ICell - Column) / Ncol + 1
-                        ElseIf (ICell > Nrow * Ncol) And (ICell <= (Nrow * Ncol) * 2) Then
-                            L = 2
-                            ICell = ICell - (Nrow * Ncol)
-                            Column = (ICell Mod Ncol)
-                            Row = (ICell - Column) / Ncol + 1
-                        Else
-                            MessageBox.Show("unknown cell number")
-
-                        End If
-                        Q = sReader.ReadSingle()
-                        ' Repeated entries for the same cell are added together.
-                        If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
-                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
-                        Else
-                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
-                        End If
-                        If Q < 0 Then
-                            ' Only withdrawals go here. They are stored at the in-layer cell
-                            ' number, so both layers share a slot.
-                            pumpArray(ICell) += Q
-                        End If
-                    Next 'i
-
-                    WellsFluxVals(record) = flowArray.Clone
-                    PumpFluxVals(record) = pumpArray.Clone
-
-                    'Reading "          DRAINS"
-                Case "          DRAINS"
-                    ' The first integer is overwritten; the second is the entry count.
-                    ncellsRead = sReader.ReadInt32()
-                    ncellsRead = sReader.ReadInt32()
-                    For i = 1 To ncellsRead
-                        ICell = sReader.ReadInt32()
-                        If ICell <= Nrow * Ncol Then
-                            L = 1
-                            Column = (ICell Mod Ncol)
-                            Row = (ICell - Column) / Ncol + 1
-                        ElseIf ICell > Nrow * Ncol Then
-                            L = 2
-                            ICell = ICell - (Nrow * Ncol)
-                            Column = (ICell Mod Ncol)
-                            Row = (ICell - Column) / Ncol + 1
-                        End If
-                        Q = sReader.ReadSingle()
-                        If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
-                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
-                        Else
-                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
-                        End If
-                    Next i
-                    DrainFluxVals(record) = flowArray.Clone
-
-                    'Reading "  STREAM LEAKAGE"
-                Case "  STREAM LEAKAGE"
-                    ncellsRead = sReader.ReadInt32()
-
-
-                    For i = 1 To ncellsRead
-                        ICell = sReader.ReadInt32()
-
-                        If ICell <= Nrow * Ncol Then
-                            L = 1
-                            Column = (ICell Mod Ncol)
-                            Row = (ICell - Column) / Ncol + 1
-                        ElseIf ICell > Nrow * Ncol Then
-                            L = 2
-                            ICell = ICell - (Nrow * Ncol)
-                            Column = (ICell Mod Ncol)
-                            Row = (ICell - Column) / Ncol + 1
-                        End If
-                        Q = sReader.ReadSingle()
-                        If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
-                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
-                        Else
-                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
-                        End If
-                    Next 'i
-
-                    RiverFluxVals(record) = flowArray.Clone
-                    'Reading "   LAKE  SEEPAGE"
-                Case "   LAKE  SEEPAGE"
-                    ncellsRead = sReader.ReadInt32()
-                    ReDim pumpArray((Nlay * Nrow * Ncol))
-                    For i = 1 To ncellsRead
-                        ICell = sReader.ReadInt32()
-                        If ICell <= Nrow * Ncol Then
-                            L = 1
-                            Column = (ICell Mod Ncol)
-                            Row = (ICell - Column) / Ncol + 1
-                        ElseIf (ICell > Nrow * Ncol) Then
-                            L = 2
-                            ICell = ICell - (Nrow * Ncol)
-                            Column = (ICell Mod Ncol)
-                            Row = (ICell - Column) / Ncol + 1
-                        End If
-                        ' Each entry holds NoBytes values. Only the first is added to the grid;
-                        ' the rest go to pumpArray, which is not stored.
-                        For nexp = 1 To NoBytes
-                            Q = sReader.ReadSingle()
-                            If nexp = 1 Then
-                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q 'a big file stores the values in a thing of complicated logic that does NOT make sense
-
-                            Else
-
-                                pumpArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
+                            If ICell <= Nrow * Ncol Then
+                                L = 1
+                                Column = (ICell Mod Ncol)
+                                Row = (ICell - Column) / Ncol + 1
+                            ElseIf ICell > Nrow * Ncol Then
+                                L = 2
+                                ICell = ICell - (Nrow * Ncol)
+                                Column = (ICell Mod Ncol)
+                                Row = (ICell - Column) / Ncol + 1
                             End If
-                        Next 'nexp
-                    Next 'i
-                    seepTotal = SumofArray(flowArray)
-                    LakeSeepFluxVals(record) = flowArray.Clone
-                    'Reading "   RIVER LEAKAGE"
-                Case "   RIVER LEAKAGE"
-                    ncellsRead = sReader.ReadInt32()
-                    ncellsRead = sReader.ReadInt32()
-                    For i = 1 To ncellsRead
-                        ICell = sReader.ReadInt32()
-                        If ICell <= Nrow * Ncol Then
-                            L = 1
-                            Column = (ICell Mod Ncol)
-                            Row = (ICell - Column) / Ncol + 1
-                        ElseIf ICell > Nrow * Ncol Then
-                            L = 2
-                            ICell = ICell - (Nrow * Ncol)
-                            Column = (ICell Mod Ncol)
-                            Row = (ICell - Column) / Ncol + 1
-                        End If
-                        Q = sReader.ReadSingle()
-                        If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
-                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
-                        Else
-                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
-                        End If
-                    Next i
-                    ' Stream leakage and river leakage both fill RiverFluxVals. If both appear in
-                    ' one record, the later one is kept.
-                    RiverFluxVals(record) = flowArray.Clone
-                    'Reading "              ET"
-                Case "              ET"
-                    ' ET is a single layer of values and fills only layer 1.
-                    lyr = 1
-                    For rw = 1 To Nrow
-                        For k = 1 To Ncol
                             Q = sReader.ReadSingle()
-                            flowArray((lyr - 1) * (Nrow * Ncol) + (rw - 1) * Ncol + k) = Q
+                            If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
+                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
+                            Else
+                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
+                            End If
                         Next
-                    Next
-                    ETFluxVals(record) = flowArray.Clone
-                    'Reading " HEAD DEP BOUNDS" 'Mo specify the general time head variable
-                Case " HEAD DEP BOUNDS"
-                    ncellsRead = sReader.ReadInt32() 'Number Of Cells WHERE The Head Dependent Boundary condition will be applied
-                    For i = 1 To ncellsRead
-                        ICell = sReader.ReadInt32()
+                        GHeadsFluxVals(record) = flowArray.Clone
 
-                        If ICell <= Nrow * Ncol Then
-                            L = 1
-                            Column = (ICell Mod Ncol)
-                            Row = (ICell - Column) / Ncol + 1
-                        ElseIf ICell > Nrow * Ncol Then
-                            L = 2
-                            ICell = ICell - (Nrow * Ncol)
-                            Column = (ICell Mod Ncol)
-                            Row = (ICell - Column) / Ncol + 1
-                        End If
-                        Q = sReader.ReadSingle()
-                        If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
-                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
-                        Else
-                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
-                        End If
-                    Next
-                    GHeadsFluxVals(record) = flowArray.Clone
+                        'Reading simulations where GMT is used to read the recharge in the grid
+                    Case "        RECHARGE"
+                        ' One layer number per cell comes first, then one value per cell, which is
+                        ' placed in that layer.
+                        Array.Clear(activeCells, 1, activeCells.Length - 1)
 
-                    'Reading simulations where GMT is used to read the recharge in the grid
-                Case "        RECHARGE"
-                    ' One layer number per cell comes first, then one value per cell, which is
-                    ' placed in that layer.
-                    Array.Clear(activeCells, 1, activeCells.Length - 1)
-
-                    For rw = 1 To Nrow
-                        For k = 1 To Ncol
-                            activeCells(((rw - 1) * Ncol) + k) = sReader.ReadInt32()
+                        For rw = 1 To Nrow
+                            For k = 1 To Ncol
+                                activeCells(((rw - 1) * Ncol) + k) = sReader.ReadInt32()
+                            Next
                         Next
-                    Next
-                    For rw = 1 To Nrow
-                        For k = 1 To Ncol
-                            L = activeCells(((rw - 1) * Ncol) + k)
-                            flowArray((L - 1) * (Nrow * Ncol) + (rw - 1) * Ncol + k) += sReader.ReadSingle()
+                        For rw = 1 To Nrow
+                            For k = 1 To Ncol
+                                L = activeCells(((rw - 1) * Ncol) + k)
+                                flowArray((L - 1) * (Nrow * Ncol) + (rw - 1) * Ncol + k) += sReader.ReadSingle()
+                            Next
                         Next
-                    Next
-                    RechFluxVals(record) = flowArray.Clone
-            End Select
+                        RechFluxVals(record) = flowArray.Clone
+                End Select
 
-        Loop While FN.Position < FN.Length
+            Loop While FN.Position < FN.Length
 
-        Dim reportstring As String = "MODFLOW *.ccf file finished reading successfuly"
-        reportstring += vbCrLf & "   NoRows = " & CStr(Nrow)
-        reportstring += vbCrLf & "   NoCols = " & CStr(Ncol)
-        reportstring += vbCrLf & "   NoLayers = " & CStr(Nlay)
-        reportstring += vbCrLf & "   Last Stress Period = " & CStr(record)
-        reportstring += vbCrLf & "   Last Stress Period = " & CStr(record)
-        RaiseEvent MessageOut(reportstring)
-        Kstps = record
-        FN.Close()
+            Dim reportstring As String = "MODFLOW *.ccf file finished reading successfuly"
+            reportstring += vbCrLf & "   NoRows = " & CStr(Nrow)
+            reportstring += vbCrLf & "   NoCols = " & CStr(Ncol)
+            reportstring += vbCrLf & "   NoLayers = " & CStr(Nlay)
+            reportstring += vbCrLf & "   Last Stress Period = " & CStr(record)
+            reportstring += vbCrLf & "   Last Stress Period = " & CStr(record)
+            RaiseEvent MessageOut(reportstring)
+            Kstps = record
+        Finally
+            FN.Close()
+        End Try
 
         Return ETFluxVals
     End Function
