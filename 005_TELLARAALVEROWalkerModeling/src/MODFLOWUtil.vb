@@ -395,31 +395,31 @@ Public Class MODFLOWUtil
         Else
             CF = New FileStream(FileNameCF, FileMode.Open)
             Try
-                sR = New IO.BinaryReader(CF)
-                Kstp = 1
+            sR = New IO.BinaryReader(CF)
+            Kstp = 1
 
-                ' In order, the header gives an unused integer, the stress period, another integer, a
-                ' 16-character label, then the columns, rows and layers.
-                dummy_int = sR.ReadInt32()
-                stressPeriod = sR.ReadInt32()
-                dummy_int = sR.ReadInt32()
-                FlowDataType = New String(sR.ReadChars(16))
-                Ncol = sR.ReadInt32()
-                Nrow = sR.ReadInt32()
-                Nlay = sR.ReadInt32()
-                dummy_int = sR.ReadInt32()
-                'Here we are going to calculate the number of timeSteps
-                'fist calculate length of file
-                FileLen = CF.Length
-                'Calculate expected length of one time Step
-                FileLenExp = (10 * Nlay * Nrow * Ncol * 4) + 520
-                'second calculate number of time steps
-                Kstps = FileLen / FileLenExp
-                ' The step count above assumes each step takes ten full grids of 4-byte values plus
-                ' 520 bytes. For example, 2 layers of 100 by 50 cells give 400000 + 520 = 400520
-                ' bytes. A length that is not a multiple of this leaves Kstps fractional.
+            ' In order, the header gives an unused integer, the stress period, another integer, a
+            ' 16-character label, then the columns, rows and layers.
+            dummy_int = sR.ReadInt32()
+            stressPeriod = sR.ReadInt32()
+            dummy_int = sR.ReadInt32()
+            FlowDataType = New String(sR.ReadChars(16))
+            Ncol = sR.ReadInt32()
+            Nrow = sR.ReadInt32()
+            Nlay = sR.ReadInt32()
+            dummy_int = sR.ReadInt32()
+            'Here we are going to calculate the number of timeSteps
+            'fist calculate length of file
+            FileLen = CF.Length
+            'Calculate expected length of one time Step
+            FileLenExp = (10 * Nlay * Nrow * Ncol * 4) + 520
+            'second calculate number of time steps
+            Kstps = FileLen / FileLenExp
+            ' The step count above assumes each step takes ten full grids of 4-byte values plus
+            ' 520 bytes. For example, 2 layers of 100 by 50 cells give 400000 + 520 = 400520
+            ' bytes. A length that is not a multiple of this leaves Kstps fractional.
             Finally
-                CF.Close()
+            CF.Close()
             End Try
         End If
     End Sub
@@ -454,37 +454,37 @@ Public Class MODFLOWUtil
         FN = FreeFile()
         FileOpen(FN, OpenFile, OpenMode.Input)
         Try
-            ' The first token is the record count, and the next two tokens are skipped as column
-            ' headings.
-            NumVarRead = ReadFromFile(FN)
+        ' The first token is the record count, and the next two tokens are skipped as column
+        ' headings.
+        NumVarRead = ReadFromFile(FN)
 
-            B = ReadFromFile(FN) 'First Columns are  rch,row,column and concentration
+        B = ReadFromFile(FN) 'First Columns are  rch,row,column and concentration
+        B = ReadFromFile(FN)
+        For I = 1 To NumVarRead
+            ' Each record has six tokens: layer, row and column, then three that are skipped.
+            CellsRead(0) = ReadFromFile(FN)
+            CellsRead(1) = ReadFromFile(FN)
+            CellsRead(2) = ReadFromFile(FN)
             B = ReadFromFile(FN)
-            For I = 1 To NumVarRead
-                ' Each record has six tokens: layer, row and column, then three that are skipped.
-                CellsRead(0) = ReadFromFile(FN)
-                CellsRead(1) = ReadFromFile(FN)
-                CellsRead(2) = ReadFromFile(FN)
-                B = ReadFromFile(FN)
-                B = ReadFromFile(FN)
-                B = ReadFromFile(FN)
-                CellLayer = CellsRead(0) : CellRow = CellsRead(1) : CellCol = CellsRead(2)
-                RivCellNum = (CellRow - 1) * Ncol + CellCol
-                isnew = False
-                ' isnew is True when the cell number is already listed. A repeated cell keeps the
-                ' layer of its first record, which also avoids a duplicate key in RivCellsLayer.
-                For L = 1 To RivCells.Count
-                    If RiverCells(L) = RivCellNum Then isnew = True : Exit For
-                Next
-
-                If Not isnew Then
-                    RivCells.Add(RivCellNum)
-                    ' Keyed by the cell number as text, which is how RiverCellsLayer looks it up.
-                    RivCellsLayer.Add(CellLayer, RivCellNum.ToString)
-                End If
+            B = ReadFromFile(FN)
+            B = ReadFromFile(FN)
+            CellLayer = CellsRead(0) : CellRow = CellsRead(1) : CellCol = CellsRead(2)
+            RivCellNum = (CellRow - 1) * Ncol + CellCol
+            isnew = False
+            ' isnew is True when the cell number is already listed. A repeated cell keeps the
+            ' layer of its first record, which also avoids a duplicate key in RivCellsLayer.
+            For L = 1 To RivCells.Count
+                If RiverCells(L) = RivCellNum Then isnew = True : Exit For
             Next
+
+            If Not isnew Then
+                RivCells.Add(RivCellNum)
+                ' Keyed by the cell number as text, which is how RiverCellsLayer looks it up.
+                RivCellsLayer.Add(CellLayer, RivCellNum.ToString)
+            End If
+        Next
         Finally
-            FileClose(FN)
+        FileClose(FN)
         End Try
         RiverCellsAvailable = True
     End Sub
@@ -751,58 +751,58 @@ Public Class MODFLOWUtil
         Else
             MTF = New FileStream(conFileName, FileMode.Open)
             Try
-                sR = New BinaryReader(MTF)
-                ' Concentration(step)(layer)(cell) is 1-based at every level.
-                ReDim Concentration(Kstps)
+            sR = New BinaryReader(MTF)
+            ' Concentration(step)(layer)(cell) is 1-based at every level.
+            ReDim Concentration(Kstps)
 
-                ReDim TmpConcentration(Nlay)
-                Dim ConcData((Nrow * Ncol)) As Single
-                RaiseEvent ShowProgressBar("Reading Concentration File.... ", Int(Kstps))
-                ' The data starts at byte 152 with an integer that every step's marks must match.
-                sR.BaseStream.Position = 152
-                dummy_int = sR.ReadInt32()
-                For Kstp = 1 To Int(Kstps)
-                    RaiseEvent StepProgressBar()
-                    ' Skips that many bytes, then expects the same integer again. A mismatch stops the
-                    ' read, keeping the steps loaded so far.
-                    sR.BaseStream.Position = sR.BaseStream.Position + dummy_int
-                    dummy_int2 = sR.ReadInt32()
-                    If dummy_int <> dummy_int2 Then
-                        MsgBox("The number read from file at time step " & Kstp & Chr(13) & _
-                               "is not the expected. There might be and error reading XXXX.ccf file", MsgBoxStyle.Critical)
-                        Exit Sub
-                    End If
-                    RaiseEvent StepProgressBar()
-                    blockLen = sR.ReadInt32()
-                    ReDim ConcData((Nrow * Ncol))
-                    For L = 1 To Nlay
-                        For R = 1 To Nrow
-                            For C = 1 To Ncol
-                                ConcentrationInCell = sR.ReadSingle()
-                                ConcData((R - 1) * Ncol + C) = ConcentrationInCell
-                            Next C
-                        Next R
-                        ' ConcData is reused for every layer of a step and TmpConcentration for every
-                        ' step, so each must be stored as a copy.
-                        TmpConcentration(L) = ConcData.Clone
-                    Next L
-                    Concentration(Kstp) = TmpConcentration.Clone
+            ReDim TmpConcentration(Nlay)
+            Dim ConcData((Nrow * Ncol)) As Single
+            RaiseEvent ShowProgressBar("Reading Concentration File.... ", Int(Kstps))
+            ' The data starts at byte 152 with an integer that every step's marks must match.
+            sR.BaseStream.Position = 152
+            dummy_int = sR.ReadInt32()
+            For Kstp = 1 To Int(Kstps)
+                RaiseEvent StepProgressBar()
+                ' Skips that many bytes, then expects the same integer again. A mismatch stops the
+                ' read, keeping the steps loaded so far.
+                sR.BaseStream.Position = sR.BaseStream.Position + dummy_int
+                dummy_int2 = sR.ReadInt32()
+                If dummy_int <> dummy_int2 Then
+                    MsgBox("The number read from file at time step " & Kstp & Chr(13) & _
+                           "is not the expected. There might be and error reading XXXX.ccf file", MsgBoxStyle.Critical)
+                    Exit Sub
+                End If
+                RaiseEvent StepProgressBar()
+                blockLen = sR.ReadInt32()
+                ReDim ConcData((Nrow * Ncol))
+                For L = 1 To Nlay
+                    For R = 1 To Nrow
+                        For C = 1 To Ncol
+                            ConcentrationInCell = sR.ReadSingle()
+                            ConcData((R - 1) * Ncol + C) = ConcentrationInCell
+                        Next C
+                    Next R
+                    ' ConcData is reused for every layer of a step and TmpConcentration for every
+                    ' step, so each must be stored as a copy.
+                    TmpConcentration(L) = ConcData.Clone
+                Next L
+                Concentration(Kstp) = TmpConcentration.Clone
 
-                    dummy_int2 = sR.ReadInt32()
-                    If dummy_int <> dummy_int2 Then
-                        MsgBox("The number read from file at time step " & Kstp & Chr(13) & _
-                               "is not the expected. There might be and error reading XXXX.ccf file", MsgBoxStyle.Critical)
-                        Exit Sub
-                    End If
-                    ' Between steps, integers are skipped until the marker value comes round again.
-                    If (Kstp < Kstps) Then
-                        Do
-                            dummy_int2 = sR.ReadInt32()
-                        Loop Until dummy_int = dummy_int2
-                    End If
-                Next Kstp
+                dummy_int2 = sR.ReadInt32()
+                If dummy_int <> dummy_int2 Then
+                    MsgBox("The number read from file at time step " & Kstp & Chr(13) & _
+                           "is not the expected. There might be and error reading XXXX.ccf file", MsgBoxStyle.Critical)
+                    Exit Sub
+                End If
+                ' Between steps, integers are skipped until the marker value comes round again.
+                If (Kstp < Kstps) Then
+                    Do
+                        dummy_int2 = sR.ReadInt32()
+                    Loop Until dummy_int = dummy_int2
+                End If
+            Next Kstp
             Finally
-                MTF.Close()
+            MTF.Close()
             End Try
         End If
     End Sub
@@ -911,350 +911,347 @@ Public Class MODFLOWUtil
         nexp = FreeFile()
         Debug.WriteLine("{0} already exists!", FileNameCF)
         Dim FN As New FileStream(FileNameCF, FileMode.Open)
-        Try
-            Dim sReader As New BinaryReader(FN)
-            FileLen = sReader.BaseStream.Length
-            StorageVals = New Array(1) {}
-            WellsFluxVals = New Array(1) {}
-            PumpFluxVals = New Array(1) {}
-            DrainFluxVals = New Array(1) {}
-            RiverFluxVals = New Array(1) {}
-            LakeSeepFluxVals = New Array(1) {}
-            ETFluxVals = New Array(1) {}
-            GHeadsFluxVals = New Array(1) {}
-            RechFluxVals = New Array(1) {}
-            Dim activeCells(1) As Integer
-            Dim flowArray(1) As Single
-            Do
-                'Here the File Pointer is at the end of previous read time step
-                dummy_int = sReader.ReadInt32() 'These variables are used to check if there is a problem reading the time step
-                tsRead = record
-                record = sReader.ReadInt32()
-                ReDim Preserve StorageVals(record)
-                ReDim Preserve WellsFluxVals(record)
-                ReDim Preserve PumpFluxVals(record)
-                ReDim Preserve DrainFluxVals(record)
-                ReDim Preserve RiverFluxVals(record)
-                ReDim Preserve LakeSeepFluxVals(record)
-                ReDim Preserve ETFluxVals(record)
-                ReDim Preserve GHeadsFluxVals(record)
-                ReDim Preserve RechFluxVals(record)
+        Dim sReader As New BinaryReader(FN)
+        FileLen = sReader.BaseStream.Length
+        StorageVals = New Array(1) {}
+        WellsFluxVals = New Array(1) {}
+        PumpFluxVals = New Array(1) {}
+        DrainFluxVals = New Array(1) {}
+        RiverFluxVals = New Array(1) {}
+        LakeSeepFluxVals = New Array(1) {}
+        ETFluxVals = New Array(1) {}
+        GHeadsFluxVals = New Array(1) {}
+        RechFluxVals = New Array(1) {}
+        Dim activeCells(1) As Integer
+        Dim flowArray(1) As Single
+        Do
+            'Here the File Pointer is at the end of previous read time step
+            dummy_int = sReader.ReadInt32() 'These variables are used to check if there is a problem reading the time step
+            tsRead = record
+            record = sReader.ReadInt32()
+            ReDim Preserve StorageVals(record)
+            ReDim Preserve WellsFluxVals(record)
+            ReDim Preserve PumpFluxVals(record)
+            ReDim Preserve DrainFluxVals(record)
+            ReDim Preserve RiverFluxVals(record)
+            ReDim Preserve LakeSeepFluxVals(record)
+            ReDim Preserve ETFluxVals(record)
+            ReDim Preserve GHeadsFluxVals(record)
+            ReDim Preserve RechFluxVals(record)
 
-                If record <> tsRead Then
-                    RaiseEvent StepProgressBar()
+            If record <> tsRead Then
+                RaiseEvent StepProgressBar()
+            End If
+            FlowDataType = New String(sReader.ReadChars(16))
+            Ncol = sReader.ReadInt32()
+            Nrow = sReader.ReadInt32()
+            Nlay = sReader.ReadInt32()
+            ' This header stores the layer count as a negative number, so the sign is flipped.
+            Nlay = Nlay * -1
+            ' A length of 2 means the arrays still have their first size, so they are sized once
+            ' from the first header. Later records clear the working grid so that each term holds
+            ' only its own values.
+            If flowArray.Length = 2 Then
+                ReDim activeCells(Nrow * Ncol)
+                ReDim flowArray(Nlay * Nrow * Ncol)
+            Else
+                Array.Clear(flowArray, 1, flowArray.Length - 1)
+            End If
+            Laytyp = sReader.ReadInt32()
+            Layavg = sReader.ReadSingle()
+            ntimes = sReader.ReadInt32()
+            Ipps = sReader.ReadInt32()
+
+            ' With header type 5 a count follows, and one 16-character name is skipped for each
+            ' entry after the first. NoBytes keeps this count for the lake seepage values.
+            If Laytyp = 5 Then
+                NoBytes = sReader.ReadInt32()
+                If NoBytes > 1 Then
+                    For nexp = 2 To NoBytes
+                        dum = New String(sReader.ReadChars(16))
+                        Application.DoEvents()
+                    Next
                 End If
-                FlowDataType = New String(sReader.ReadChars(16))
-                Ncol = sReader.ReadInt32()
-                Nrow = sReader.ReadInt32()
-                Nlay = sReader.ReadInt32()
-                ' This header stores the layer count as a negative number, so the sign is flipped.
-                Nlay = Nlay * -1
-                ' A length of 2 means the arrays still have their first size, so they are sized once
-                ' from the first header. Later records clear the working grid so that each term holds
-                ' only its own values.
-                If flowArray.Length = 2 Then
-                    ReDim activeCells(Nrow * Ncol)
-                    ReDim flowArray(Nlay * Nrow * Ncol)
-                Else
-                    Array.Clear(flowArray, 1, flowArray.Length - 1)
-                End If
-                Laytyp = sReader.ReadInt32()
-                Layavg = sReader.ReadSingle()
-                ntimes = sReader.ReadInt32()
-                Ipps = sReader.ReadInt32()
+            End If
+            'As the information in the ccf is so different, read every possibility
 
-                ' With header type 5 a count follows, and one 16-character name is skipped for each
-                ' entry after the first. NoBytes keeps this count for the lake seepage values.
-                If Laytyp = 5 Then
-                    NoBytes = sReader.ReadInt32()
-                    If NoBytes > 1 Then
-                        For nexp = 2 To NoBytes
-                            dum = New String(sReader.ReadChars(16))
-                            Application.DoEvents()
-                        Next
-                    End If
-                End If
-                'As the information in the ccf is so different, read every possibility
+            'Reading Storage Calculates dh/dt for unsteady state simulations
 
-                'Reading Storage Calculates dh/dt for unsteady state simulations
-
-                Select Case FlowDataType
-                    ' Labels must match the padded 16-character text exactly, spaces included.
-                    Case "         STORAGE"
-                        For lyr = 1 To Nlay
-                            For rw = 1 To Nrow
-                                For k = 1 To Ncol
-                                    Q = sReader.ReadSingle()
-                                    flowArray((lyr - 1) * (Nrow * Ncol) + (rw - 1) * Ncol + k) = Q
-                                Next
-                            Next
-                        Next
-                        StorageVals(record) = flowArray.Clone
-                        'Reading "   CONSTANT HEAD"
-                        'WC and WS are not recorded .CCF file so we just read it to advance the file pointer
-                    Case "   CONSTANT HEAD"
-                        ' These entries are read only to move the file position past them.
-                        ncellsRead = sReader.ReadInt32()
-                        For i = 1 To ncellsRead
-                            ICell = sReader.ReadInt32()
-                            ExpectToRead = sReader.ReadSingle()
-                        Next
-
-                        'Reading "FLOW RIGHT FACE "  Conductanse for 2k this is the Sum, on the cell, of the flow through its faces
-                        'where none of the faceflows have directions assigned. That is, the flows into the cell from a neighbor are
-                        'given as positive, while the flows out of the cell to a neigbor are given as negative.
-                    Case "FLOW RIGHT FACE "
-                        ' Grid values are read and dropped only to move past them.
-                        For lyr = 1 To Nlay
-                            For rw = 1 To Nrow
-                                For k = 1 To Ncol
-                                    Q = sReader.ReadSingle()
-                                Next
-                            Next
-                        Next
-
-                        'Reading "FLOW FRONT FACE "
-                    Case "FLOW FRONT FACE "
-                        For lyr = 1 To Nlay
-                            For rw = 1 To Nrow
-                                For k = 1 To Ncol
-                                    Q = sReader.ReadSingle()
-                                Next
-                            Next
-                        Next
-
-                        'Reading "FLOW LOWER FACE "
-                    Case "FLOW LOWER FACE "
-                        For lyr = 1 To Nlay
-                            For rw = 1 To Nrow
-                                For k = 1 To Ncol
-                                    Q = sReader.ReadSingle()
-                                Next
-                            Next
-                        Next
-
-                        'Reading Wells
-                    Case "           WELLS"
-                        ncellsRead = sReader.ReadInt32()
-                        ReDim pumpArray((Nlay * Nrow * Ncol))
-
-                        For i = 1 To ncellsRead
-                            ' Each list entry gives a cell number and a rate. Cells of the second and
-                            ' deeper layers are counted on from the first layer's last cell.
-                            ICell = sReader.ReadInt32()
-                            'Obtaining cell Column:
-                            If ICell <= Nrow * Ncol Then
-                                L = 1
-                                ' Splitting into row and column and then recombining gives back the
-                                ' in-layer cell number, even when it is a multiple of Ncol. With 10
-                                ' columns, cell 20 gives column 0 and row 3, so (3 - 1) * 10 + 0 = 20.
-                                Column = (ICell Mod Ncol)
-                                Row = (ICell - Column) / Ncol + 1
-                            ElseIf (ICell > Nrow * Ncol) And (ICell <= (Nrow * Ncol) * Nlay) Then
-                                L = (ICell - 1) \ (Nrow * Ncol) + 1
-                                ICell = ICell - (L - 1) * (Nrow * Ncol)
-                                Column = (ICell Mod Ncol)
-                                Row = (ICell - Column) / Ncol + 1
-                            Else
-                                MessageBox.Show("unknown cell number")
-
-                            End If
-                            Q = sReader.ReadSingle()
-                            ' Repeated entries for the same cell are added together.
-                            If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
-                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
-                            Else
-                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
-                            End If
-                            If Q < 0 Then
-                                ' Only withdrawals go here. They are stored at the in-layer cell
-                                ' number, so all layers share a slot.
-                                pumpArray(ICell) += Q
-                            End If
-                        Next 'i
-
-                        WellsFluxVals(record) = flowArray.Clone
-                        PumpFluxVals(record) = pumpArray.Clone
-
-                        'Reading "          DRAINS"
-                    Case "          DRAINS"
-                        ' The first integer is overwritten; the second is the entry count.
-                        ncellsRead = sReader.ReadInt32()
-                        ncellsRead = sReader.ReadInt32()
-                        For i = 1 To ncellsRead
-                            ICell = sReader.ReadInt32()
-                            If ICell <= Nrow * Ncol Then
-                                L = 1
-                                Column = (ICell Mod Ncol)
-                                Row = (ICell - Column) / Ncol + 1
-                            ElseIf ICell > Nrow * Ncol Then
-                                L = 2
-                                ICell = ICell - (Nrow * Ncol)
-                                Column = (ICell Mod Ncol)
-                                Row = (ICell - Column) / Ncol + 1
-                            End If
-                            Q = sReader.ReadSingle()
-                            If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
-                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
-                            Else
-                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
-                            End If
-                        Next i
-                        DrainFluxVals(record) = flowArray.Clone
-
-                        'Reading "  STREAM LEAKAGE"
-                    Case "  STREAM LEAKAGE"
-                        ncellsRead = sReader.ReadInt32()
-
-
-                        For i = 1 To ncellsRead
-                            ICell = sReader.ReadInt32()
-
-                            If ICell <= Nrow * Ncol Then
-                                L = 1
-                                Column = (ICell Mod Ncol)
-                                Row = (ICell - Column) / Ncol + 1
-                            ElseIf ICell > Nrow * Ncol Then
-                                L = 2
-                                ICell = ICell - (Nrow * Ncol)
-                                Column = (ICell Mod Ncol)
-                                Row = (ICell - Column) / Ncol + 1
-                            End If
-                            Q = sReader.ReadSingle()
-                            If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
-                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
-                            Else
-                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
-                            End If
-                        Next 'i
-
-                        RiverFluxVals(record) = flowArray.Clone
-                        'Reading "   LAKE  SEEPAGE"
-                    Case "   LAKE  SEEPAGE"
-                        ncellsRead = sReader.ReadInt32()
-                        ReDim pumpArray((Nlay * Nrow * Ncol))
-                        For i = 1 To ncellsRead
-                            ICell = sReader.ReadInt32()
-                            If ICell <= Nrow * Ncol Then
-                                L = 1
-                                Column = (ICell Mod Ncol)
-                                Row = (ICell - Column) / Ncol + 1
-                            ElseIf (ICell > Nrow * Ncol) Then
-                                L = 2
-                                ICell = ICell - (Nrow * Ncol)
-                                Column = (ICell Mod Ncol)
-                                Row = (ICell - Column) / Ncol + 1
-                            End If
-                            ' Each entry holds NoBytes values. Only the first is added to the grid;
-                            ' the rest go to pumpArray, which is not stored.
-                            For nexp = 1 To NoBytes
-                                Q = sReader.ReadSingle()
-                                If nexp = 1 Then
-                                    flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q 'a big file stores the values in a thing of complicated logic that does NOT make sense
-
-                                Else
-
-                                    pumpArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
-                                End If
-                            Next 'nexp
-                        Next 'i
-                        seepTotal = SumofArray(flowArray)
-                        LakeSeepFluxVals(record) = flowArray.Clone
-                        'Reading "   RIVER LEAKAGE"
-                    Case "   RIVER LEAKAGE"
-                        ncellsRead = sReader.ReadInt32()
-                        ncellsRead = sReader.ReadInt32()
-                        For i = 1 To ncellsRead
-                            ICell = sReader.ReadInt32()
-                            If ICell <= Nrow * Ncol Then
-                                L = 1
-                                Column = (ICell Mod Ncol)
-                                Row = (ICell - Column) / Ncol + 1
-                            ElseIf ICell > Nrow * Ncol Then
-                                L = 2
-                                ICell = ICell - (Nrow * Ncol)
-                                Column = (ICell Mod Ncol)
-                                Row = (ICell - Column) / Ncol + 1
-                            End If
-                            Q = sReader.ReadSingle()
-                            If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
-                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
-                            Else
-                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
-                            End If
-                        Next i
-                        ' Stream leakage and river leakage both fill RiverFluxVals. If both appear in
-                        ' one record, the later one is kept.
-                        RiverFluxVals(record) = flowArray.Clone
-                        'Reading "              ET"
-                    Case "              ET"
-                        ' ET is a single layer of values and fills only layer 1.
-                        lyr = 1
+            Select Case FlowDataType
+                ' Labels must match the padded 16-character text exactly, spaces included.
+                Case "         STORAGE"
+                    For lyr = 1 To Nlay
                         For rw = 1 To Nrow
                             For k = 1 To Ncol
                                 Q = sReader.ReadSingle()
                                 flowArray((lyr - 1) * (Nrow * Ncol) + (rw - 1) * Ncol + k) = Q
                             Next
                         Next
-                        ETFluxVals(record) = flowArray.Clone
-                        'Reading " HEAD DEP BOUNDS" 'Mo specify the general time head variable
-                    Case " HEAD DEP BOUNDS"
-                        ncellsRead = sReader.ReadInt32() 'Number Of Cells WHERE The Head Dependent Boundary condition will be applied
-                        For i = 1 To ncellsRead
-                            ICell = sReader.ReadInt32()
+                    Next
+                    StorageVals(record) = flowArray.Clone
+                    'Reading "   CONSTANT HEAD"
+                    'WC and WS are not recorded .CCF file so we just read it to advance the file pointer
+                Case "   CONSTANT HEAD"
+                    ' These entries are read only to move the file position past them.
+                    ncellsRead = sReader.ReadInt32()
+                    For i = 1 To ncellsRead
+                        ICell = sReader.ReadInt32()
+                        ExpectToRead = sReader.ReadSingle()
+                    Next
 
-                            If ICell <= Nrow * Ncol Then
-                                L = 1
-                                Column = (ICell Mod Ncol)
-                                Row = (ICell - Column) / Ncol + 1
-                            ElseIf ICell > Nrow * Ncol Then
-                                L = 2
-                                ICell = ICell - (Nrow * Ncol)
-                                Column = (ICell Mod Ncol)
-                                Row = (ICell - Column) / Ncol + 1
-                            End If
+                    'Reading "FLOW RIGHT FACE "  Conductanse for 2k this is the Sum, on the cell, of the flow through its faces
+                    'where none of the faceflows have directions assigned. That is, the flows into the cell from a neighbor are
+                    'given as positive, while the flows out of the cell to a neigbor are given as negative.
+                Case "FLOW RIGHT FACE "
+                    ' Grid values are read and dropped only to move past them.
+                    For lyr = 1 To Nlay
+                        For rw = 1 To Nrow
+                            For k = 1 To Ncol
+                                Q = sReader.ReadSingle()
+                            Next
+                        Next
+                    Next
+
+                    'Reading "FLOW FRONT FACE "
+                Case "FLOW FRONT FACE "
+                    For lyr = 1 To Nlay
+                        For rw = 1 To Nrow
+                            For k = 1 To Ncol
+                                Q = sReader.ReadSingle()
+                            Next
+                        Next
+                    Next
+
+                    'Reading "FLOW LOWER FACE "
+                Case "FLOW LOWER FACE "
+                    For lyr = 1 To Nlay
+                        For rw = 1 To Nrow
+                            For k = 1 To Ncol
+                                Q = sReader.ReadSingle()
+                            Next
+                        Next
+                    Next
+
+                    'Reading Wells
+                Case "           WELLS"
+                    ncellsRead = sReader.ReadInt32()
+                    ReDim pumpArray((Nlay * Nrow * Ncol))
+
+                    For i = 1 To ncellsRead
+                        ' Each list entry gives a cell number and a rate. Cells of the second and
+                        ' deeper layers are counted on from the first layer's last cell.
+                        ICell = sReader.ReadInt32()
+                        'Obtaining cell Column:
+                        If ICell <= Nrow * Ncol Then
+                            L = 1
+                            ' Splitting into row and column and then recombining gives back the
+                            ' in-layer cell number, even when it is a multiple of Ncol. With 10
+                            ' columns, cell 20 gives column 0 and row 3, so (3 - 1) * 10 + 0 = 20.
+                            Column = (ICell Mod Ncol)
+                            Row = (ICell - Column) / Ncol + 1
+                        ElseIf (ICell > Nrow * Ncol) And (ICell <= (Nrow * Ncol) * Nlay) Then
+                            L = (ICell - 1) \ (Nrow * Ncol) + 1
+                            ICell = ICell - (L - 1) * (Nrow * Ncol)
+                            Column = (ICell Mod Ncol)
+                            Row = (ICell - Column) / Ncol + 1
+                        Else
+                            MessageBox.Show("unknown cell number")
+
+                        End If
+                        Q = sReader.ReadSingle()
+                        ' Repeated entries for the same cell are added together.
+                        If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
+                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
+                        Else
+                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
+                        End If
+                        If Q < 0 Then
+                            ' Only withdrawals go here. They are stored at the in-layer cell
+                            ' number, so all layers share a slot.
+                            pumpArray(ICell) += Q
+                        End If
+                    Next 'i
+
+                    WellsFluxVals(record) = flowArray.Clone
+                    PumpFluxVals(record) = pumpArray.Clone
+
+                    'Reading "          DRAINS"
+                Case "          DRAINS"
+                    ' The first integer is overwritten; the second is the entry count.
+                    ncellsRead = sReader.ReadInt32()
+                    ncellsRead = sReader.ReadInt32()
+                    For i = 1 To ncellsRead
+                        ICell = sReader.ReadInt32()
+                        If ICell <= Nrow * Ncol Then
+                            L = 1
+                            Column = (ICell Mod Ncol)
+                            Row = (ICell - Column) / Ncol + 1
+                        ElseIf ICell > Nrow * Ncol Then
+                            L = 2
+                            ICell = ICell - (Nrow * Ncol)
+                            Column = (ICell Mod Ncol)
+                            Row = (ICell - Column) / Ncol + 1
+                        End If
+                        Q = sReader.ReadSingle()
+                        If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
+                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
+                        Else
+                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
+                        End If
+                    Next i
+                    DrainFluxVals(record) = flowArray.Clone
+
+                    'Reading "  STREAM LEAKAGE"
+                Case "  STREAM LEAKAGE"
+                    ncellsRead = sReader.ReadInt32()
+
+
+                    For i = 1 To ncellsRead
+                        ICell = sReader.ReadInt32()
+
+                        If ICell <= Nrow * Ncol Then
+                            L = 1
+                            Column = (ICell Mod Ncol)
+                            Row = (ICell - Column) / Ncol + 1
+                        ElseIf ICell > Nrow * Ncol Then
+                            L = 2
+                            ICell = ICell - (Nrow * Ncol)
+                            Column = (ICell Mod Ncol)
+                            Row = (ICell - Column) / Ncol + 1
+                        End If
+                        Q = sReader.ReadSingle()
+                        If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
+                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
+                        Else
+                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
+                        End If
+                    Next 'i
+
+                    RiverFluxVals(record) = flowArray.Clone
+                    'Reading "   LAKE  SEEPAGE"
+                Case "   LAKE  SEEPAGE"
+                    ncellsRead = sReader.ReadInt32()
+                    ReDim pumpArray((Nlay * Nrow * Ncol))
+                    For i = 1 To ncellsRead
+                        ICell = sReader.ReadInt32()
+                        If ICell <= Nrow * Ncol Then
+                            L = 1
+                            Column = (ICell Mod Ncol)
+                            Row = (ICell - Column) / Ncol + 1
+                        ElseIf (ICell > Nrow * Ncol) Then
+                            L = 2
+                            ICell = ICell - (Nrow * Ncol)
+                            Column = (ICell Mod Ncol)
+                            Row = (ICell - Column) / Ncol + 1
+                        End If
+                        ' Each entry holds NoBytes values. Only the first is added to the grid;
+                        ' the rest go to pumpArray, which is not stored.
+                        For nexp = 1 To NoBytes
                             Q = sReader.ReadSingle()
-                            If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
-                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
+                            If nexp = 1 Then
+                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q 'a big file stores the values in a thing of complicated logic that does NOT make sense
+
                             Else
-                                flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
+
+                                pumpArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
                             End If
+                        Next 'nexp
+                    Next 'i
+                    seepTotal = SumofArray(flowArray)
+                    LakeSeepFluxVals(record) = flowArray.Clone
+                    'Reading "   RIVER LEAKAGE"
+                Case "   RIVER LEAKAGE"
+                    ncellsRead = sReader.ReadInt32()
+                    ncellsRead = sReader.ReadInt32()
+                    For i = 1 To ncellsRead
+                        ICell = sReader.ReadInt32()
+                        If ICell <= Nrow * Ncol Then
+                            L = 1
+                            Column = (ICell Mod Ncol)
+                            Row = (ICell - Column) / Ncol + 1
+                        ElseIf ICell > Nrow * Ncol Then
+                            L = 2
+                            ICell = ICell - (Nrow * Ncol)
+                            Column = (ICell Mod Ncol)
+                            Row = (ICell - Column) / Ncol + 1
+                        End If
+                        Q = sReader.ReadSingle()
+                        If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
+                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
+                        Else
+                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
+                        End If
+                    Next i
+                    ' Stream leakage and river leakage both fill RiverFluxVals. If both appear in
+                    ' one record, the later one is kept.
+                    RiverFluxVals(record) = flowArray.Clone
+                    'Reading "              ET"
+                Case "              ET"
+                    ' ET is a single layer of values and fills only layer 1.
+                    lyr = 1
+                    For rw = 1 To Nrow
+                        For k = 1 To Ncol
+                            Q = sReader.ReadSingle()
+                            flowArray((lyr - 1) * (Nrow * Ncol) + (rw - 1) * Ncol + k) = Q
                         Next
-                        GHeadsFluxVals(record) = flowArray.Clone
+                    Next
+                    ETFluxVals(record) = flowArray.Clone
+                    'Reading " HEAD DEP BOUNDS" 'Mo specify the general time head variable
+                Case " HEAD DEP BOUNDS"
+                    ncellsRead = sReader.ReadInt32() 'Number Of Cells WHERE The Head Dependent Boundary condition will be applied
+                    For i = 1 To ncellsRead
+                        ICell = sReader.ReadInt32()
 
-                        'Reading simulations where GMT is used to read the recharge in the grid
-                    Case "        RECHARGE"
-                        ' One layer number per cell comes first, then one value per cell, which is
-                        ' placed in that layer.
-                        Array.Clear(activeCells, 1, activeCells.Length - 1)
+                        If ICell <= Nrow * Ncol Then
+                            L = 1
+                            Column = (ICell Mod Ncol)
+                            Row = (ICell - Column) / Ncol + 1
+                        ElseIf ICell > Nrow * Ncol Then
+                            L = 2
+                            ICell = ICell - (Nrow * Ncol)
+                            Column = (ICell Mod Ncol)
+                            Row = (ICell - Column) / Ncol + 1
+                        End If
+                        Q = sReader.ReadSingle()
+                        If flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = 0 Then
+                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) = Q
+                        Else
+                            flowArray((L - 1) * (Nrow * Ncol) + (Row - 1) * Ncol + Column) += Q
+                        End If
+                    Next
+                    GHeadsFluxVals(record) = flowArray.Clone
 
-                        For rw = 1 To Nrow
-                            For k = 1 To Ncol
-                                activeCells(((rw - 1) * Ncol) + k) = sReader.ReadInt32()
-                            Next
+                    'Reading simulations where GMT is used to read the recharge in the grid
+                Case "        RECHARGE"
+                    ' One layer number per cell comes first, then one value per cell, which is
+                    ' placed in that layer.
+                    Array.Clear(activeCells, 1, activeCells.Length - 1)
+
+                    For rw = 1 To Nrow
+                        For k = 1 To Ncol
+                            activeCells(((rw - 1) * Ncol) + k) = sReader.ReadInt32()
                         Next
-                        For rw = 1 To Nrow
-                            For k = 1 To Ncol
-                                L = activeCells(((rw - 1) * Ncol) + k)
-                                flowArray((L - 1) * (Nrow * Ncol) + (rw - 1) * Ncol + k) += sReader.ReadSingle()
-                            Next
+                    Next
+                    For rw = 1 To Nrow
+                        For k = 1 To Ncol
+                            L = activeCells(((rw - 1) * Ncol) + k)
+                            flowArray((L - 1) * (Nrow * Ncol) + (rw - 1) * Ncol + k) += sReader.ReadSingle()
                         Next
-                        RechFluxVals(record) = flowArray.Clone
-                End Select
+                    Next
+                    RechFluxVals(record) = flowArray.Clone
+            End Select
 
-            Loop While FN.Position < FN.Length
+        Loop While FN.Position < FN.Length
 
-            Dim reportstring As String = "MODFLOW *.ccf file finished reading successfuly"
-            reportstring += vbCrLf & "   NoRows = " & CStr(Nrow)
-            reportstring += vbCrLf & "   NoCols = " & CStr(Ncol)
-            reportstring += vbCrLf & "   NoLayers = " & CStr(Nlay)
-            reportstring += vbCrLf & "   Last Stress Period = " & CStr(record)
-            reportstring += vbCrLf & "   Last Stress Period = " & CStr(record)
-            RaiseEvent MessageOut(reportstring)
-            Kstps = record
-        Finally
-            FN.Close()
-        End Try
+        Dim reportstring As String = "MODFLOW *.ccf file finished reading successfuly"
+        reportstring += vbCrLf & "   NoRows = " & CStr(Nrow)
+        reportstring += vbCrLf & "   NoCols = " & CStr(Ncol)
+        reportstring += vbCrLf & "   NoLayers = " & CStr(Nlay)
+        reportstring += vbCrLf & "   Last Stress Period = " & CStr(record)
+        reportstring += vbCrLf & "   Last Stress Period = " & CStr(record)
+        RaiseEvent MessageOut(reportstring)
+        Kstps = record
+        FN.Close()
 
         Return ETFluxVals
     End Function
