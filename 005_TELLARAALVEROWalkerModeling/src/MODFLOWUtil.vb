@@ -600,6 +600,7 @@ Public Class MODFLOWUtil
         Dim tsNum As Integer
         Do
             LineRead = sReader.ReadLine
+            If LineRead.Contains("timestep") = True Then tsNum = LineRead.Substring(LineRead.Length - 5)
         Loop Until LineRead.StartsWith("INTERNAL") = True ' is there as the line is what we want
         LineRead = sReader.ReadLine 'the first line of the first array
         ' A grid row may run over several lines (ten values to a line), so the grid size is taken
@@ -609,15 +610,17 @@ Public Class MODFLOWUtil
         Do
             i += 1
             LineRead = sReader.ReadLine
-        Loop Until LineRead.Contains("timestep") = True 'Find between following lines existence of a tishmestep
+        Loop Until LineRead Is Nothing OrElse LineRead.Contains("timestep") = True 'Find between following lines existence of a tishmestep
         Nrow = StringCutTSnum(1)
-        Do
-            LineRead = sReader.ReadLine
+        ' From the line found above to the end of the file, so a file of one or two stress periods
+        ' is counted too.
+        Do Until LineRead Is Nothing
             If LineRead.Contains("timestep") = True Then
                 ' The last 5 characters of the last "timestep" line give the step count.
                 tsNum = LineRead.Substring(LineRead.Length - 5) 'Save last timeStep as the number of timesteps
             End If
-        Loop Until sReader.EndOfStream = True
+            LineRead = sReader.ReadLine
+        Loop
         Kstps = CInt(tsNum)
         sReader.Close()
 
