@@ -60,6 +60,7 @@ Public Class ALVEROPreferences
         Else
             TextBoxScnWorkspace.Text = CType(rk.GetValue("Workspace"), String)
         End If
+        rk.Close()
 
         ' If browsing is cancelled, the stored path stays in the box. Setup is skipped only when
         ' the box is still empty, leaving m_ScnDB and the other paths unset.
@@ -114,6 +115,7 @@ Public Class ALVEROPreferences
             Else
                 rk.SetValue("Workspace", TextBoxScnWorkspace.Text)
             End If
+            rk.Close()
             m_WorkSpace = TextBoxScnWorkspace.Text
             ' The database always lives under the workspace, so C:\W gives
             ' C:\W\ALVERO\ScenarioInfo.mdb.
@@ -202,9 +204,10 @@ Public Class ALVEROPreferences
     End Sub
 
     ''' <summary>
-    ''' This inserts a run row and finds it again by scenario name and the same Now.ToString text
-    ''' used as an Access date literal. runID is set from that row. The Integer return value is
-    ''' never assigned, so it stays 0, and PrepareScenarioRun ignores it.
+    ''' This inserts a run row and finds it again by scenario name and the same Now text, written
+    ''' yyyy-MM-dd HH:mm:ss in any culture, used as an Access date literal. runID is set from that
+    ''' row. The Integer return value is never assigned, so it stays 0, and PrepareScenarioRun
+    ''' ignores it.
     ''' </summary>
     Private Function NewDBRunInfo() As Integer
         Dim DBUtils As MyDBUtils = New MyDBUtils(m_ScnDB, False)
@@ -214,7 +217,7 @@ Public Class ALVEROPreferences
         'Insert the current scenario name and the run started Time to the DB.
         SQL = " INSERT INTO ScenariosINFO (Scenario,RunDate) VALUES ("
         SQL &= "'" & QuoteSql(m_ScnName) & "'"
-        RunDate = Now.ToString
+        RunDate = Now.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
         SQL &= ", #" & RunDate & "#);"
         DBUtils.ExecuteQuery(SQL, False)
 
@@ -368,14 +371,14 @@ Public Class ALVEROPreferences
             ' is left as it is.
             TableName = NewScnName & "_WR_Transferred"
             If Not DBUtils.TableExist(TableName) Then
-                Table = DBUtils.GetTableFromDB("SELECT * FROM " & baseScenario & "_WR_Transferred", TableName, False)
+                Table = DBUtils.GetTableFromDB("SELECT * FROM [" & baseScenario & "_WR_Transferred]", TableName, False)
                 DBUtils.CreateTableInDB(Table)
                 DBUtils.InsertValuesInDBTable(Table)
             End If
 
             TableName = NewScnName & "_SubPolys2Disable"
             If Not DBUtils.TableExist(TableName) Then
-                Table = DBUtils.GetTableFromDB("SELECT * FROM " & baseScenario & "_SubPolys2Disable", TableName, False)
+                Table = DBUtils.GetTableFromDB("SELECT * FROM [" & baseScenario & "_SubPolys2Disable]", TableName, False)
                 DBUtils.CreateTableInDB(Table)
                 DBUtils.InsertValuesInDBTable(Table)
             End If
@@ -392,12 +395,14 @@ Public Class ALVEROPreferences
         Dim rk As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("WalkerPreferences")
         scenarioChangedWR = value
         rk.SetValue("WRScenProcessed", scenarioChangedWR.ToString)
+        rk.Close()
     End Sub
 
     Public Function GetScenarioChangedWR() As Boolean
         Dim rk As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("WalkerPreferences")
         ' The flag is stored as "True" or "False" text. A missing value converts to False.
         scenarioChangedWR = CType(rk.GetValue("WRScenProcessed"), Boolean)
+        rk.Close()
         Return scenarioChangedWR
     End Function
 
@@ -587,8 +592,9 @@ Public Class ALVEROPreferences
     End Function
 
     ''' <summary>
-    ''' Scenario Baseline and RunType CAL are fixed here. The network name is the output name with
-    ''' OUTPUT.mdb replaced, so Net_Baseline3_CALOUTPUT.mdb gives Net_Baseline3_CAL.xy.
+    ''' Scenario Baseline and RunType CAL are fixed here, and only a finished run (currentFile set)
+    ''' counts. The network name is the output name with OUTPUT.mdb replaced, so
+    ''' Net_Baseline3_CALOUTPUT.mdb gives Net_Baseline3_CAL.xy.
     ''' </summary>
     Public Function GetLastCALNetwork() As String
         ' Get the xy network of the latest Baseline run whose RunType is "CAL"
@@ -596,7 +602,7 @@ Public Class ALVEROPreferences
         Dim SQL As String = ""
         SQL = "SELECT ScenariosINFO.Scenario, ScenariosINFO.RunType, ScenariosINFO.RunID, ScenariosINFO.currentFile"
         SQL &= " FROM ScenariosINFO"
-        SQL &= " WHERE (((ScenariosINFO.Scenario)='Baseline') AND ((ScenariosINFO.RunType)='CAL'))"
+        SQL &= " WHERE (((ScenariosINFO.currentFile) Is Not Null) AND ((ScenariosINFO.Scenario)='Baseline') AND ((ScenariosINFO.RunType)='CAL'))"
         SQL &= " ORDER BY ScenariosINFO.RunID DESC;" ' Get the last run
 
         ' Get previous File
@@ -649,7 +655,7 @@ Public Class ALVEROPreferences
     End Sub
 
     ''' <summary>
-    ''' m_scenName must use the "Scenario - RunType" form. A positive m_RunID replaces every
+    ''' m_scenName must use the "Scenario - RunType" form. A positive m_RunID replaces the last
     ''' occurrence of the stored RunID text in the file name, so with FileRunID 12, Dry12_CAL
     ''' becomes Dry9_CAL for 9. runID is also changed.
     ''' </summary>
@@ -661,7 +667,8 @@ Public Class ALVEROPreferences
         If FilteredScenarios.Count > 0 Then
             Dim m_filename As String = CType(FilteredScenarios(0)("FileName"), String)
             If m_RunID > 0 Then
-                m_filename = m_filename.Replace(CType(FilteredScenarios(0)("FileRunID"), String), m_RunID)
+                Dim at As Integer = m_filename.LastIndexOf(CType(FilteredScenarios(0)("FileRunID"), String))
+                If at >= 0 Then m_filename = m_filename.Remove(at, CType(FilteredScenarios(0)("FileRunID"), String).Length).Insert(at, m_RunID)
                 runID = m_RunID
             Else : runID = FilteredScenarios(0)("FileRunID")
             End If

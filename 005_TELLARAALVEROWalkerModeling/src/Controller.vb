@@ -34,6 +34,7 @@ Public Class Controller
     Private Delegate Sub HandleClearMsg()
     Private Delegate Sub HandleUpdateConvgTbl()
     Private Delegate Sub HandleStepFont(ByVal node As TreeNode, ByVal style As FontStyle)
+    Private Delegate Sub HandleBoxText(ByVal box As TextBox, ByVal text As String)
 
     Private RTOUPUTSTEP As Boolean = False
 
@@ -87,6 +88,7 @@ Public Class Controller
             m_WRScngui.TextBoxScenarioName.Text = m_Prefs.m_ScnName
             m_WRScngui.Visible = False
             m_WRScngui.ShowDialog()
+            If m_WRScngui.DialogResult <> DialogResult.OK Then Exit Sub
 
             m_msgui.ShowDialog()
             If m_msgui.DialogResult <> DialogResult.OK Then Exit Sub
@@ -153,10 +155,10 @@ Public Class Controller
 
     ''' <summary>
     ''' Invoke is synchronous, so the iteration thread waits until the grid has been refreshed on
-    ''' the UI thread.
+    ''' the UI thread. The form is asked, as the grid has no handle until its tab is shown.
     ''' </summary>
     Private Sub UpdateConvgTbl()
-        If Me.DataGridViewConverg.InvokeRequired Then
+        If Me.InvokeRequired Then
             Dim d As New HandleUpdateConvgTbl(AddressOf UpdateConvergenceTable)
             Me.Invoke(d)
         Else
@@ -188,6 +190,18 @@ Public Class Controller
             Me.Invoke(d, New Object() {node, style})
         Else
             node.NodeFont = New System.Drawing.Font(Me.TreeViewIterSteps.Font.Name, TreeViewIterSteps.Font.Size, style, Me.TreeViewIterSteps.Font.Unit, Me.TreeViewIterSteps.Font.GdiCharSet)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Sets a text box of one of the dialogs, which this form's thread owns, on that thread.
+    ''' </summary>
+    Private Sub SetBoxText(ByVal box As TextBox, ByVal text As String)
+        If Me.InvokeRequired Then
+            Dim d As New HandleBoxText(AddressOf SetBoxText)
+            Me.Invoke(d, New Object() {box, text})
+        Else
+            box.Text = text
         End If
     End Sub
     ''' <summary>
@@ -248,8 +262,8 @@ Public Class Controller
             End If
 
             m_ActiveMODSIMFile = m_Prefs.GetActiveMODSIMFile()
-            m_mfgui.TextBoxMODSIMFile.Text = m_ActiveMODSIMFile
-            m_WBgui.TextBoxMODSIMFile.Text = m_ActiveMODSIMFile
+            SetBoxText(m_mfgui.TextBoxMODSIMFile, m_ActiveMODSIMFile)
+            SetBoxText(m_WBgui.TextBoxMODSIMFile, m_ActiveMODSIMFile)
 
             m_Prefs.GetPreviousFile()
 
@@ -365,7 +379,7 @@ Public Class Controller
                                             Try
                                                 If m_Prefs.GetScenarioRunInfoRow("RunIndex") <> "0" Then
                                                     Me.OnMessage("     Importing Fast Returns to MODSIM File ...")
-                                                    m_WBgui.TextBoxMODSIMFile.Text = m_ActiveMODSIMFile
+                                                    SetBoxText(m_WBgui.TextBoxMODSIMFile, m_ActiveMODSIMFile)
                                                     m_WBgui.LoadFastReturns(m_ActiveMODSIMFile)
                                                     Me.OnMessage("     Active File: " + m_ActiveMODSIMFile)
                                                 Else
@@ -407,7 +421,7 @@ Public Class Controller
                             Next
 
                         Case "WaterBalance"
-                            m_WBgui.TextBoxMODSIMFile.Text = m_ActiveMODSIMFile
+                            SetBoxText(m_WBgui.TextBoxMODSIMFile, m_ActiveMODSIMFile)
                             Me.OnMessage("     Loading MODSIM File: " + m_WBgui.TextBoxMODSIMFile.Text)
                             ' The MODSIM file and both recharge files are loaded even when both
                             ' water-balance substeps are unchecked.
@@ -451,6 +465,7 @@ Public Class Controller
 
                             m_MFSmithGUI = New MODFLOWGUI2(m_Prefs, True)
                             AddHandler m_MFSmithGUI.onMessageOUT, AddressOf OnMessage
+                            m_MFSmithGUI.GW_ITERATIONREADY = True
                             Dim thrSmithMFThread As New System.Threading.Thread(AddressOf m_MFSmithGUI.GW_MODFLOWRUNITERATION)
                             thrMasonMFThread.Start("Mason")
                             thrSmithMFThread.Start("Smith")
@@ -458,6 +473,8 @@ Public Class Controller
                             ' before both groundwater runs have finished.
                             thrSmithMFThread.Join()
                             thrMasonMFThread.Join()
+                            m_MFMasonGUI.Close()
+                            m_MFSmithGUI.Close()
 
                         Case "ConvrgCheck"
 
@@ -535,7 +552,8 @@ Public Class Controller
         End While
         Me.simulationInProgress = False
 
-        MessageBox.Show("  Simulation Finished.")
+        ' Shown on the form's thread, as the box disables the forms that thread owns.
+        Me.Invoke(New HandleMessage(AddressOf MessageBox.Show), New Object() {"  Simulation Finished."})
         ' Aborting the current thread raises ThreadAbortException here. simulationInProgress is
         ' cleared first so the next timer tick re-enables the controls.
         thrMyThread.Abort()
@@ -1009,6 +1027,7 @@ Public Class Controller
             Me.TabControlConverg.SelectTab(Me.TabPage1)
 
             RegKey = Registry.CurrentUser.CreateSubKey("WalkerPreferences")
+            RegKey.Close()
             m_Prefs.SetScenarioChangedWR(isScenarioChanged)
 
 
@@ -1083,13 +1102,13 @@ Public Class Controller
 
         Dim query = "SELECT LinksOutput.TSIndex, LinksInfo.LName, LinksOutput.[NetFlux_MF] AS NetFluxCAL"
         query += " FROM (SELECT * FROM LinksInfo IN '" + calibrationFile + "')  AS LinksInfo INNER JOIN (SELECT * FROM LinksOutput IN '" + calibrationFile + "')  AS LinksOutput ON LinksInfo.LNumber = LinksOutput.LNumber"
-        query += " WHERE (((LinksInfo.LName) Like '34*'))"
+        query += " WHERE (((LinksInfo.LName) Like '34%'))"
         query += " ORDER BY LinksOutput.TSIndex;"
         CreateUpdateQueryinDB(m_ScenarioAnalysisDB, query, "NetLinkFluxCAL")
 
         query = " SELECT LinksOutput.TSIndex, LinksInfo.LName, LinksOutput.[NetFlux_MF] AS NetFluxSCEN"
         query += " FROM (SELECT * FROM LinksInfo IN '" + currentFile + "')  AS LinksInfo INNER JOIN (SELECT * FROM LinksOutput IN '" + currentFile + "')  AS LinksOutput ON LinksInfo.LNumber = LinksOutput.LNumber"
-        query += " WHERE (((LinksInfo.LName) Like '34*'))"
+        query += " WHERE (((LinksInfo.LName) Like '34%'))"
         query += " ORDER BY LinksOutput.TSIndex;"
         CreateUpdateQueryinDB(m_ScenarioAnalysisDB, query, "NetLinkFluxSCEN")
 
@@ -1109,13 +1128,13 @@ Public Class Controller
         query = " SELECT NON_STOROutput.TSIndex, NodesInfo.NName, NON_STOROutput.NNo, NON_STOROutput.Inflow"
         query += " FROM (SELECT * FROM NodesInfo IN '" + currentFile + "') AS NodesInfo INNER JOIN (SELECT * FROM NON_STOROutput IN '" + currentFile + "') AS NON_STOROutput ON"
         query += " NodesInfo.NNumber = NON_STOROutput.NNo"
-        query += " WHERE (((NodesInfo.NName) Like 'FR_*'));"
+        query += " WHERE (((NodesInfo.NName) Like 'FR_%'));"
         CreateUpdateQueryinDB(m_ScenarioAnalysisDB, query, "FastResponseSCEN")
 
         query = " SELECT NON_STOROutput.TSIndex, NodesInfo.NName, NON_STOROutput.NNo, NON_STOROutput.Inflow"
         query += " FROM (SELECT * FROM NodesInfo IN '" + calibrationFile + "') AS NodesInfo INNER JOIN (SELECT * FROM NON_STOROutput IN '" + calibrationFile + "') AS NON_STOROutput ON"
         query += " NodesInfo.NNumber = NON_STOROutput.NNo"
-        query += " WHERE (((NodesInfo.NName) Like 'FR_*'));"
+        query += " WHERE (((NodesInfo.NName) Like 'FR_%'));"
         CreateUpdateQueryinDB(m_ScenarioAnalysisDB, query, "FastResponseCAL")
 
         query = " SELECT FastResponseCAL.TSIndex, FastResponseCAL.NName, FastResponseCAL.Inflow AS FR_CAL, FastResponseSCEN.Inflow AS FR_SCEN, [FR_SCEN]-[FR_CAL] AS FR_Delta"
@@ -1127,7 +1146,7 @@ Public Class Controller
         query += " INNER JOIN ((SELECT * FROM DEMOutput IN '" + currentFile + "') AS DEMOutput"
         query += " INNER JOIN (SELECT * FROM NodesInfo IN '" + currentFile + "') AS NodesInfo"
         query += " ON DEMOutput.NNo = NodesInfo.NNumber) ON TimeSteps.TSIndex = DEMOutput.TSIndex"
-        query += " WHERE (((NodesInfo.NType)='Demand') AND ((NodesInfo.NName) Not Like 'WF_*' And (NodesInfo.NName) Not Like 'EF_*' And (NodesInfo.NName) Not Like 'wrid_*') AND ((DEMOutput.Shortage)>0));"
+        query += " WHERE (((NodesInfo.NType)='Demand') AND ((NodesInfo.NName) Not Like 'WF_%' And (NodesInfo.NName) Not Like 'EF_%' And (NodesInfo.NName) Not Like 'wrid_%') AND ((DEMOutput.Shortage)>0));"
         CreateUpdateQueryinDB(m_ScenarioAnalysisDB, query, "DemandShortageScenario")
 
         Dim ObstaDBFile As String = m_Prefs.GetGeneralInfoRow("ObservedData DB File")

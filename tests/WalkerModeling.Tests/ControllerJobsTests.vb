@@ -94,11 +94,13 @@ Public Class ControllerJobsTests
 
     <Fact>
     Public Sub NewScenarioCopiesBaseTablesAndModflowBaseFilesAndBecomesActive()
-        MakeWorkspace()
+        ' The base scenario's name has a space.
+        MakeWorkspace(extraSql:="INSERT INTO Scenarios (ScenarioName) VALUES ('Wet Year'); CREATE TABLE [Wet Year_WR_Transferred] (WRID TEXT);" &
+                      "INSERT INTO [Wet Year_WR_Transferred] VALUES ('WR-17'); CREATE TABLE [Wet Year_SubPolys2Disable] (SubPolyID TEXT);")
         StartController()
         WhenShown(Of NewScenarioDlg)(Sub(d)
                                          d.TextBoxNewScenario.Text = "Dry"
-                                         d.ComboBoxScenarios.Text = "Baseline"
+                                         d.ComboBoxScenarios.Text = "Wet Year"
                                          d.AcceptButton.PerformClick()
                                      End Sub)
         Find(Of Button)(ctl, "ButtonNewScn").PerformClick()

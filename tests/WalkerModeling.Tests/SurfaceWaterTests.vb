@@ -40,6 +40,7 @@ Public Class SurfaceWaterTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Control.CheckForIllegalCrossThreadCalls = False
         If ctl IsNot Nothing Then ctl.Dispose()
         Directory.Delete(ws, True)
     End Sub
@@ -144,6 +145,8 @@ Public Class SurfaceWaterTests
     ''' </summary>
     <Fact>
     Public Sub ExecuteIteratesTheSurfaceWaterStepsUntilConvergedAndAnalyses()
+        ' A control of the form or its dialogs touched from the run's thread throws, as on Windows.
+        Control.CheckForIllegalCrossThreadCalls = True
         ctl = New Controller()
         ctl.Show()
         Dim tree = Find(Of TreeView)(ctl, "TreeViewIterSteps")
@@ -200,14 +203,15 @@ Public Class SurfaceWaterTests
 
     ''' <summary>
     ''' A run's previous file is the last finished run of the scenario with the same run type; the
-    ''' calibration network is Baseline's last CAL run, whatever the active scenario and type.
+    ''' calibration network is Baseline's last finished CAL run, whatever the active scenario and
+    ''' type, also while a later CAL run is unfinished.
     ''' </summary>
     <Theory>
     <InlineData("SIM", "sim2")>
     <InlineData("CAL", "cal1")>
     Public Sub PreviousFileAndCalibrationNetworkFollowScenarioAndRunType(ByVal runType As String, ByVal previous As String)
         Sql("ScenarioInfo", "INSERT INTO Scenarios (ScenarioName) VALUES ('Dry');" &
-            "INSERT INTO ScenariosINFO (Scenario, RunType, currentFile) VALUES ('Baseline', 'CAL', '.\cal1OUTPUT.mdb'), ('Baseline', 'SIM', '.\sim2OUTPUT.mdb'), ('Dry', 'CAL', '.\dry3OUTPUT.mdb');")
+            "INSERT INTO ScenariosINFO (Scenario, RunType, currentFile) VALUES ('Baseline', 'CAL', '.\cal1OUTPUT.mdb'), ('Baseline', 'SIM', '.\sim2OUTPUT.mdb'), ('Dry', 'CAL', '.\dry3OUTPUT.mdb'), ('Baseline', 'CAL', NULL);")
         Dim prefs As New ALVEROPreferences(False)
         ' The MODSIM dialog reads the calibration network before the run row exists.
         Assert.Equal(ws & "\cal1.xy", prefs.GetLastCALNetwork())
