@@ -187,7 +187,6 @@ namespace iwpm.optimization
                 _sWatch.Reset();
                 _sWatch.Start();
                 _solver.Solve();
-                _sWatch.Stop();
             }
             catch( Exception e )
             {

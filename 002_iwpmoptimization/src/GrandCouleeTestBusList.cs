@@ -53,7 +53,6 @@ namespace iwpm.optimization
                     // throws.
                     sw.Flush();
                 }
-                sw.Close();
             }
         }
 
@@ -72,8 +71,6 @@ namespace iwpm.optimization
                         IScenarioSolvable s = sc as IScenarioSolvable;
                         sw.WriteLine(s.ToString());
                     }
-
-                    sw.Close();
                 }
             }
             catch (Exception e)

@@ -25,7 +25,6 @@ namespace iwpm.optimization {
           // Flushed per scenario so finished times are on disk if a later solve crashes.
           outfile.Flush();
         }
-        outfile.Close();
       }
     }
 
@@ -34,7 +33,6 @@ namespace iwpm.optimization {
         using (StreamWriter stream = new StreamWriter(file)) {
           foreach (IScenarioSolvable scenario in this)
             stream.WriteLine(scenario);
-          stream.Close();
         }
       }
       catch (Exception ex) {

@@ -75,7 +75,6 @@ namespace iwpm.optimization
                     ModelPerformance performance = new ModelPerformance(s.GetCol(2).To1DArray(), s.GetCol(3).To1DArray());
                     sw.WriteLine(_names[i] + "," + performance.ToSingleLineString(","));
                 }
-                sw.Close();
             }
         }
 
@@ -99,7 +98,6 @@ namespace iwpm.optimization
                     _scenarios.Add(new Matrix(data));
                     _names.Add(name);
                 }
-                db.Close();
             }
             catch (Exception exception)
             {

@@ -68,7 +68,6 @@ namespace iwpm.optimization
                 {
                     sw.Write(ToString());
                     sw.Flush();
-                    sw.Close();
                 }
             }
             catch( Exception e)

@@ -171,7 +171,6 @@ namespace Melvorix.Modsim.ModsimOptimization
                 _sWatch.Reset();
                 _sWatch.Start();
                 _solver.Solve();
-                _sWatch.Stop();
             }
             catch (Exception ex)
             {

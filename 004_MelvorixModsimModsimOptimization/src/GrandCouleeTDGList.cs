@@ -53,8 +53,6 @@ namespace Melvorix.Modsim.ModsimOptimization
                     // Solve throws.
                     tw.Flush();
                 }
-
-                tw.Close();
             }
         }
 
@@ -70,7 +68,6 @@ namespace Melvorix.Modsim.ModsimOptimization
                 {
                     foreach (IScenarioSolvable scen in this)
                         tw.WriteLine(scen.ToString());
-                    tw.Close();
                 }
             }
             catch (Exception e)

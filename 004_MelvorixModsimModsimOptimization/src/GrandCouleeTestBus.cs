@@ -117,7 +117,6 @@ namespace Melvorix.Modsim.ModsimOptimization
                 _sWatch.Reset();
                 _sWatch.Start();
                 _solver.Solve();
-                _sWatch.Stop();
             }
             catch (System.Exception ex)
             {

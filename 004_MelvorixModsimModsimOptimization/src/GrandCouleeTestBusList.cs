@@ -50,8 +50,6 @@ namespace Melvorix.Modsim.ModsimOptimization
                     // throws.
                     tw.Flush();
                 }
-
-                tw.Close();
             }
         }
 
@@ -66,7 +64,6 @@ namespace Melvorix.Modsim.ModsimOptimization
                 {
                     foreach (IScenarioSolvable scen in this)
                         tw.WriteLine(scen.ToString());
-                    tw.Close();
                 }
             }
             catch (Exception e)

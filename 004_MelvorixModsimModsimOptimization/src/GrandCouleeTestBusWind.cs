@@ -140,7 +140,6 @@ namespace Melvorix.Modsim.ModsimOptimization
                 _sWatch.Reset();
                 _sWatch.Start();
                 _solver.Solve();
-                _sWatch.Stop();
             }
             catch (Exception e) {
                 _model.FireOnError(e.ToString());

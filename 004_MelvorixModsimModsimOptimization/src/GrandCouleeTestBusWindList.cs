@@ -78,8 +78,6 @@ namespace Melvorix.Modsim.ModsimOptimization
 					// returns.
 					logFile.Flush();
 				}
-
-				logFile.Close();
 			}
 		}
 
@@ -95,8 +93,6 @@ namespace Melvorix.Modsim.ModsimOptimization
 				{
 					foreach (GrandCouleeTestBusWind gct in this)
 						writer.WriteLine(gct.ToString());
-
-					writer.Close();
 				}
 			}
 			catch (Exception ex)
