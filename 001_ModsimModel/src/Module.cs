@@ -40,7 +40,7 @@ internal class Module
     /// moving each fraction along with its node. Both arrays need at least 10 elements. Slots from
     /// m onward keep their old contents and are not cleared.
     /// </summary>
-    public static void fc(Node[] nptrs, float[] frac)
+    public static void compactNodes(Node[] nptrs, float[] frac)
     {
         int m;
         int l;
@@ -63,7 +63,7 @@ internal class Module
     /// fgets leaves. The string must be non-empty: on a zero length the index becomes -1 and the
     /// byte before the buffer is overwritten.
     /// </summary>
-    public static unsafe void fd(sbyte* strng)
+    public static unsafe void removeLastChar(sbyte* strng)
     {
         uint l;
         l = strlen(strng);
