@@ -1,6 +1,3 @@
-using System.Runtime.CompilerServices;
-using Melvorix.Modsim.ModsimModel;
-
 namespace Melvorix.Modsim.ModsimModel
 {
     internal class llrdump
