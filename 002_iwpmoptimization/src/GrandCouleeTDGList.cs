@@ -37,11 +37,8 @@ namespace iwpm.optimization
             using (StreamWriter sw = new StreamWriter(path))
             {
                 sw.WriteLine("Name,Time (min)");
-                foreach (GrandCouleeTDG sc in this)
+                foreach (IScenarioSolvable s in this)
                 {
-                    // The elements must implement IScenarioSolvable, or else s is null and Solve
-                    // throws.
-                    IScenarioSolvable s = sc as IScenarioSolvable;
                     s.Solve();
 
                     // Errors latch, so a later successful solve never clears an earlier failure.
@@ -67,10 +64,7 @@ namespace iwpm.optimization
                 using (StreamWriter sw = new StreamWriter(file))
                 {
                     foreach (GrandCouleeTDG sc in this)
-                    {
-                        IScenarioSolvable s = sc as IScenarioSolvable;
-                        sw.WriteLine(s.ToString());
-                    }
+                        sw.WriteLine(sc.ToString());
                 }
             }
             catch (Exception e)

@@ -22,11 +22,11 @@ namespace iwpm.optimization
         public GrandCouleeTDGMapper(Model model)
         {
             _model = model;
-            _gcl = (model as Melvorix.Modsim.ModsimModel.Model).FindNode("GCL");
+            _gcl = model.FindNode("GCL");
             // Inflow is the sum of the two inflow links. The FindLink names must exist in the
             // model or the array holds nulls.
-            _gclInf = new Link[] { (model as Melvorix.Modsim.ModsimModel.Model).FindLink("GCL_Inflow_GCL"), (model as Melvorix.Modsim.ModsimModel.Model).FindLink("BNK_GCL") };
-            _gclOut = new Link[] { (model as Melvorix.Modsim.ModsimModel.Model).FindLink("GCL_Spill"), (model as Melvorix.Modsim.ModsimModel.Model).FindLink("GCL_PwrRel"), (model as Melvorix.Modsim.ModsimModel.Model).FindLink("GCL_BNK") };
+            _gclInf = new Link[] { model.FindLink("GCL_Inflow_GCL"), model.FindLink("BNK_GCL") };
+            _gclOut = new Link[] { model.FindLink("GCL_Spill"), model.FindLink("GCL_PwrRel"), model.FindLink("GCL_BNK") };
             // Downstream outflow is spill plus power release and leaves out GCL_BNK. Index 0 of
             // _gclOut must stay the spill link.
             _gclDwnOut = new Link[] { _gclOut[0], _gclOut[1] };
@@ -72,9 +72,9 @@ namespace iwpm.optimization
                 // symbolic flow for "q" keeps them as functions of the link variables.
                 Symbol HA = _gcl.ElevationFunction(dFlow, _model.ScaleFactor, false).Subs("q", sym_dFlow);
                 Symbol HT = _gcl.TailwaterElevationFunction(downFlow, _model.ScaleFactor, _model.mInfo.MonthIndex).Subs("q", sym_dnFlow);
-                Symbol InFlow = sym_inFlow / (Symbol)(double)_conversionFactor;
-                Symbol OutFlow = sym_upFlow / (Symbol)(double)_conversionFactor;
-                Symbol Spill = flow_Symbol(_gclSpill) / (Symbol)(double)_conversionFactor;
+                Symbol InFlow = sym_inFlow / (Symbol)_conversionFactor;
+                Symbol OutFlow = sym_upFlow / (Symbol)_conversionFactor;
+                Symbol Spill = flow_Symbol(_gclSpill) / (Symbol)_conversionFactor;
                 // Squared spill gives the linear model a quadratic term through a separate
                 // variable.
                 Symbol Spill2 = Spill ^ (Symbol)2.0;
@@ -129,7 +129,7 @@ namespace iwpm.optimization
                     flow += new Symbol("q_" + l.number);
             }
             // Dividing by ScaleFactor matches totalFlow, so symbolic and numeric flows agree.
-            return flow / (Symbol)(double)_model.ScaleFactor;
+            return flow / (Symbol)_model.ScaleFactor;
         }
     }
 }

@@ -37,11 +37,8 @@ namespace iwpm.optimization
             using (StreamWriter sw = new StreamWriter(path))
             {
                 sw.WriteLine("Name,Time (min)");
-                foreach (GrandCouleeTestBus sc in this)
+                foreach (IScenarioSolvable s in this)
                 {
-                    // The elements must implement IScenarioSolvable, or else s is null and Solve
-                    // throws.
-                    IScenarioSolvable s = sc as IScenarioSolvable;
                     s.Solve();
 
                     // The flag latches, so a later successful solve cannot reset it.
@@ -67,10 +64,7 @@ namespace iwpm.optimization
                 using (StreamWriter sw = new StreamWriter(file))
                 {
                     foreach (GrandCouleeTestBus sc in this)
-                    {
-                        IScenarioSolvable s = sc as IScenarioSolvable;
-                        sw.WriteLine(s.ToString());
-                    }
+                        sw.WriteLine(sc.ToString());
                 }
             }
             catch (Exception e)

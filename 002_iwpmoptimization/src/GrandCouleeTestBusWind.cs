@@ -133,7 +133,7 @@ namespace iwpm.optimization
             // The model's own iteration cap is twice the power-balance cap.
             _model.maxit = _maxIterations * 2;
 
-            _solver = new ConditionalGradientSolver((IConditionalGradientSolvableModel)_optiModel);
+            _solver = new ConditionalGradientSolver(_optiModel);
 
             _solver.IterBottom += new EventHandler(_solver_IterBottom);
             _solver.Converged += new EventHandler(_solver_Converged);
@@ -170,11 +170,11 @@ namespace iwpm.optimization
             _iter = _iter + 1;
             if (_iter == 0) return;
             //So long as there are outstanding power deviations, I want to try to iterate.
-            bool blah = _grid.UpdateMultipliers();
+            bool isConverged = _grid.UpdateMultipliers();
 
             // If UpdateMultipliers returns false, the solver's converged flag is overridden and it
             // keeps iterating.
-            if (!blah) _solver.IsConverged = false;
+            if (!isConverged) _solver.IsConverged = false;
         }
 
         void _solver_Converged(object sender, EventArgs e)

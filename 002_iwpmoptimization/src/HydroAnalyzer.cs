@@ -46,7 +46,7 @@ namespace iwpm.optimization
                 {
                     // Copying into a local inside the loop gives each queued delegate its own file
                     // name.
-                    string flname = Convert.ToString(outmdbs[i]);
+                    string flname = outmdbs[i];
                     ThreadPool.QueueUserWorkItem(delegate(object x)
                                                      {
                                                          ReadSingle(flname);

@@ -274,11 +274,11 @@ namespace iwpm.optimization
             {
                 try
                 {
-                    string[] Headers = iwpm.optimization.HydroScenario.Headers.Split(iwpm.optimization.HydroScenario.Delims);
-                    string[] parts = s.Split(iwpm.optimization.HydroScenario.Delims);
+                    string[] headers = Headers.Split(Delims);
+                    string[] parts = s.Split(Delims);
                     // Six or seven fields are accepted; the seventh, the scenario imports file, is
                     // optional and becomes an empty string when absent.
-                    if (parts.Length < Headers.Length - 1 || Headers.Length < parts.Length)
+                    if (parts.Length < headers.Length - 1 || headers.Length < parts.Length)
                         return null;
 
                     string infile = parts[4];
@@ -287,7 +287,7 @@ namespace iwpm.optimization
                     // separator. For example, outdir "C:\out\", input "basin.xy" and name "S1"
                     // give "C:\out\basin_S1.xy".
                     string outfile = outdir + System.IO.Path.GetFileNameWithoutExtension(infile) + "_" + parts[0] + ".xy";
-                    string scenfile = parts.Length == Headers.Length ? parts[6] : "";
+                    string scenfile = parts.Length == headers.Length ? parts[6] : "";
                     return new HydroScenario(
                         parts[0],
                         infile,

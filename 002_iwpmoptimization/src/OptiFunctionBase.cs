@@ -56,15 +56,15 @@ namespace iwpm.optimization
                 int length = _links.Length;
                 double[] numArray = new double[length];
                 for (int index = 0; index < length; ++index)
-                    numArray[index] = (double)this._links[index].mlInfo.cost;
-                return (Matrix)numArray;
+                    numArray[index] = this._links[index].mlInfo.cost;
+                return numArray;
             }
             // Link costs are stored as integers, so values are clamped to plus or minus 999999999
             // before conversion; Convert.ToInt64 rounds rather than truncates, so 2.5 becomes 2
             // and 3.5 becomes 4.
             set
             {
-                double[] numArray = (double[])value;
+                double[] numArray = value;
                 int length = numArray.Length;
                 for (int index = 0; index < length; ++index)
                 {
@@ -85,23 +85,23 @@ namespace iwpm.optimization
                 int length = _links.Length;
                 double[] numArray = new double[length];
                 for (int index = 0; index < length; ++index)
-                    numArray[index] = (double)this._links[index].mlInfo.flow / this._scaleFactor;
+                    numArray[index] = this._links[index].mlInfo.flow / this._scaleFactor;
                 return new Matrix(numArray);
             }
             // A null matrix leaves flows untouched. Otherwise each value is scaled up, clamped to
             // the link's lo..hi and truncated toward zero.
             set
             {
-                if (value == (Matrix)null)
+                if (value == null)
                     return;
                 for (int index = 0; index < _links.Length; ++index)
                 {
                     // With a scale factor of 100, a decision of 1.237 gives 123.7, which is stored
                     // as flow 123.
                     double num = value[index] * _scaleFactor;
-                    if (num > (double)this._links[index].mlInfo.hi)
+                    if (num > this._links[index].mlInfo.hi)
                         this._links[index].mlInfo.flow = this._links[index].mlInfo.hi;
-                    else if (num < (double)this._links[index].mlInfo.lo)
+                    else if (num < this._links[index].mlInfo.lo)
                         this._links[index].mlInfo.flow = this._links[index].mlInfo.lo;
                     else
                         this._links[index].mlInfo.flow = (long)num;
@@ -121,7 +121,7 @@ namespace iwpm.optimization
                 int length = this._links.Length;
                 double[] numArray = new double[length];
                 for (int index = 0; index < length; ++index)
-                    numArray[index] = (double)this._links[index].mlInfo.lo / this._scaleFactor;
+                    numArray[index] = this._links[index].mlInfo.lo / this._scaleFactor;
                 return new Matrix(numArray);
             }
         }
@@ -133,7 +133,7 @@ namespace iwpm.optimization
                 int length = this._links.Length;
                 double[] numArray = new double[length];
                 for (int index = 0; index < length; ++index)
-                    numArray[index] = (double)this._links[index].mlInfo.hi / this._scaleFactor;
+                    numArray[index] = this._links[index].mlInfo.hi / this._scaleFactor;
                 return new Matrix(numArray);
             }
         }
@@ -202,11 +202,11 @@ namespace iwpm.optimization
                     // times the real link flow; a value of zero means the two are consistent.
                     Symbol g = _symbolVars[artl.number - 1] - (Symbol)(l.m.lagfactors[0] * l.mlInfo.flow);
                     if (_lambda.UseAugmented)
-                        expr += (Symbol)(double)_lambda[i] * g + (Symbol)(double)(_lambda.Alpha / 2.0) * (g ^ (Symbol)2.0);
+                        expr += (Symbol)_lambda[i] * g + (Symbol)(_lambda.Alpha / 2.0) * (g ^ (Symbol)2.0);
                     else
-                        expr += (Symbol)(double)_lambda[i] * g;
+                        expr += (Symbol)_lambda[i] * g;
                     this._mask[artl.number - 1] = 1;
-                    _routingConstraint[i] = (double)artl.mlInfo.flow - l.m.lagfactors[0] * (double)l.mlInfo.flow;
+                    _routingConstraint[i] = artl.mlInfo.flow - l.m.lagfactors[0] * l.mlInfo.flow;
                 }
                 return expr;
             }

@@ -279,14 +279,14 @@ namespace iwpm.optimization
       // This relies on the first _left.Length decisions matching the left targets, which holds
       // when decisions follow the order of _all.
       for (int i = 0; i < _leftindices.Length; i++)
-        left += list[_leftindices[i]] / (double)TimestepHours;
+        left += list[_leftindices[i]] / TimestepHours;
 
       // Find returns null when no decision has this name, so the linear model must define
       // "swingImport" and "swingExport".
       _swingImport = list.Find(dec => dec.Name.Equals("swingImport"));
-      left -= _swingImport / (double)TimestepHours;
+      left -= _swingImport / TimestepHours;
       _swingExport = list.Find(dec => dec.Name.Equals("swingExport"));
-      left += _swingExport / (double)TimestepHours;
+      left += _swingExport / TimestepHours;
 
       // Energy divided by step hours gives power. With 10 MWh of deviation, 100 MWh of load and a
       // 2 h step, this is -45, which moves both bounds of the flow constraint below.
@@ -457,9 +457,7 @@ namespace iwpm.optimization
       // finished.
       WaitOnPower();
 
-      bool ret = _powerFxn.UpdateMultipliers();
-
-      return ret;
+      return _powerFxn.UpdateMultipliers();
     }
 
     public ASquared.Matrix ConstraintValue()
