@@ -23,9 +23,9 @@ namespace Melvorix.Modsim.ModsimOptimization
 			// given file. A missing directory does nothing.
 			if (Directory.Exists((args[0] = Directory.Exists(args[0]) ? args[0] : Path.GetDirectoryName(Path.GetFullPath(args[0])))))
 			{
-				HydroAnalyzer anal = new HydroAnalyzer(args[0]);
-				anal.Read();
-				anal.WriteAnalysis();
+				HydroAnalyzer analyzer = new HydroAnalyzer(args[0]);
+				analyzer.Read();
+				analyzer.WriteAnalysis();
 			}
 		}
 	}

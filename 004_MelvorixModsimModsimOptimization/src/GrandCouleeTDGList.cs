@@ -96,9 +96,9 @@ namespace Melvorix.Modsim.ModsimOptimization
         /// </summary>
         public static GrandCouleeTDGList FromFile(string file, string commentStart)
         {
-            StreamReader sw = new StreamReader(file);
-            List<String> allRecords = new List<string>(sw.ReadToEnd().Split(new char[] { '\n' }, StringSplitOptions.RemoveEmptyEntries));
-            sw.Close();
+            StreamReader sr = new StreamReader(file);
+            List<String> allRecords = new List<string>(sr.ReadToEnd().Split(new char[] { '\n' }, StringSplitOptions.RemoveEmptyEntries));
+            sr.Close();
 
             // Walks backwards so RemoveAt does not shift the indexes still to be visited.
             for (int i = allRecords.Count - 1; i >= 0; i--)

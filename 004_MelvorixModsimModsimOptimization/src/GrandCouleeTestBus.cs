@@ -91,7 +91,7 @@ namespace Melvorix.Modsim.ModsimOptimization
             _model.hydro.SetHydroLinkCosts(_hydroWeight);
             var inputs = new TwoBusSystemInputs(_model, _left, _right, _leftPowDevsFile, _rightPowDevsFile, _hydroWeight, _maxPowerFlow);
             _optiModel = new OptiModel(_model, ObjectiveFormulation.TwoBusSystem, inputs);
-            // This cast relies on the TwoBusGrid formulation producing a TwoBusSystem. Any other
+            // This cast relies on the TwoBusSystem formulation producing a TwoBusSystem. Any other
             // type throws, and Solve catches it.
             _grid = (TwoBusSystem)_optiModel.objective;
             // The model iteration limit and the solver limit are both taken from MaxIterations.

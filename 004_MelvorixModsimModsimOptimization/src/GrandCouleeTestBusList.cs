@@ -92,9 +92,9 @@ namespace Melvorix.Modsim.ModsimOptimization
         /// </summary>
         public static GrandCouleeTestBusList FromFile(string file, string commentStart)
         {
-            StreamReader sw = new StreamReader(file);
-            List<String> allRecords = new List<string>(sw.ReadToEnd().Split(new char[] { '\n' }, StringSplitOptions.RemoveEmptyEntries));
-            sw.Close();
+            StreamReader sr = new StreamReader(file);
+            List<String> allRecords = new List<string>(sr.ReadToEnd().Split(new char[] { '\n' }, StringSplitOptions.RemoveEmptyEntries));
+            sr.Close();
 
             // Iterates from the end so removing an entry does not skip the next one.
             for (int i = allRecords.Count - 1; i >= 0; i--)

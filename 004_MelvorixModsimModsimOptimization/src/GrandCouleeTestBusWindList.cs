@@ -55,9 +55,9 @@ namespace Melvorix.Modsim.ModsimOptimization
 			int processID = System.Diagnostics.Process.GetCurrentProcess().Id;
 			// The process id in the name keeps parallel runs from sharing a log, e.g.
 			// Scenario_Log_4321.csv beside the assembly.
-			string logfile = Path.GetDirectoryName(Path.GetFullPath(this.GetType().Assembly.Location)) + "\\Scenario_Log_" + processID + ".csv";
+			string logPath = Path.GetDirectoryName(Path.GetFullPath(this.GetType().Assembly.Location)) + "\\Scenario_Log_" + processID + ".csv";
 
-			using (StreamWriter logFile = new StreamWriter(logfile))
+			using (StreamWriter logFile = new StreamWriter(logPath))
 			{
 				logFile.WriteLine("Name,Time (min)");
 
