@@ -25,7 +25,7 @@ Public Class Controller
     Private m_ActiveMODSIMFile As String
 
     Private scenarioON As Boolean
-    Private m_QueryFailed As Integer
+    Private m_QuerySucceeded As Integer
 
     Private Delegate Sub HandleStatusUpdate(ByVal msg As String)
     Private Delegate Sub HandleMessage(ByVal msg As String)
@@ -493,12 +493,12 @@ Public Class Controller
                             m_Prefs.SetScenarioRunInfoRow("previousFile", previousFile)
 
 
-                            ' Despite its name, m_QueryFailed is 1 when ConvrgCheck ran to the end
-                            ' and 0 when it threw. With no previous file it is set to 1, so the
-                            ' first iteration still reports as finished.
-                            If previousFile <> "" Then Me.OnMessage(Me.ConvrgCheck(currentFile, previousFile)) Else m_QueryFailed = 1
+                            ' m_QuerySucceeded is 1 when ConvrgCheck ran to the end and 0 when it
+                            ' threw. With no previous file it is set to 1, so the first iteration
+                            ' still reports as finished.
+                            If previousFile <> "" Then Me.OnMessage(Me.ConvrgCheck(currentFile, previousFile)) Else m_QuerySucceeded = 1
 
-                            If m_QueryFailed > 0 Then
+                            If m_QuerySucceeded > 0 Then
                                 Me.OnMessage(("_____________________________________" & vbCrLf & "  Finished iteration " & m_Prefs.GetScenarioRunInfoRow("RunIndex")) & vbCrLf)
                                 UpdateConvgTbl()
 
@@ -695,7 +695,7 @@ Public Class Controller
 
             End If
 
-            ' This returns without assigning m_QueryFailed, so the caller acts on the value left
+            ' This returns without assigning m_QuerySucceeded, so the caller acts on the value left
             ' by the previous check.
             If Not File.Exists(currentFile) Then Return " No output file found"
 
@@ -820,7 +820,7 @@ Public Class Controller
             m_db.ExecuteQuery(query, False)
             m_Prefs.UpdateDBRunInfo()
 
-            ' If the run row is missing, Rows(0) throws. The catch below then sets m_QueryFailed
+            ' If the run row is missing, Rows(0) throws. The catch below then sets m_QuerySucceeded
             ' to 0 and an empty log is returned.
             Dim resultDT = m_db.GetTableFromDB("SELECT * FROM ScenariosINFO WHERE (((ScenariosINFO.Scenario)='" & EscapeSqlText(m_Prefs.m_ScnName) & "') AND ((ScenariosINFO.RunID)=" & CStr(m_Prefs.runID) & "))", "ScenariosINFO")
             logmsg = "Max. Retflow Difference:" & vbTab & resultDT.Rows(0)("MaxOfdiff") & vbCrLf
@@ -837,10 +837,10 @@ Public Class Controller
             logmsg += "MODSIM Net Calibrated Gains:" & vbTab & resultDT.Rows(0)("MS_NetGaugeGains") & vbCrLf
             logmsg += "MODSIM Net Calibrated Losses:" & vbTab & resultDT.Rows(0)("MS_NetGaugeLosses") & vbCrLf
             logmsg += "MODSIM Net Calibrated Gains&Losses:" & vbTab & resultDT.Rows(0)("MS_NetGaugeFlow") & vbCrLf
-            m_QueryFailed = 1
+            m_QuerySucceeded = 1
 
         Catch ex As Exception
-            m_QueryFailed = 0
+            m_QuerySucceeded = 0
 
         End Try
         Return logmsg
