@@ -206,7 +206,7 @@ Public Class MODFLOWOutput
         ' by the HAVING filters.
         modflowOutput = m_prefs.MODFLOWWorkSpace & "\" & basin & "\" & defaultOUtput
         modflow = New MODFLOWUtil()
-        AddHandler modflow.MessageOut, AddressOf StepProgressBar
+        AddHandler modflow.MessageOut, AddressOf OnModflowMessage
 
         modflow.AssignFileName(modflowOutput, True)
         RaiseEvent MsgOut("   Reading: " & modflowOutput)
@@ -214,7 +214,7 @@ Public Class MODFLOWOutput
         modflow.MODFLOWReadFlowData6()
     End Sub
 
-    Private Sub StepProgressBar(ByVal msg As String)
+    Private Sub OnModflowMessage(ByVal msg As String)
         RaiseEvent MsgOut(msg)
     End Sub
 
