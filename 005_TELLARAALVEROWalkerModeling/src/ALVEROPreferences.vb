@@ -495,7 +495,7 @@ Public Class ALVEROPreferences
     Public Function GetActiveMODSIMFile() As String
 
         If Not IsDBNull(ScenarioInfoRow("MODSIMBaseNet")) Then
-            Dim NetworkFile As String = MODSIMWorkSpace & "\" & CType(Path.GetFileNameWithoutExtension(CType(ScenarioInfoRow("MODSIMBaseNet"), String)), String) & "_" & m_ScnName
+            Dim NetworkFile As String = MODSIMWorkSpace & "\" & Path.GetFileNameWithoutExtension(CType(ScenarioInfoRow("MODSIMBaseNet"), String)) & "_" & m_ScnName
 
             If m_UseRunID Then NetworkFile &= runID.ToString
             If runReady Then NetworkFile += "_" & ScenarioRunInfoRow("RunType")

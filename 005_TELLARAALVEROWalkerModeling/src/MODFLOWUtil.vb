@@ -621,7 +621,7 @@ Public Class MODFLOWUtil
             End If
             LineRead = sReader.ReadLine
         Loop
-        Kstps = CInt(tsNum)
+        Kstps = tsNum
         sReader.Close()
 
     End Sub
