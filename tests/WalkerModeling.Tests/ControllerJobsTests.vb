@@ -1,5 +1,5 @@
-' Jobs V1-V5 and V12 of the controller, driven through its own forms on a workspace made from the
-' shipped ScenarioInfo schema. Dialogs the code opens modally are answered by a forms timer.
+' The controller, driven through its own forms on a workspace made from the shipped ScenarioInfo
+' schema. Dialogs the code opens modally are answered by a forms timer.
 <Collection("Workspace registry")>
 Public Class ControllerJobsTests
     Implements IDisposable

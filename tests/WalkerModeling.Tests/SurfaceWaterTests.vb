@@ -1,4 +1,4 @@
-' Jobs V6, V7 and V10 (surface-water steps): the water-rights dialog, the MODSIM dialog's network
+' The surface-water steps: the water-rights dialog, the MODSIM dialog's network
 ' preparation and run, and Execute with the convergence check and scenario analysis; then the run
 ' rules they rest on. The workspace is made from the shipped schemas (Schema/*.sql).
 <Collection("Workspace registry")>
