@@ -79,9 +79,9 @@ Public Class MODFLOWInputs
     Public Sub BuildWelFiles(ByRef TimeStep As Integer, ByRef m_MBR As DataTable, ByRef m_SuppPumping As DataTable, ByRef m_DitchLeak As DataTable, ByRef Header As String)
         Dim NewFileHeader As String = ""
         Dim m_FinalString As New System.Text.StringBuilder
-        Dim m_interm1 As New System.Text.StringBuilder
-        Dim m_interm2 As New System.Text.StringBuilder
-        Dim m_interm3 As New System.Text.StringBuilder
+        Dim m_RechargeRecords As New System.Text.StringBuilder
+        Dim m_PumpingRecords As New System.Text.StringBuilder
+        Dim m_LeakageRecords As New System.Text.StringBuilder
         Dim mModsimModel As New Melvorix.Modsim.ModsimModel.Model
 
         Dim WelRowCt As Integer
@@ -93,33 +93,33 @@ Public Class MODFLOWInputs
             m_DitchLeaksize = m_DitchLeak.Rows.Count
 
             For Each row As DataRow In m_DitchLeak.Rows
-                m_interm3.AppendFormat("{0,10}", row.Item("LAYER"))
-                m_interm3.AppendFormat("{0,10}", row.Item("ROW"))
-                m_interm3.AppendFormat("{0,10}", row.Item("COL"))
-                m_interm3.AppendFormat("{0,15:f2}", row.Item("CellLeakage"))
-                m_interm3.AppendLine()
+                m_LeakageRecords.AppendFormat("{0,10}", row.Item("LAYER"))
+                m_LeakageRecords.AppendFormat("{0,10}", row.Item("ROW"))
+                m_LeakageRecords.AppendFormat("{0,10}", row.Item("COL"))
+                m_LeakageRecords.AppendFormat("{0,15:f2}", row.Item("CellLeakage"))
+                m_LeakageRecords.AppendLine()
             Next row
         Else : m_DitchLeaksize = 0
         End If
 
         Dim m_MBRsize As Integer = m_MBR.Rows.Count
         For Each row As DataRow In m_MBR.Rows
-            m_interm1.AppendFormat("{0,10}", row.Item("LAYER"))
-            m_interm1.AppendFormat("{0,10}", row.Item("ROW"))
-            m_interm1.AppendFormat("{0,10}", row.Item("COL"))
-            m_interm1.AppendFormat("{0,15:f2}", row.Item("RCH"))
-            m_interm1.AppendLine()
+            m_RechargeRecords.AppendFormat("{0,10}", row.Item("LAYER"))
+            m_RechargeRecords.AppendFormat("{0,10}", row.Item("ROW"))
+            m_RechargeRecords.AppendFormat("{0,10}", row.Item("COL"))
+            m_RechargeRecords.AppendFormat("{0,15:f2}", row.Item("RCH"))
+            m_RechargeRecords.AppendLine()
         Next row
         Dim m_SuppPumpingsize As Integer
         If m_SuppPumping.Rows.Count > 0 Then
             m_SuppPumpingsize = m_SuppPumping.Rows.Count
             For Each row As DataRow In m_SuppPumping.Rows
                 ' Supplemental pumping is always placed in layer 1.
-                m_interm2.AppendFormat("{0,10}", "1")
-                m_interm2.AppendFormat("{0,10}", row.Item("Row_1"))
-                m_interm2.AppendFormat("{0,10}", row.Item("Col_1"))
-                m_interm2.AppendFormat("{0,15:f2}", row.Item("SumOfActualPumping_cmd"))
-                m_interm2.AppendLine()
+                m_PumpingRecords.AppendFormat("{0,10}", "1")
+                m_PumpingRecords.AppendFormat("{0,10}", row.Item("Row_1"))
+                m_PumpingRecords.AppendFormat("{0,10}", row.Item("Col_1"))
+                m_PumpingRecords.AppendFormat("{0,15:f2}", row.Item("SumOfActualPumping_cmd"))
+                m_PumpingRecords.AppendLine()
             Next row
         Else : m_SuppPumpingsize = 0
         End If
@@ -141,12 +141,12 @@ Public Class MODFLOWInputs
         m_FinalString.AppendLine()
         ' Records are written as recharge, then ditch leakage, then pumping, whatever order the
         ' tables were built in.
-        m_FinalString.Append(m_interm1.ToString())
-        m_FinalString.Append(m_interm3.ToString())
-        m_FinalString.Append(m_interm2.ToString())
-        m_interm1.Length = 0
-        m_interm3.Length = 0
-        m_interm2.Length = 0
+        m_FinalString.Append(m_RechargeRecords.ToString())
+        m_FinalString.Append(m_LeakageRecords.ToString())
+        m_FinalString.Append(m_PumpingRecords.ToString())
+        m_RechargeRecords.Length = 0
+        m_LeakageRecords.Length = 0
+        m_PumpingRecords.Length = 0
         writer.Write(m_FinalString.ToString())
         writer.Close()
     End Sub
