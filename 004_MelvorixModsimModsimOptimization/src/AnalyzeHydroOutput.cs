@@ -19,9 +19,9 @@ namespace Melvorix.Modsim.ModsimOptimization
 				System.Console.WriteLine("Usage: AnalyzeHydroOutput <output folder, or a file in it>");
 				return;
 			}
-			// A folder is taken as it is; any other argument is replaced by the directory of the
+			// A folder is taken by its full path; any other argument is replaced by the directory of the
 			// given file. A missing directory does nothing.
-			if (Directory.Exists((args[0] = Directory.Exists(args[0]) ? args[0] : Path.GetDirectoryName(Path.GetFullPath(args[0])))))
+			if (Directory.Exists((args[0] = Directory.Exists(args[0]) ? Path.GetFullPath(args[0]) : Path.GetDirectoryName(Path.GetFullPath(args[0])))))
 			{
 				HydroAnalyzer analyzer = new HydroAnalyzer(args[0]);
 				analyzer.Read();

@@ -188,9 +188,16 @@ namespace Melvorix.Modsim.ModsimOptimization.Tests
             string[] rows = File.ReadAllLines(dir + "analysis.csv");
             Assert.Equal("Name,N,Bias,MAE,RMSE,R,NSE", rows[0]);
             Assert.Equal(new[] { "aOUTPUT.mdb", "bOUTPUT.mdb" }, rows.Skip(1).Select(r => r.Split(',')[0]).OrderBy(n => n));
-            // The folder itself, given without a trailing separator, is analyzed as it is.
+            // The folder itself, given relative to the current directory and without a trailing
+            // separator, is analyzed as the same folder.
             File.Delete(dir + "analysis.csv");
-            AnalyzeHydroOutput.Main(new[] { dir.TrimEnd('/') });
+            string current = Environment.CurrentDirectory;
+            try
+            {
+                Environment.CurrentDirectory = Path.GetTempPath();
+                AnalyzeHydroOutput.Main(new[] { Path.GetFileName(dir.TrimEnd('/')) });
+            }
+            finally { Environment.CurrentDirectory = current; }
             Assert.Equal(rows.OrderBy(r => r), File.ReadAllLines(dir + "analysis.csv").OrderBy(r => r));
         }
     }

@@ -213,6 +213,16 @@ namespace iwpm.optimization.Tests
             Assert.Equal(new[] { "aOUTPUT.mdb", "bOUTPUT.mdb" }, rows.Skip(1).Select(r => r.Split(',')[0]).OrderBy(n => n));
             Assert.All(rows.Skip(1), r => Assert.Equal("8", r.Split(',')[1]));
             Assert.Equal(new[] { rows[0] }, File.ReadAllLines(empty + "analysis.csv"));
+            // The folder given relative to the current directory is analyzed as the same folder.
+            File.Delete(dir + "analysis.csv");
+            string current = Environment.CurrentDirectory;
+            try
+            {
+                Environment.CurrentDirectory = Path.GetTempPath();
+                AnalyzeHydroOutput.Main(new[] { Path.GetFileName(dir.TrimEnd('/')) });
+            }
+            finally { Environment.CurrentDirectory = current; }
+            Assert.Equal(rows.OrderBy(r => r), File.ReadAllLines(dir + "analysis.csv").OrderBy(r => r));
         }
 
         [Fact]
