@@ -1128,13 +1128,13 @@ Public Class Controller
         query = " SELECT NON_STOROutput.TSIndex, NodesInfo.NName, NON_STOROutput.NNo, NON_STOROutput.Inflow"
         query += " FROM (SELECT * FROM NodesInfo IN '" + currentFile + "') AS NodesInfo INNER JOIN (SELECT * FROM NON_STOROutput IN '" + currentFile + "') AS NON_STOROutput ON"
         query += " NodesInfo.NNumber = NON_STOROutput.NNo"
-        query += " WHERE (((NodesInfo.NName) Like 'FR_%'));"
+        query += " WHERE (((NodesInfo.NName) Like 'FR[_]%'));"
         CreateUpdateQueryinDB(m_ScenarioAnalysisDB, query, "FastResponseSCEN")
 
         query = " SELECT NON_STOROutput.TSIndex, NodesInfo.NName, NON_STOROutput.NNo, NON_STOROutput.Inflow"
         query += " FROM (SELECT * FROM NodesInfo IN '" + calibrationFile + "') AS NodesInfo INNER JOIN (SELECT * FROM NON_STOROutput IN '" + calibrationFile + "') AS NON_STOROutput ON"
         query += " NodesInfo.NNumber = NON_STOROutput.NNo"
-        query += " WHERE (((NodesInfo.NName) Like 'FR_%'));"
+        query += " WHERE (((NodesInfo.NName) Like 'FR[_]%'));"
         CreateUpdateQueryinDB(m_ScenarioAnalysisDB, query, "FastResponseCAL")
 
         query = " SELECT FastResponseCAL.TSIndex, FastResponseCAL.NName, FastResponseCAL.Inflow AS FR_CAL, FastResponseSCEN.Inflow AS FR_SCEN, [FR_SCEN]-[FR_CAL] AS FR_Delta"
@@ -1146,7 +1146,7 @@ Public Class Controller
         query += " INNER JOIN ((SELECT * FROM DEMOutput IN '" + currentFile + "') AS DEMOutput"
         query += " INNER JOIN (SELECT * FROM NodesInfo IN '" + currentFile + "') AS NodesInfo"
         query += " ON DEMOutput.NNo = NodesInfo.NNumber) ON TimeSteps.TSIndex = DEMOutput.TSIndex"
-        query += " WHERE (((NodesInfo.NType)='Demand') AND ((NodesInfo.NName) Not Like 'WF_%' And (NodesInfo.NName) Not Like 'EF_%' And (NodesInfo.NName) Not Like 'wrid_%') AND ((DEMOutput.Shortage)>0));"
+        query += " WHERE (((NodesInfo.NType)='Demand') AND ((NodesInfo.NName) Not Like 'WF[_]%' And (NodesInfo.NName) Not Like 'EF[_]%' And (NodesInfo.NName) Not Like 'wrid[_]%') AND ((DEMOutput.Shortage)>0));"
         CreateUpdateQueryinDB(m_ScenarioAnalysisDB, query, "DemandShortageScenario")
 
         Dim ObstaDBFile As String = m_Prefs.GetGeneralInfoRow("ObservedData DB File")

@@ -12,6 +12,7 @@
 //   [name], 0100_name         "name", "0100_name"
 //   LIKE 'a_*?'               LIKE 'a\_%_' ESCAPE '\' (Jet's wildcards; % and _ stay wildcards in a
 //                             pattern without * or ?)
+//   LIKE 'a[_]%'              LIKE 'a\_%' ESCAPE '\' ([_], [%]: the plain character)
 //   UPDATE t SET t.c = ...    UPDATE t SET c = ...
 //   x AS A, [A]*2 AS B        x AS A, (x)*2 AS B (SQLite's select items cannot use each other's alias)
 //   IsNull( Left(             JetIsNull( JetLeft( (ISNULL and LEFT are SQLite keywords)
@@ -146,9 +147,11 @@ namespace Melvorix.GEODSS.ANNGeoInputs
                 Tok x = t[k];
                 if (x.Kind == 'd') { x.Kind = 's'; x.Text = JetDate(x.Text); }
                 else if (x.Text == "&") x.Text = "||";
-                else if (Is(x, "LIKE") && k + 1 < t.Count && t[k + 1].Kind == 's' && t[k + 1].Text.IndexOfAny(new[] { '*', '?' }) >= 0)
-                {   // a pattern with Jet's own wildcards (ANSI-89): there % and _ are plain characters
-                    string p = Regex.Replace(t[k + 1].Text, @"[\\%_]", @"\$0").Replace('*', '%').Replace('?', '_');
+                else if (Is(x, "LIKE") && k + 1 < t.Count && t[k + 1].Kind == 's' && t[k + 1].Text.IndexOfAny(new[] { '*', '?', '[' }) >= 0)
+                {   // a pattern with Jet's own wildcards (ANSI-89), where % and _ are plain characters, or with [_] or [%]
+                    string p = t[k + 1].Text.IndexOfAny(new[] { '*', '?' }) >= 0 ? Regex.Replace(t[k + 1].Text, @"[\\%_]", @"\$0").Replace('*', '%').Replace('?', '_')
+                                                                          : t[k + 1].Text.Replace(@"\", @"\\");
+                    p = Regex.Replace(p, @"\[\\?([\\%_])\]", @"\$1");
                     t[k + 1].Kind = 'r';
                     t[k + 1].Text = "'" + p.Replace("'", "''") + "' ESCAPE '\\'";
                 }

@@ -16,7 +16,9 @@ Public Class SurfaceWaterTests
         "node GW Sink", "node Losses Sink", "node Out Sink",
         "link D:A River A hi=45", "link F:A River A hi=0 cost=1", "link D:B River B", "link D:Sub River Sub",
         "link ANN_Accretion_R Acc River", "link ANN_Deplet_From_R River GW lo=4 hi=6 cost=1",
-        "link Wab_CalibSupply Gains River", "link Wab_CalibSink River Losses lo=2 hi=2", "link River_Out River Out"})
+        "link Wab_CalibSupply Gains River", "link Wab_CalibSink River Losses lo=2 hi=2", "link River_Out River Out",
+        "node FR_Ditch NonStorage inflow=2", "node Fremont NonStorage inflow=5", "node EFork Demand demand=7 priority=10",
+        "link FR_Ditch_Out FR_Ditch Out", "link Fremont_Out Fremont Out"})
 
     ''' <summary>
     ''' Baseline with base network Net.xy, WR_A transferred, Sub disabled; the GeoMODSIM database
@@ -141,7 +143,8 @@ Public Class SurfaceWaterTests
     ''' <summary>
     ''' Execute twice with the surface-water steps: each iterates until converged, two passes (the
     ''' second finds no change); the second, a SIM run with the analysis, compares with the first's
-    ''' CAL output. TotDemShortage: Sub 30 in October, A 23 + Sub 30 in November; gauge 2 x (3 - 2).
+    ''' CAL output. TotDemShortage: Sub 30 in October, A 23 + Sub 30 in November, EFork 7 in both;
+    ''' gauge 2 x (3 - 2). Only FR_Ditch, not Fremont, is a fast return, and EFork is no EF_ node.
     ''' </summary>
     <Fact>
     Public Sub ExecuteIteratesTheSurfaceWaterStepsUntilConvergedAndAnalyses()
@@ -191,13 +194,16 @@ Public Class SurfaceWaterTests
 
         Dim runs = Texts("ScenarioInfo", "SELECT RunType || ' ' || ifnull(RunIndex, '-') || ' ' || currentFile || ' ' || ifnull(previousFile, '-') || ' ' || ifnull(MaxOfdiff, '-') || ' ' || ifnull(TotDemShortage, '-') || ' ' || ifnull(MS_NetGaugeFlow, '-') FROM ScenariosINFO ORDER BY RunID")
         Assert.Equal({"CAL 0 .\MODSIM\Baseline\Net_Baseline1_CALOUTPUT.mdb  - - -",
-                      "CAL 1 .\MODSIM\Baseline\Net_Baseline2_CALOUTPUT.mdb .\MODSIM\Baseline\Net_Baseline1_CALOUTPUT.mdb 0.0 83.0 2.0",
+                      "CAL 1 .\MODSIM\Baseline\Net_Baseline2_CALOUTPUT.mdb .\MODSIM\Baseline\Net_Baseline1_CALOUTPUT.mdb 0.0 97.0 2.0",
                       "SIM 0 .\MODSIM\Baseline\Net_Baseline3_SIMOUTPUT.mdb  - - -",
-                      "SIM 1 .\MODSIM\Baseline\Net_Baseline4_SIMOUTPUT.mdb .\MODSIM\Baseline\Net_Baseline3_SIMOUTPUT.mdb 0.0 83.0 2.0"}, runs)
+                      "SIM 1 .\MODSIM\Baseline\Net_Baseline4_SIMOUTPUT.mdb .\MODSIM\Baseline\Net_Baseline3_SIMOUTPUT.mdb 0.0 97.0 2.0"}, runs)
         Dim analysis As String = ws & "/ALVERO/ScenarioAnalysis.mdb"
+        Dim dbu As New Melvorix.GEODSS.ANNGeoInputs.MyDBUtils(analysis, False)
+        Assert.Equal({"FR_Ditch", "FR_Ditch"}, dbu.GetTableFromDB("SELECT * FROM FastResponseSCEN", "fr").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("NName"))))
+        Assert.Equal({"A", "EFork", "EFork", "Sub", "Sub"}, dbu.GetTableFromDB("SELECT * FROM DemandShortageScenario ORDER BY NName", "short").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("NName"))))
         Assert.Equal({"A Decree 45.0", "A Flood 5.0"}, Texts(analysis, "SELECT NName || ' ' || WID || ' ' || SumOfFlow FROM DiversionMODSIMcal WHERE Month = 10 AND NName = 'A' ORDER BY WID"))
         Assert.Equal({"A 44.0 Decree"}, Texts(analysis, "SELECT FEATUREID || ' ' || SumOfFlowMEAS || ' ' || DataType FROM DiversionMEASURED"))
-        Dim compared = New Melvorix.GEODSS.ANNGeoInputs.MyDBUtils(analysis, False).GetTableFromDB("SELECT * FROM TimeSeriesComparisoncal", "cmp")
+        Dim compared = dbu.GetTableFromDB("SELECT * FROM TimeSeriesComparisoncal", "cmp")
         Assert.Equal({"A Decree 45 44 1"}, compared.Rows.Cast(Of DataRow).Select(Function(r) r("NName") & " " & r("WID") & " " & r("MODSIM") & " " & r("MEASURED") & " " & r("Difference")))
     End Sub
 
